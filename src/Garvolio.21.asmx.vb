@@ -1,0 +1,365 @@
+Imports System.Web.Services
+Imports System.ComponentModel
+Imports System.Web.Services.Protocols
+Imports System
+Imports System.Data
+Imports System.Data.SqlTypes
+Imports System.Data.SqlClient
+
+Imports System.Web.Mail
+Imports System.Net.Mail
+Imports System.Security.Cryptography
+
+
+Partial Public Class Garvolio
+    Inherits System.Web.Services.WebService
+
+    <WebMethod(Description:="Update triptime, amount, odometer, Taxibon, barcode and status in Taxis Garvolio database")> _
+    Public Function UpdateGarvolioTripTimeStatusV4(ByVal Terminal As String, _
+                                            ByVal Logincode As String, _
+                                            ByVal Password As String, _
+                                            ByVal CarIMEI As String, _
+                                            ByVal CarGPS As GarvolioGPS, _
+                                            ByVal Trip As PTripAmountsTaxibon, _
+                                            ByVal Barcode As String _
+                                            ) As GarvolioConfirmation
+        Dim Confirmation As New GarvolioConfirmation
+        If CheckUser(Terminal, Logincode, Password) = False Then
+            'The user is not correct , we return this with a resultcode -1
+            Confirmation.ResultCode = -1
+            Confirmation.ResultMessage = "USER NOT FOUND"
+            Return Confirmation
+        End If
+        If Len(Trip.pla_taxibon) > 0 Then
+            If CheckTaxibon(Trip.pla_taxibon) = False Then
+                Confirmation.ResultCode = -1
+                Confirmation.ResultMessage = "TAXIBON INVALID"
+                Return Confirmation
+            Else
+                'Taxibon is ok so we can use it and delete from open taxibons
+                RegisterTaxibon(Trip.pla_taxibon, Trip.pla_id)
+            End If
+        End If
+
+        Dim eventsource As String
+        Dim eventlog As String
+        Dim logline As String
+        eventlog = "Taxis Garvolio Soap Server"
+        eventsource = "Taxis Garvolio Soap Server"
+        logline = "UpdateGarvolioTripTimeStatusV3 " + vbNewLine + _
+            "Terminal: " & Terminal & vbCrLf & _
+            "Logincode: " & Logincode & vbCrLf & _
+            "Password: " & "********" & vbCrLf & _
+            "CarIMEI: " & CarIMEI & vbCrLf & _
+            "GPS Latitude: " & CarGPS.Latitude & vbCrLf & _
+            "GPS Longitude: " & CarGPS.Longitude & vbCrLf & _
+            "GPS Speed: " & CarGPS.Speed & vbCrLf & _
+            "Trip ID: " & Trip.pla_id & _
+            CarGPS.Speed & vbCrLf & _
+            "Carnumber: " & Trip.pla_cardnumber & vbCrLf & _
+            "Trip status: " & Trip.pla_status & vbCrLf & _
+            "Trip timestamp: " & Trip.pla_tijdstip_actie & vbCrLf & _
+            "Latitude pickup: " & Trip.pla_oph_latitude & vbCrLf & _
+            "Longitude pickup: " & Trip.pla_oph_longitude & vbCrLf & _
+            "Latitude destination: " & Trip.pla_best_latitude & vbCrLf & _
+            "Longitude destination: " & Trip.pla_best_longitude & vbCrLf & _
+            "Taxibon: " & Trip.pla_taxibon
+        If (System.Diagnostics.EventLog.SourceExists(eventlog) = False) Then
+            System.Diagnostics.EventLog.CreateEventSource(eventlog, eventsource)
+            'defines the logsource as Taxis Garvolio Website within the eventlog Taxis Garvolio Soap Server
+        End If
+        System.Diagnostics.EventLog.WriteEntry(eventlog, logline, EventLogEntryType.Information, 234)
+
+        'Registre the soapversion
+        UpdateSoapUser(Terminal, Logincode, CarIMEI, 104, SoapServerVersion, 0)
+
+        Dim GPSAddress As New GarvolioGPSLocation
+        GPSAddress = RequestGarvolioAddressFromGPS(Terminal, Logincode, Password, CarGPS.Latitude, CarGPS.Longitude)
+        Dim thoroughfarename, localityname As String
+        thoroughfarename = ""
+        localityname = ""
+        If GPSAddress.ResultCode > -1 Then
+            thoroughfarename = GPSAddress.ThoroughfareName
+            localityname = GPSAddress.LocalityName
+        End If
+
+        'update rstate?
+        Dim tsql As String
+        tsql = ""
+
+        ' connect to the database based on ccmrm table
+        Dim conn As New SqlClient.SqlConnection
+        Try
+            conn.ConnectionString = BuildServiceConnectionString()
+            conn.Open()
+
+            If Trip.pla_status = "K" Then
+                'confirmation
+                tsql = "Update planning set pla_barcode=@pla_barcode, pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_oph_latitude = @pla_oph_latitude, pla_oph_longitude = @pla_oph_longitude, pla_status= @pla_status, pla_soap_status=12, pla_tijdstip_bestemmen = @TransactionTime  where (pla_id = @pla_id)"
+                RegisterTransaction(999, 7, "", 0, 0, Trip.pla_id, 0)
+            End If
+            If Trip.pla_status = "V" Then
+                'vrijmelden
+                tsql = "Update planning set pla_barcode=@pla_barcode, pla_odo_stop=@pla_odometer, pla_bedrag_1=(@pla_bedrag/100), pla_bedrag_4=(@pla_bedrag_extra/100), pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=13, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                RegisterTransaction(999, 8, "", 0, 0, Trip.pla_id, 0)
+            End If
+            If Trip.pla_status = "L" Then
+                'lopend
+                tsql = "Update planning set pla_barcode=@pla_barcode, pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=14, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                RegisterTransaction(999, 6, "", 0, 0, Trip.pla_id, 0)
+            End If
+            If Trip.pla_status = "W" Then
+                tsql = "Update planning set pla_barcode=@pla_barcode, pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=10, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+            End If
+            If Trip.pla_status = "T" Then
+                'cancellation by DATA2IMEI so we can verify in this imei belongs to registered terminal
+                tsql = "Update planning set pla_barcode=@pla_barcode, pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=0, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+            End If
+
+            Dim retourcmd As New SqlClient.SqlCommand(tsql, conn)
+            retourcmd.Parameters.Add("@pla_id", System.Data.SqlDbType.Int).Value = Trip.pla_id
+            retourcmd.Parameters.Add("@TransactionTime", System.Data.SqlDbType.DateTime).Value = Trip.pla_tijdstip_actie
+            retourcmd.Parameters.Add("@pla_oph_latitude", System.Data.SqlDbType.Decimal).Value = Trip.pla_oph_latitude
+            retourcmd.Parameters.Add("@pla_oph_longitude", System.Data.SqlDbType.Decimal).Value = Trip.pla_oph_longitude
+            retourcmd.Parameters.Add("@pla_best_latitude", System.Data.SqlDbType.Decimal).Value = Trip.pla_best_latitude
+            retourcmd.Parameters.Add("@pla_best_longitude", System.Data.SqlDbType.Decimal).Value = Trip.pla_best_longitude
+            retourcmd.Parameters.Add("@pla_status", System.Data.SqlDbType.Text).Value = Trip.pla_status
+            retourcmd.Parameters.Add("@pla_pasnummer", System.Data.SqlDbType.Text).Value = Trip.pla_cardnumber
+            retourcmd.Parameters.Add("@pla_bedrag", System.Data.SqlDbType.Decimal).Value = Trip.pla_amount
+            retourcmd.Parameters.Add("@pla_bedrag_extra", System.Data.SqlDbType.Decimal).Value = Trip.pla_amount_extra
+            retourcmd.Parameters.Add("@pla_odometer", System.Data.SqlDbType.Decimal).Value = Trip.pla_odometer
+            retourcmd.Parameters.Add("@pla_barcode", System.Data.SqlDbType.Text).Value = Barcode
+
+            'voer de opdracht uit
+            retourcmd.ExecuteNonQuery()
+            Confirmation.ResultCode = 1
+            Confirmation.ResultMessage = "UPDATED"
+
+
+            Try
+                tsql = "Update planning set pla_retour_rbs=1 where (pla_id = @pla_id)"
+                Dim XMLRetouracknowledgecmd As New SqlClient.SqlCommand(tsql, conn)
+                XMLRetouracknowledgecmd.Parameters.Add("@pla_id", System.Data.SqlDbType.Int).Value = Trip.pla_id
+                XMLRetouracknowledgecmd.ExecuteNonQuery()
+                Confirmation.ResultCode = 1
+                Confirmation.ResultMessage = "UPDATED"
+            Catch ex As Exception
+                Confirmation.ResultCode = -1
+                Confirmation.ResultMessage = ex.Message
+                Return Confirmation
+            End Try
+
+
+
+        Catch ex As Exception
+            Confirmation.ResultCode = -1
+            Confirmation.ResultMessage = ex.Message
+            Return Confirmation
+        Finally
+            conn.Close()
+        End Try
+
+
+        'update rstate
+        Dim currentcar As New GarvolioWagen
+        currentcar = CheckImei(CarIMEI)
+        Dim carstateconnection As New SqlClient.SqlConnection
+        '    ' connect to the database based on ccmrm table
+        carstateconnection.ConnectionString = BuildServiceConnectionString()
+        Dim conn2 As SqlClient.SqlConnection = carstateconnection
+        tsql = ""
+        If Trip.pla_status = "K" Then
+            tsql = "update ritstaten set lsn_actie = 'K' where lsn_status=0 and lsn_wag_id=" & currentcar.ID
+        End If
+        If Trip.pla_status = "V" Then
+            tsql = "update ritstaten set lsn_actie = 'B' where lsn_status=0 and lsn_route=0 and lsn_wag_id=" & currentcar.ID
+        End If
+        If Trip.pla_status = "L" Then
+            tsql = "update ritstaten set lsn_actie = 'L' where lsn_status=0 and lsn_wag_id=" & currentcar.ID
+        End If
+        If Len(tsql) > 0 Then
+            Try
+                conn2.Open()
+                Dim cmd As New SqlClient.SqlCommand(tsql, conn2)
+                cmd.ExecuteNonQuery()
+                Confirmation.ResultCode = 1
+                Confirmation.ResultMessage = "SUCCESS"
+
+            Catch ex As Exception
+                Confirmation.ResultCode = -1
+                Confirmation.ResultMessage = ex.Message
+                Return Confirmation
+            Finally
+                'And finally, close the connection 
+                conn2.Close()
+
+            End Try
+        End If
+
+        'Now look for pending trips
+        UpdateGarvolioPendingRoute(Terminal, Logincode, Password)
+
+        'returns the confirmation to the client 
+        Return Confirmation
+
+    End Function
+
+    <WebMethod(Description:="Update soap user account by action")> _
+    Public Function UpdateGarvolioSoapUserByAction(ByVal Terminal As String, _
+                                            ByVal Logincode As String, _
+                                            ByVal Password As String, _
+                                            ByVal IMEI As String, _
+                                            ByVal ActieCode As Integer, _
+                                            ByVal Versie As String, _
+                                            ByVal Odometer As Double _
+                                            ) As GarvolioConfirmation
+        Dim Confirmation As New GarvolioConfirmation
+        If CheckUser(Terminal, Logincode, Password) = False Then
+            'The user is not correct , we return this with a resultcode -1
+            Confirmation.ResultCode = -1
+            Confirmation.ResultMessage = "USER NOT FOUND"
+            Return Confirmation
+        End If
+        If UpdateSoapUser(Terminal, Logincode, IMEI, ActieCode, Versie, Odometer) = True Then
+            Confirmation.ResultCode = 0
+            Confirmation.ResultMessage = "SUCCESS"
+            Return Confirmation
+        End If
+        Return Confirmation
+    End Function
+
+    <WebMethod(Description:="Request trip status information by external id")> _
+    Public Function RequestGarvolioTripExternalInfo(ByVal Terminal As String, _
+                                            ByVal Logincode As String, _
+                                            ByVal Password As String, _
+                                            ByVal ExternalTripID As Integer) As GarvolioTripStatusInfoResponse
+        Dim Confirmation As New GarvolioTripStatusInfoResponse
+        If CheckUser(Terminal, Logincode, Password) = False Then
+            'The user is not correct , we return this with a resultcode -1
+            Confirmation.Resultcode = -1
+            Confirmation.ResultMessage = "USER NOT FOUND"
+            Return Confirmation
+        End If
+        Return CheckGarvolioExternalInfo(Terminal, Logincode, Password, ExternalTripID)
+    End Function
+
+    <WebMethod(Description:="Mark trip for deletion by internal trip id")> _
+    Public Function DeleteGarvolioTripByInternalID(ByVal Terminal As String, _
+                                            ByVal Logincode As String, _
+                                            ByVal Password As String, _
+                                            ByVal TripID As Integer) As GarvolioConfirmation
+        'Mark a trip for deletion
+        Dim Confirmation As New GarvolioConfirmation
+
+        Dim eventlog As String
+        Dim eventsource As String
+        Dim logline As String
+        eventlog = "Taxis Garvolio Soap Server"
+        eventsource = "Taxis Garvolio Soap Server"
+        logline = "DeleteGarvolioTripByInternalID " + vbNewLine + _
+            "Ritnummer: " & TripID & vbNewLine
+        If (System.Diagnostics.EventLog.SourceExists(eventlog) = False) Then
+            System.Diagnostics.EventLog.CreateEventSource(eventlog, eventsource)
+            'defines the logsource as Taxis Garvolio Website within the eventlog Taxis Garvolio Soap Server
+        End If
+        System.Diagnostics.EventLog.WriteEntry(eventlog, logline, EventLogEntryType.Information, 234)
+
+        Dim conn As New SqlClient.SqlConnection
+        Dim tsql As String
+        tsql = ""
+
+        If CheckUser(Terminal, Logincode, Password) = False Then
+            'The user is not correct , we return this with a resultcode -1
+            Confirmation.ResultCode = -1
+            Confirmation.ResultMessage = "USER NOT FOUND"
+            Return Confirmation
+        End If
+
+        conn.ConnectionString = BuildServiceConnectionString()
+        tsql = "update planning set pla_opmerking=@pla_opmerking where pla_status='W' AND pla_id=" & TripID
+        Try
+            conn.Open()
+            Dim cmd As New SqlClient.SqlCommand(tsql, conn)
+            cmd.Parameters.AddWithValue("@pla_opmerking", "(VERWIJDERD DOOR " + UCase(Terminal) + ")")
+            cmd.ExecuteNonQuery()
+            Confirmation.ResultCode = 0
+            Confirmation.ResultMessage = "MARKED"
+            RegisterTransaction(999, 93, "", 0, 0, TripID, 0)
+            Return Confirmation
+
+        Catch ex As Exception
+            Confirmation.ResultCode = -1
+            Confirmation.ResultMessage = ex.Message
+            Return Confirmation
+        Finally
+            'And finally, close the connection 
+            conn.Close()
+
+        End Try
+    End Function
+
+    <WebMethod(Description:="Mark trip for deletion by external trip id")> _
+    Public Function DeleteGarvolioTripByExternalID(ByVal Terminal As String, _
+                                            ByVal Logincode As String, _
+                                            ByVal Password As String, _
+                                            ByVal TripExternal As Integer, _
+                                            ByVal TripID As Integer) As GarvolioConfirmation
+        'Mark a trip for deletion by it's external id
+        Dim Confirmation As New GarvolioConfirmation
+
+        Dim eventlog As String
+        Dim eventsource As String
+        Dim logline As String
+        eventlog = "Taxis Garvolio Soap Server"
+        eventsource = "Taxis Garvolio Soap Server"
+        logline = "DeleteGarvolioTripByExternalID " + vbNewLine + _
+            "Ritnummer: " & TripID & vbNewLine
+        If (System.Diagnostics.EventLog.SourceExists(eventlog) = False) Then
+            System.Diagnostics.EventLog.CreateEventSource(eventlog, eventsource)
+            'defines the logsource as Taxis Garvolio Website within the eventlog Taxis Garvolio Soap Server
+        End If
+        System.Diagnostics.EventLog.WriteEntry(eventlog, logline, EventLogEntryType.Information, 234)
+
+
+        Dim conn As New SqlClient.SqlConnection
+        Dim tsql As String
+        tsql = ""
+
+        If CheckUser(Terminal, Logincode, Password) = False Then
+            'The user is not correct , we return this with a resultcode -1
+            Confirmation.ResultCode = -1
+            Confirmation.ResultMessage = "USER NOT FOUND"
+            Return Confirmation
+        End If
+        If TripID = "0" Then
+            'Not allowe to delete all trips
+            Confirmation.ResultCode = -1
+            Confirmation.ResultMessage = "NOT ALLOWED"
+            Return Confirmation
+        End If
+
+        conn.ConnectionString = BuildServiceConnectionString()
+        tsql = "update planning set pla_opmerking=@pla_opmerking where pla_status='W' AND pla_extern_ritnummer=" & TripExternal
+        Try
+            conn.Open()
+            Dim cmd As New SqlClient.SqlCommand(tsql, conn)
+            cmd.Parameters.AddWithValue("@pla_opmerking", "(VERWIJDERD DOOR " + UCase(Terminal) + ")")
+            cmd.ExecuteNonQuery()
+            Confirmation.ResultCode = 0
+            Confirmation.ResultMessage = "MARKED"
+            RegisterTransaction(999, 93, TripExternal, 0, 0, TripID, 0)
+            Return Confirmation
+
+        Catch ex As Exception
+            Confirmation.ResultCode = -1
+            Confirmation.ResultMessage = ex.Message
+            Return Confirmation
+        Finally
+            'And finally, close the connection 
+            conn.Close()
+
+        End Try
+    End Function
+
+
+End Class

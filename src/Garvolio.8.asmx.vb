@@ -1,0 +1,487 @@
+Imports System.Web.Services
+Imports System.Data.SqlClient
+
+Partial Public Class Garvolio
+    Inherits System.Web.Services.WebService
+
+    Private Function CheckGarvolioExternalInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal TripID As Integer) As Garvolio.GarvolioTripStatusInfoResponse
+        Dim xconn As New SqlConnection
+        Dim xcomm As New SqlCommand
+        Dim xdatareader As SqlDataReader
+        Dim sSQL As String
+        Dim GarvolioTripStatusInfoResponse As New Garvolio.GarvolioTripStatusInfoResponse
+        GarvolioTripStatusInfoResponse.Resultcode = -1
+        GarvolioTripStatusInfoResponse.ResultMessage = "FAILED"
+        Try
+            xconn.ConnectionString = BuildServiceConnectionString()
+            sSQL = "select TOP 1 pla_id, " & _
+                                    "isnull(pla_extern_ritnummer,0), " & _
+                                    "isnull(pla_datum,0), " & _
+                                    "isnull(pla_tijdstip,0), " & _
+                                    "isnull(pla_tijdstip_bestemmen,0), " & _
+                                    "isnull(pla_tijdstip_vrijmelden,0), " & _
+                                    "pla_ophstraat, " & _
+                                    "pla_ophnummer, " & _
+                                    "pla_ophnummertoe, " & _
+                                    "pla_ophpostcode, " & _
+                                    "pla_ophstad, " & _
+                                    "pla_besstraat, " & _
+                                    "pla_bestnummer, " & _
+                                    "pla_bestnummertoe, " & _
+                                    "pla_bestpostcode, " & _
+                                    "pla_beststad, " & _
+                                    "pla_opmerking, " & _
+                                    "pla_lopers, " & _
+                                    "pla_rollers, " & _
+                                    "pla_rolstoel, " & _
+                                    "pla_soortvervoer, " & _
+                                    "pla_soortwagen, " & _
+                                    "pla_naam_reiziger, " & _
+                                    "pla_totaal, " & _
+                                    "pla_btw, " & _
+                                    "pla_btw_perc, " & _
+                                    "pla_netto, " & _
+                                    "pla_pasnummer, " & _
+                                    "pla_odo_start, " & _
+                                    "pla_odo_stop, " & _
+                                    "pla_zone_aantal, " & _
+                                    "pla_status, " & _
+                                    "isnull(pla_planning,0), " & _
+                                    "isnull(pla_planning_taxis,0), " & _
+                                    "isnull(pla_planning_chauffeur,0), " & _
+                                    "isnull(pla_route,0), " & _
+                                    "isnull(pla_van,0), " & _
+                                    "isnull(pla_naar,0), " & _
+                                    "pla_eigenaar " & _
+                   "from planning " & _
+                   "where pla_extern_ritnummer = " & TripID
+            xconn.Open()
+            xdatareader = CType(New SqlCommand(sSQL, xconn).ExecuteReader, SqlDataReader)
+            While xdatareader.Read()
+                GarvolioTripStatusInfoResponse.pla_id = CType(xdatareader.Item(0), String)
+                GarvolioTripStatusInfoResponse.pla_extern = CType(xdatareader.Item(1), String)
+                GarvolioTripStatusInfoResponse.pla_datum = CType(xdatareader.Item(2), String)
+                GarvolioTripStatusInfoResponse.pla_tijdstip = CType(xdatareader.Item(3), String)
+                GarvolioTripStatusInfoResponse.pla_tijdstip_bestemmen = CType(xdatareader.Item(4), String)
+                GarvolioTripStatusInfoResponse.pla_tijdstip_vrijmelden = CType(xdatareader.Item(5), String)
+                GarvolioTripStatusInfoResponse.pla_ophstraat = CType(xdatareader.Item(6), String)
+                GarvolioTripStatusInfoResponse.pla_ophnummer = CType(xdatareader.Item(7), String)
+                GarvolioTripStatusInfoResponse.pla_ophnummertoe = CType(xdatareader.Item(8), String)
+                GarvolioTripStatusInfoResponse.pla_ophpostcode = CType(xdatareader.Item(9), String)
+                GarvolioTripStatusInfoResponse.pla_ophstad = CType(xdatareader.Item(10), String)
+                GarvolioTripStatusInfoResponse.pla_besstraat = CType(xdatareader.Item(11), String)
+                GarvolioTripStatusInfoResponse.pla_bestnummer = CType(xdatareader.Item(12), String)
+                GarvolioTripStatusInfoResponse.pla_bestnummertoe = CType(xdatareader.Item(13), String)
+                GarvolioTripStatusInfoResponse.pla_bestpostcode = CType(xdatareader.Item(14), String)
+                GarvolioTripStatusInfoResponse.pla_beststad = CType(xdatareader.Item(15), String)
+                GarvolioTripStatusInfoResponse.pla_opmerking = CType(xdatareader.Item(16), String)
+                GarvolioTripStatusInfoResponse.pla_lopers = CType(xdatareader.Item(17), String)
+                GarvolioTripStatusInfoResponse.pla_rollers = CType(xdatareader.Item(18), String)
+                GarvolioTripStatusInfoResponse.pla_rolstoel = CType(xdatareader.Item(19), String)
+                GarvolioTripStatusInfoResponse.pla_soortvervoer = CType(xdatareader.Item(20), String)
+                GarvolioTripStatusInfoResponse.pla_soortwagen = CType(xdatareader.Item(21), String)
+                GarvolioTripStatusInfoResponse.pla_naam_reiziger = CType(xdatareader.Item(22), String)
+                GarvolioTripStatusInfoResponse.pla_totaal = CType(xdatareader.Item(23), String)
+                GarvolioTripStatusInfoResponse.pla_btw = CType(xdatareader.Item(24), String)
+                GarvolioTripStatusInfoResponse.pla_btw_perc = CType(xdatareader.Item(25), String)
+                GarvolioTripStatusInfoResponse.pla_netto = CType(xdatareader.Item(26), String)
+                GarvolioTripStatusInfoResponse.pla_pasnummer = CType(xdatareader.Item(27), String)
+                GarvolioTripStatusInfoResponse.pla_odo_start = CType(xdatareader.Item(28), String)
+                GarvolioTripStatusInfoResponse.pla_odo_stop = CType(xdatareader.Item(29), String)
+                GarvolioTripStatusInfoResponse.pla_zone_aantal = CType(xdatareader.Item(30), String)
+                GarvolioTripStatusInfoResponse.pla_status = CType(xdatareader.Item(31), String)
+                GarvolioTripStatusInfoResponse.pla_planning = CType(xdatareader.Item(32), String)
+                GarvolioTripStatusInfoResponse.pla_planning_taxis = CType(xdatareader.Item(33), String)
+                GarvolioTripStatusInfoResponse.pla_planning_chauffeur = CType(xdatareader.Item(34), String)
+                GarvolioTripStatusInfoResponse.pla_route = CType(xdatareader.Item(35), String)
+                GarvolioTripStatusInfoResponse.pla_van = CType(xdatareader.Item(36), String)
+                GarvolioTripStatusInfoResponse.pla_naar = CType(xdatareader.Item(37), String)
+                GarvolioTripStatusInfoResponse.pla_eigenaar = CType(xdatareader.Item(38), String)
+                GarvolioTripStatusInfoResponse.Resultcode = 0
+                GarvolioTripStatusInfoResponse.ResultMessage = "SUCCESS"
+            End While
+            xdatareader.Close()
+            CheckGarvolioExternalInfo = GarvolioTripStatusInfoResponse
+        Finally
+            xconn.Close()
+        End Try
+        Return CheckGarvolioExternalInfo
+    End Function
+
+    Private Function RegisterTransaction(ByVal Reg_tra_gebruiker As Integer, ByVal Reg_tra_code As Integer, ByVal Reg_tra_opmerking As String, ByVal Reg_tra_wagen As Integer, ByVal Reg_tra_chauffeur As Integer, ByVal Reg_tra_rit As Integer, ByVal Reg_tra_ritstaat As Integer) As Boolean
+        Dim xconn As New SqlConnection
+        Dim xcomm As New SqlCommand
+        Dim sSQL As String
+        Try
+            xconn.ConnectionString = BuildServiceConnectionString()
+            sSQL = "INSERT INTO Transacties " & _
+                           "(tra_gebruiker, tra_opmerking, tra_ritstaat, tra_rit, tra_wagen, tra_chauffeur, tra_code) " & _
+                   "VALUES (" & _
+                           Reg_tra_gebruiker & "," & _
+                           "@tra_opmerking," & _
+                           Reg_tra_ritstaat & "," & _
+                           Reg_tra_rit & "," & _
+                           Reg_tra_wagen & "," & _
+                           Reg_tra_chauffeur & "," & _
+                           Reg_tra_code & _
+                   ")"
+            Try
+                xconn.Open()
+                Dim xcom As New SqlCommand(sSQL, xconn)
+                xcom.Parameters.AddWithValue("@tra_opmerking", If(Reg_tra_opmerking, String.Empty))
+                xcom.ExecuteNonQuery()
+                RegisterTransaction = True
+            Catch sex As Exception
+                RegisterTransaction = False
+            Finally
+                xconn.Close()
+            End Try
+        Finally
+            xconn.Close()
+        End Try
+    End Function
+
+    Private Function RegisterMaxTripTransaction(ByVal Reg_tra_gebruiker As Integer, ByVal Reg_tra_code As Integer, ByVal Reg_tra_opmerking As String, ByVal Reg_tra_wagen As Integer, ByVal Reg_tra_chauffeur As Integer, ByVal Reg_tra_ritstaat As Integer) As Boolean
+        Dim xconn As New SqlConnection
+        Dim xcomm As New SqlCommand
+        Dim sSQL As String
+        Try
+            xconn.ConnectionString = BuildServiceConnectionString()
+            sSQL = "INSERT INTO Transacties " & _
+                           "(tra_gebruiker, tra_opmerking, tra_ritstaat, tra_rit, tra_wagen, tra_chauffeur, tra_code) " & _
+                   "VALUES (" & _
+                           Reg_tra_gebruiker & "," & _
+                           "@tra_opmerking," & _
+                           Reg_tra_ritstaat & "," & _
+                           "(select max(pla_id) as waarde from planning where pla_status='W')," & _
+                           Reg_tra_wagen & "," & _
+                           Reg_tra_chauffeur & "," & _
+                           Reg_tra_code & _
+                   ")"
+            Try
+                xconn.Open()
+                Dim xcom As New SqlCommand(sSQL, xconn)
+                xcom.Parameters.AddWithValue("@tra_opmerking", If(Reg_tra_opmerking, String.Empty))
+                xcom.ExecuteNonQuery()
+                RegisterMaxTripTransaction = True
+            Catch sex As Exception
+                RegisterMaxTripTransaction = False
+            Finally
+                xconn.Close()
+            End Try
+        Finally
+            xconn.Close()
+        End Try
+    End Function
+
+    Private Function GetMaxDossierByID(ByVal Debiteur As Integer) As Integer
+        Dim xconn As New SqlConnection
+        Dim xdatareader As SqlDataReader
+        Dim sSQL As String
+        Try
+            xconn.ConnectionString = BuildServiceConnectionString()
+            sSQL = "select isnull(max(dos_id),0) as waarde from dossiers where dos_debiteur=" & Debiteur
+            xconn.Open()
+            xdatareader = CType(New SqlCommand(sSQL, xconn).ExecuteReader, SqlDataReader)
+            While xdatareader.Read()
+                GetMaxDossierByID = CType(xdatareader.Item(0), String)
+            End While
+            xdatareader.Close()
+        Finally
+            xconn.Close()
+        End Try
+    End Function
+
+    Private Function CheckLicense(ByVal License As Garvolio.GarvolioLicense) As Garvolio.GarvolioLicenseResponse
+        Dim license_response As New Garvolio.GarvolioLicenseResponse
+        With license_response
+            .Blocked = False
+            .EmailAddress = License.EmailAddress
+            .Resultcode = 0
+            .Installcode = License.Installcode
+            .ResultMessage = "SUCCESS"
+            .Package = License.Package
+            .SerialKey = "<SERIAL_KEY>"
+            .Sessions = 1
+            .Users = 1
+            .StartDate = Date.Now
+            .EndDate = Date.Now.AddDays(30)
+        End With
+        Return license_response
+    End Function
+
+    Private Function CheckTaxisnetTrip(ByVal GarvolioKey As String) As Integer
+        Dim xconn As New SqlConnection
+        Dim xcomm As New SqlCommand
+        Dim xdatareader As SqlDataReader
+        Dim sSQL As String
+        Try
+            xconn.ConnectionString = BuildServiceConnectionString()
+            sSQL = "select max(pla_id) " & _
+                   "as Aantal From planning " & _
+                   "where pla_temp=@pla_temp"
+            Dim Result As Integer = 0
+            xconn.Open()
+            xcomm = New SqlCommand(sSQL, xconn)
+            xcomm.Parameters.AddWithValue("@pla_temp", If(GarvolioKey, String.Empty))
+            xdatareader = CType(xcomm.ExecuteReader, SqlDataReader)
+            While xdatareader.Read()
+                Result = CType(xdatareader.Item(0), Integer)
+            End While
+            xdatareader.Close()
+            CheckTaxisnetTrip = Result
+        Finally
+            xconn.Close()
+        End Try
+        Return CheckTaxisnetTrip
+    End Function
+
+    Private Function CheckNewsInfo() As Garvolio.GarvolioNewsInfo
+        Dim xconn As New SqlConnection
+        Dim xcomm As New SqlCommand
+        Dim xdatareader As SqlDataReader
+        Dim sSQL As String
+        Dim GarvolioNewsInfoResponse As New Garvolio.GarvolioNewsInfo
+        GarvolioNewsInfoResponse.Resultcode = -1
+        GarvolioNewsInfoResponse.ResultMessage = "FAILED"
+        Try
+            xconn.ConnectionString = BuildServiceConnectionString()
+            sSQL = "select TOP 1 nie_id, nie_bericht, nie_code, nie_datum " & _
+                   "From Nieuwsberichten " & _
+                   "where nie_actief=1 and nie_tos = 'FFFFFFFFFF' " & _
+                   "order by nie_datum desc"
+            xconn.Open()
+            xdatareader = CType(New SqlCommand(sSQL, xconn).ExecuteReader, SqlDataReader)
+            While xdatareader.Read()
+                GarvolioNewsInfoResponse.nie_id = CType(xdatareader.Item(0), Integer)
+                GarvolioNewsInfoResponse.nie_bericht = CType(xdatareader.Item(1), String)
+                GarvolioNewsInfoResponse.nie_code = CType(xdatareader.Item(2), Integer)
+                GarvolioNewsInfoResponse.nie_datum = CType(xdatareader.Item(3), Date)
+                GarvolioNewsInfoResponse.Resultcode = 0
+                GarvolioNewsInfoResponse.ResultMessage = "SUCCESS"
+            End While
+            xdatareader.Close()
+            CheckNewsInfo = GarvolioNewsInfoResponse
+        Finally
+            xconn.Close()
+        End Try
+        Return CheckNewsInfo
+    End Function
+
+    Private Function CheckNewsInfoByTOS(ByVal TOS As String) As Garvolio.GarvolioNewsInfo
+        Dim xconn As New SqlConnection
+        Dim xcomm As New SqlCommand
+        Dim xdatareader As SqlDataReader
+        Dim sSQL As String
+        Dim GarvolioNewsInfoResponse As New Garvolio.GarvolioNewsInfo
+        GarvolioNewsInfoResponse.Resultcode = -1
+        GarvolioNewsInfoResponse.ResultMessage = "FAILED"
+        Try
+            xconn.ConnectionString = BuildServiceConnectionString()
+            sSQL = "select TOP 1 nie_id, nie_bericht, nie_code, nie_datum " & _
+                   "From Nieuwsberichten " & _
+                   "where nie_actief=1 and nie_tos=@nie_tos " & _
+                   "order by nie_datum desc"
+            xconn.Open()
+            xcomm = New SqlCommand(sSQL, xconn)
+            xcomm.Parameters.AddWithValue("@nie_tos", If(TOS, String.Empty))
+            xdatareader = CType(xcomm.ExecuteReader, SqlDataReader)
+            While xdatareader.Read()
+                GarvolioNewsInfoResponse.nie_id = CType(xdatareader.Item(0), Integer)
+                GarvolioNewsInfoResponse.nie_bericht = CType(xdatareader.Item(1), String)
+                GarvolioNewsInfoResponse.nie_code = CType(xdatareader.Item(2), Integer)
+                GarvolioNewsInfoResponse.nie_datum = CType(xdatareader.Item(3), Date)
+                GarvolioNewsInfoResponse.Resultcode = 0
+                GarvolioNewsInfoResponse.ResultMessage = "SUCCESS"
+            End While
+            xdatareader.Close()
+            CheckNewsInfoByTOS = GarvolioNewsInfoResponse
+        Finally
+            xconn.Close()
+        End Try
+        Return CheckNewsInfoByTOS
+    End Function
+
+    Private Function CheckUser(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String) As Boolean
+        Dim xconn As New SqlConnection
+        Dim xcomm As New SqlCommand
+        Dim sSQL As String
+        Try
+            xconn.ConnectionString = BuildServiceConnectionString()
+            sSQL = "select count(*) as Aantal " & _
+                   "From Terminals " & _
+                   "where ter_actief=1 AND " & _
+                         "ter_code = @ter_code AND " & _
+                         "ter_inlognaam = @ter_inlognaam AND " & _
+                         "ter_paswoord = @ter_paswoord"
+            xconn.Open()
+            xcomm = New SqlCommand(sSQL, xconn)
+            xcomm.Parameters.AddWithValue("@ter_code", If(Terminal, String.Empty))
+            xcomm.Parameters.AddWithValue("@ter_inlognaam", If(Logincode, String.Empty))
+            xcomm.Parameters.AddWithValue("@ter_paswoord", If(Password, String.Empty))
+            CheckUser = CType(xcomm.ExecuteScalar, Integer) > 0
+        Finally
+            xconn.Close()
+        End Try
+        Return CheckUser
+    End Function
+
+    Private Function CheckESV(ByVal Logincode As String, ByVal Password As String) As Boolean
+        Dim xconn As New SqlConnection
+        Dim xcomm As New SqlCommand
+        Dim sSQL As String
+        Try
+            xconn.ConnectionString = BuildServiceConnectionString()
+            sSQL = "select count(*) as Aantal " & _
+                   "From ESVGebruikers " & _
+                   "where ege_actief=1 AND " & _
+                         "ege_inlognaam = @ege_inlognaam AND " & _
+                         "ege_wachtwoord = @ege_wachtwoord"
+            xconn.Open()
+            xcomm = New SqlCommand(sSQL, xconn)
+            xcomm.Parameters.AddWithValue("@ege_inlognaam", If(Logincode, String.Empty))
+            xcomm.Parameters.AddWithValue("@ege_wachtwoord", If(Password, String.Empty))
+            CheckESV = CType(xcomm.ExecuteScalar, Integer) > 0
+        Finally
+            xconn.Close()
+        End Try
+        Return CheckESV
+    End Function
+
+    Private Function CheckMAC(ByVal MAC As String) As Boolean
+        CheckMAC = True
+    End Function
+
+    Private Function CheckOwner(ByVal Owner As String) As Boolean
+        Dim xconn As New SqlConnection
+        Dim xcomm As New SqlCommand
+        Dim sSQL As String
+        Try
+            xconn.ConnectionString = BuildServiceConnectionString()
+            sSQL = "select count(*) as Aantal " & _
+                   "From ExterneBronnen " & _
+                   "where ebr_code= @ebr_code"
+            xconn.Open()
+            xcomm = New SqlCommand(sSQL, xconn)
+            xcomm.Parameters.AddWithValue("@ebr_code", If(Owner, String.Empty))
+            CheckOwner = CType(xcomm.ExecuteScalar, Integer) > 0
+        Finally
+            xconn.Close()
+        End Try
+        Return CheckOwner
+    End Function
+
+
+    <WebMethod(Description:="Check credentials on Taxis Garvolio server")> _
+    Public Function CheckGarvolioCredentials(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String) As Garvolio.GarvolioConfirmation
+        Try
+            Dim sMessage As String
+            Dim sSource As String
+            Dim sLog As String
+            sSource = "Taxis Garvolio Soap Server"
+            sLog = "Taxis Garvolio Soap Server"
+            sMessage = "CheckGarvolioCredentials " & vbNewLine & _
+                                "Terminal: " & Terminal & vbNewLine & _
+                                "Logincode: " & Logincode & vbNewLine & _
+                                "Pasword: ********"
+            If Not EventLog.SourceExists(sSource) Then
+                EventLog.CreateEventSource(sSource, sLog)
+            End If
+            EventLog.WriteEntry(sSource, sMessage, EventLogEntryType.Information, 234)
+            If Not EventLog.SourceExists(sSource) Then
+                EventLog.CreateEventSource(sSource, sLog)
+            End If
+            EventLog.WriteEntry(sSource, sMessage, EventLogEntryType.Information, 234)
+
+            If CheckUser(Terminal, Logincode, Password) Then
+                Dim sSuccess As New Garvolio.GarvolioConfirmation
+                With sSuccess
+                    .ResultCode = 0
+                    .ResultMessage = "SUCCESS"
+                End With
+                Return sSuccess
+            End If
+            Dim GarvolioConfirmationAutomatic As New Garvolio.GarvolioConfirmation
+            If CheckAutoConnectDriver() = True Then
+                GarvolioConfirmationAutomatic = PushGarvolioDriverToCar(Terminal, Logincode, Password)
+            End If
+            If Not CheckUser(Terminal, Logincode, Password) Then
+                GarvolioConfirmationAutomatic.ResultCode = -1
+                GarvolioConfirmationAutomatic.ResultMessage = "USER NOT FOUND"
+                Return GarvolioConfirmationAutomatic
+            End If
+
+            GarvolioConfirmationAutomatic.ResultCode = 0
+            GarvolioConfirmationAutomatic.ResultMessage = "SUCCESS"
+            Return GarvolioConfirmationAutomatic
+        Catch sx As Exception
+            Return New Garvolio.GarvolioConfirmation With {.ResultCode = -1, .ResultMessage = sx.Message}
+        End Try
+    End Function
+
+    <WebMethod(Description:="Check license on Taxis Garvolio server")> _
+    Public Function CheckGarvolioLicense(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal License As Garvolio.GarvolioLicense) As Garvolio.GarvolioLicenseResponse
+        Try
+            Dim sMessage As String
+            Dim sSource As String
+            Dim sLog As String
+            sSource = "Taxis Garvolio Soap Server"
+            sLog = "Taxis Garvolio Soap Server"
+            sMessage = "CheckGarvolioLicense " & vbNewLine & _
+                                "Terminal: " & Terminal & vbNewLine & _
+                                "Logincode: " & Logincode & vbNewLine & _
+                                "Password: ********" & vbNewLine & _
+                                "Installcode: " & License.Installcode & vbNewLine & _
+                                "Package: " & License.Package & vbNewLine & _
+                                "Email: " & License.EmailAddress
+            If Not EventLog.SourceExists(sSource) Then
+                EventLog.CreateEventSource(sSource, sLog)
+            End If
+            EventLog.WriteEntry(sSource, sMessage, EventLogEntryType.Information, 234)
+
+            Dim GarvolioLicenseResponse As New Garvolio.GarvolioLicenseResponse
+            Return CheckLicense(License)
+        Catch sx As Exception
+            Return New Garvolio.GarvolioLicenseResponse With {.Resultcode = -1, .ResultMessage = sx.Message}
+        End Try
+    End Function
+
+    <WebMethod(Description:="Check Taxis Garvolio server location")> _
+    Public Function CheckGarvolioPath(ByVal Pincode As String) As String
+        Try
+            If Pincode = "<PINCODE>" Then
+                Return BuildServiceConnectionString()
+            Else
+                Return "Wrong pincode"
+            End If
+        Catch sx As Exception
+            Return sx.Message
+        End Try
+    End Function
+
+    <WebMethod(Description:="Check Taxis Garvolio SOAP server")> _
+    Public Function CheckGarvolioSoap() As Garvolio.GarvolioConfirmation
+        Dim SoapConfirmation As New Garvolio.GarvolioConfirmation
+        Try
+            Dim sMessage As String
+            Dim sSource As String
+            Dim sLog As String
+            sSource = "Taxis Garvolio Soap Server"
+            sLog = "Taxis Garvolio Soap Server"
+            sMessage = "CheckGarvolioSoap"
+            If Not EventLog.SourceExists(sSource) Then
+                EventLog.CreateEventSource(sSource, sLog)
+            End If
+            EventLog.WriteEntry(sSource, sMessage, EventLogEntryType.Information, 234)
+
+            SoapConfirmation.ResultCode = 0
+            SoapConfirmation.ResultMessage = SoapServerVersion
+            Return SoapConfirmation
+        Catch sx As Exception
+            SoapConfirmation.ResultCode = -1
+            SoapConfirmation.ResultMessage = sx.Message
+            Return SoapConfirmation
+        End Try
+    End Function
+
+End Class
