@@ -67,7 +67,7 @@ Partial Public Class Garvolio
             cnGarvolioDB.Close()
         End Try
 
-        If DriverStatus = "SPR" Then UpdateSoapUser(Terminal, Logincode, CarIMEI, 108, SoapServerVersion, Odometer) : result = SendpitaneCarStatus(Terminal, Logincode, Password, 1, CarIMEI, CarGPS, 0)
+        If DriverStatus = "SPR" Then UpdateSoapUser(Terminal, Logincode, CarIMEI, 108, SoapServerVersion, Odometer) : result = SendGarvolioCarStatus(Terminal, Logincode, Password, 1, CarIMEI, CarGPS, 0)
         If DriverStatus = "VIR" Then UpdateSoapUser(Terminal, Logincode, CarIMEI, 110, SoapServerVersion, Odometer) : result = UpdateGarvolioPendingRoute(Terminal, Logincode, Password) : result = SendGarvolioCarStatus(Terminal, Logincode, Password, 22, CarIMEI, CarGPS, 0)
         If DriverStatus = "ZON" Then
             Try

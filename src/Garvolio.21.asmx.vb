@@ -361,5 +361,39 @@ Partial Public Class Garvolio
         End Try
     End Function
 
+    <WebMethod(Description:="Request address from GPS position")> _
+    Public Function RequestGarvolioAddressFromGPS(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal Latitude As String, ByVal Longitude As String) As GarvolioGPSLocation
+        Dim Location As New GarvolioGPSLocation
+        If Not CheckUser(Terminal, Logincode, Password) Then
+            Location.ResultCode = -1
+            Location.ResultMessage = "USER NOT FOUND"
+            Return Location
+        End If
+        Try
+            ' The reverse-geocoding server's address is the last line of TaxisGarvolioGeocoder.dat.
+            Dim Url As String = BuildServiceConnectionStringCloud("TaxisGarvolioGeocoder") & "?output=xml&q=" & Uri.EscapeDataString(Latitude & "," & Longitude)
+            Dim XML As String = New System.Net.WebClient().DownloadString(Url)
+            If XMLGetTAG(XML, "<code>", "</code>") <> "200" Then
+                Location.ResultCode = -1
+                Location.ResultMessage = "ADDRESS NOT FOUND"
+                Return Location
+            End If
+            With Location
+                .ThoroughfareName = XMLGetTAG(XML, "<ThoroughfareName>", "</ThoroughfareName>")
+                .StreetNumber = XMLGetTAG(XML, "<StreetNumber>", "</StreetNumber>")
+                .PostalCodeNumber = XMLGetTAG(XML, "<PostalCodeNumber>", "</PostalCodeNumber>")
+                .LocalityName = XMLGetTAG(XML, "<LocalityName>", "</LocalityName>")
+                .AdministrativeAreaName = XMLGetTAG(XML, "<AdministrativeAreaName>", "</AdministrativeAreaName>")
+                .CountryNameCode = XMLGetTAG(XML, "<CountryNameCode>", "</CountryNameCode>")
+                .CountryName = XMLGetTAG(XML, "<CountryName>", "</CountryName>")
+                .ResultCode = 0
+                .ResultMessage = "SUCCESS"
+            End With
+        Catch ex As Exception
+            Location.ResultCode = -1
+            Location.ResultMessage = ex.Message
+        End Try
+        Return Location
+    End Function
 
 End Class

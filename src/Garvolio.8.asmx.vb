@@ -371,6 +371,45 @@ Partial Public Class Garvolio
         Return CheckOwner
     End Function
 
+    ''' <summary>
+    ''' Auto-connect: the terminal code is the car's taxis number and the login code the driver's.
+    ''' Connects that active driver to that active car on the terminal row, so that the login then
+    ''' passes CheckUser; the row is inserted when the terminal code is new.
+    ''' </summary>
+    Private Function PushGarvolioDriverToCar(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String) As Garvolio.GarvolioConfirmation
+        Dim Confirmation As New Garvolio.GarvolioConfirmation
+        Dim Driver As GarvolioChauffeur = CheckDriverTaxis(If(Logincode, String.Empty))
+        Dim Car As GarvolioWagen = CheckCarTaxis(Terminal)
+        If Driver.ID = 0 Or Car.ID = 0 Then
+            Confirmation.ResultCode = -1
+            Confirmation.ResultMessage = If(Driver.ID = 0, "DRIVER NOT FOUND", "CAR NOT FOUND")
+            Return Confirmation
+        End If
+        Dim xconn As New SqlConnection
+        Dim xcomm As New SqlCommand
+        Try
+            xconn.ConnectionString = BuildServiceConnectionString()
+            xconn.Open()
+            xcomm = New SqlCommand("update Terminals set ter_inlognaam = @ter_inlognaam, ter_paswoord = @ter_paswoord, " & _
+                                   "ter_actief = 1, ter_wagen = @ter_wagen, ter_chauffeur = @ter_chauffeur where ter_code = @ter_code", xconn)
+            xcomm.Parameters.AddWithValue("@ter_code", If(Terminal, String.Empty))
+            xcomm.Parameters.AddWithValue("@ter_inlognaam", If(Logincode, String.Empty))
+            xcomm.Parameters.AddWithValue("@ter_paswoord", If(Password, String.Empty))
+            xcomm.Parameters.AddWithValue("@ter_wagen", Car.ID)
+            xcomm.Parameters.AddWithValue("@ter_chauffeur", Driver.ID)
+            If xcomm.ExecuteNonQuery() = 0 Then
+                xcomm.CommandText = "insert into Terminals (ter_code, ter_inlognaam, ter_paswoord, ter_actief, ter_wagen, ter_chauffeur) " & _
+                                    "values (@ter_code, @ter_inlognaam, @ter_paswoord, 1, @ter_wagen, @ter_chauffeur)"
+                xcomm.ExecuteNonQuery()
+            End If
+            Confirmation.ResultCode = 0
+            Confirmation.ResultMessage = "SUCCESS"
+        Finally
+            xconn.Close()
+        End Try
+        Return Confirmation
+    End Function
+
 
     <WebMethod(Description:="Check credentials on Taxis Garvolio server")> _
     Public Function CheckGarvolioCredentials(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String) As Garvolio.GarvolioConfirmation

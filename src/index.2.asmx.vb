@@ -219,8 +219,8 @@ Partial Public Class Garvolio
             System.Diagnostics.EventLog.CreateEventSource(sSource, sLog)
         End If
         System.Diagnostics.EventLog.WriteEntry(sSource, sEvent, EventLogEntryType.Information, iEventID)
+        Dim Confirmation As New GarvolioConfirmation
         If Not CheckUser(Terminal, Logincode, Password) Then
-            Dim Confirmation As New GarvolioConfirmation
             With Confirmation
                 .ResultCode = -1
                 .ResultMessage = "USER NOT FOUND"
@@ -246,7 +246,6 @@ Partial Public Class Garvolio
         System.Diagnostics.EventLog.WriteEntry(sSource, sEvent, EventLogEntryType.Information, iEventID)
 
         ' Any caller that passes CheckUser gets ResultCode 0.
-        Dim Confirmation As New GarvolioConfirmation
         Try
             With Confirmation
                 .ResultCode = 0

@@ -1,0 +1,13 @@
+Public Class ServiceTests
+    <Fact>
+    Public Sub CheckGarvolioSoapAnswersItsVersion()
+        Dim result = Soap.Call("CheckGarvolioSoap")
+        Assert.Equal("0", Field(result, "ResultCode"))
+        Assert.Equal("2.1.106", Field(result, "ResultMessage"))
+    End Sub
+
+    <Fact>
+    Public Sub CheckGarvolioPathRefusesAWrongPincode()
+        Assert.Equal("Wrong pincode", Soap.Call("CheckGarvolioPath", "Pincode", "0000").Value)
+    End Sub
+End Class
