@@ -47,7 +47,7 @@ end $$;"
                 If depth < 0 OrElse (depth = 0 AndAlso code(at) = ";"c) Then Exit While
                 at += 1
             End While
-            code = code.Substring(0, found.Index) & "select" & found.Groups(1).Value & code.Substring(found.Index + found.Length, at - found.Index - found.Length) & limit & code.Substring(at)
+            code = code.Substring(0, found.Index) & "select" & found.Groups(1).Value & " " & code.Substring(found.Index + found.Length, at - found.Index - found.Length) & limit & code.Substring(at)
             found = Top.Match(code)
         End While
         Return Regex.Replace(code, ChrW(1) & "(\d+)" & ChrW(1), Function(m) literals(CInt(m.Groups(1).Value)))
