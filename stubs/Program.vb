@@ -15,8 +15,9 @@ Module Program
             End Using
             Return 0
         End If
-        Dim tds As New TdsServer("127.0.0.1")
-        tds.Listen(1433)
+        Dim geocoder As New Geocoder(IO.Path.Combine(AppContext.BaseDirectory, "places.csv"))
+        Call New Threading.Thread(Sub() geocoder.Listen(8081)) With {.IsBackground = True}.Start()
+        Call New TdsServer("127.0.0.1").Listen(1433)
         Return 0
     End Function
 End Module

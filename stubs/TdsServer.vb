@@ -38,7 +38,8 @@ Public Class TdsServer
                     Case &H6 : Send(stream, Done(&HFD, &H20, 0, 0))
                 End Select
             Loop
-        Catch ex As IOException
+        Catch ex As Exception
+            If Not TypeOf ex Is IOException Then Console.Error.WriteLine("TDS session ended: " & ex.ToString())
         Finally
             If pg IsNot Nothing Then pg.Dispose()
             client.Close()
