@@ -288,8 +288,8 @@ create table Planning (
     pla_bestnummertoe nvarchar(max),
     pla_bestpostcode nvarchar(max),
     pla_beststad nvarchar(max),
-    pla_btw nvarchar(max),
-    pla_btw_perc nvarchar(max),
+    pla_btw decimal(18,2),
+    pla_btw_perc decimal(18,2),
     pla_centralist_trigger int,
     pla_centralist_trigger_teller int,
     pla_chauffeur int,
@@ -332,7 +332,7 @@ create table Planning (
     pla_mut int,
     pla_naam_reiziger nvarchar(max),
     pla_naar int,
-    pla_netto nvarchar(max),
+    pla_netto decimal(18,2),
     pla_nooitplannen int,
     pla_norm_aanrijkm decimal(18,2),
     pla_norm_aanrijtijd int,
@@ -400,7 +400,7 @@ create table Planning (
     pla_tijdstip_toewijzer datetime,
     pla_tijdstip_uit_maximaal datetime,
     pla_tijdstip_vrijmelden datetime,
-    pla_totaal nvarchar(max),
+    pla_totaal decimal(18,2),
     pla_tvtext_verwacht datetime,
     pla_tx_arrival_stop int,
     pla_tx_beladen int,
@@ -525,7 +525,7 @@ create table Straten (
     str_straatnaam nvarchar(max),
     str_straatnaam_nen nvarchar(max),
     str_straatnaam_ptt nvarchar(max),
-    str_wijkcode nvarchar(max),
+    str_wijkcode int,
     str_zone int
 )
 GO

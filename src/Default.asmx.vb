@@ -50,7 +50,7 @@ Partial Public Class Garvolio
                 sqlCon.ConnectionString = BuildServiceConnectionString()
                 With sqlCon
                     Dim aSql As String = ""
-                    aSql = "update planing set pla_opmerking='(VERWIJDERD DOOR KLANT)' where pla_id=" & TripID
+                    aSql = "update planning set pla_opmerking='(VERWIJDERD DOOR KLANT)' where pla_id=" & TripID
                     Try
                         .Open()
                         Dim sqlCmd As New SqlCommand(aSql, sqlCon)

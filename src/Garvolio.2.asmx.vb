@@ -240,7 +240,7 @@ Partial Public Class Garvolio
 
 		Try
 			dbConnection.ConnectionString = BuildServiceConnectionString()
-			SQLString = "select count(*) as Aantal From dossier where " &
+			SQLString = "select count(*) as Aantal From dossiers where " &
 						"dos_debiteur=" & Eigenaar & " AND dos_id = " & DossierID
 			dbConnection.Open()
 			sqlcmd = New SqlClient.SqlCommand(SQLString, dbConnection)

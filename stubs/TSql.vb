@@ -4,6 +4,7 @@
 Public Module TSql
     Public Const Functions As String = "
 create or replace function isnull(anycompatible, anycompatible) returns anycompatible language sql immutable as 'select coalesce($1, $2)';
+create or replace function isnull(integer, text) returns integer language sql immutable as 'select coalesce($1, cast(coalesce(nullif(trim($2), ''''), ''0'') as integer))';
 create or replace function isnull(timestamp, integer) returns timestamp language sql immutable as 'select coalesce($1, timestamp ''1900-01-01'' + $2 * interval ''1 day'')';
 create or replace function getdate() returns timestamp language sql stable as 'select localtimestamp(3)';
 create or replace function tsql_add_days(timestamp, integer) returns timestamp language sql immutable as 'select $1 + $2 * interval ''1 day''';
@@ -23,7 +24,7 @@ exception when duplicate_function then null;
 end $$;"
 
     Private ReadOnly Literal As New Regex("'(?:[^']|'')*'")
-    Private ReadOnly Top As New Regex("\bselect(\s+distinct)?\s+top\s*\(?\s*(\d+)\s*\)?", RegexOptions.IgnoreCase)
+    Private ReadOnly Top As New Regex("\bselect(\s+distinct)?\s+top\s*\(?\s*(\d+|@\w+)\s*\)?", RegexOptions.IgnoreCase)
 
     ''' <summary>Rewrites one T-SQL statement (or DDL script part) into PostgreSQL.</summary>
     Public Function Rewrite(sql As String) As String

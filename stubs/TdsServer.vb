@@ -130,7 +130,8 @@ Public Class TdsServer
         Dim r As New BinaryReader(New MemoryStream(message))
         r.BaseStream.Position = HeadersLength(message)
         Dim nameLength As Integer = r.ReadUInt16()
-        If nameLength = &HFFFF Then r.ReadUInt16() Else r.ReadBytes(2 * nameLength)
+        Dim procedure As String = If(nameLength = &HFFFF, "sp_executesql", Nothing)
+        If procedure Is Nothing Then procedure = Text.Encoding.Unicode.GetString(r.ReadBytes(2 * nameLength)) Else r.ReadUInt16()
         r.ReadUInt16()
         Dim values As New List(Of KeyValuePair(Of String, Object))
         While r.BaseStream.Position < message.Length
@@ -138,8 +139,10 @@ Public Class TdsServer
             r.ReadByte()
             values.Add(New KeyValuePair(Of String, Object)(name, ReadValue(r)))
         End While
-        ' sp_executesql: the statement, the parameters' declarations, then their values.
-        Return Execute(pg, CStr(values(0).Value), values.Skip(2).ToList(), True)
+        ' sp_executesql: the statement, the parameters' declarations, then their values. A stored
+        ' procedure is called as the PostgreSQL function of that name, its parameters by name.
+        If procedure.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then Return Execute(pg, CStr(values(0).Value), values.Skip(2).ToList(), True)
+        Return Execute(pg, "select * from " & procedure & "(" & String.Join(", ", values.Select(Function(v) v.Key.TrimStart("@"c) & " => " & v.Key)) & ")", values, True)
     End Function
 
     Private Shared Function ReadValue(r As BinaryReader) As Object
@@ -151,7 +154,7 @@ Public Class TdsServer
                 If size = 0 Then Return DBNull.Value
                 Dim data As Byte() = r.ReadBytes(size)
                 Select Case type
-                    Case &H26 : Return If(size = 8, BitConverter.ToInt64(data, 0), If(size = 4, BitConverter.ToInt32(data, 0), If(size = 2, CInt(BitConverter.ToInt16(data, 0)), CInt(data(0)))))
+                    Case &H26 : Return If(size = 8, CObj(BitConverter.ToInt64(data, 0)), If(size = 4, BitConverter.ToInt32(data, 0), If(size = 2, BitConverter.ToInt16(data, 0), data(0))))
                     Case &H68 : Return CInt(data(0))
                     Case &H6D : Return If(size = 8, BitConverter.ToDouble(data, 0), CDbl(BitConverter.ToSingle(data, 0)))
                     Case &H6F
@@ -235,8 +238,9 @@ Public Class TdsServer
                 reply.Write(Done(doneToken, If(anyChange, &H10, 0), If(anyChange, &HC3, 0), changed))
             End Using
         Catch ex As Exception When TypeOf ex Is NpgsqlException OrElse TypeOf ex Is NotSupportedException OrElse TypeOf ex Is InvalidOperationException
-            Console.Error.WriteLine("SQL error: " & ex.Message & " in: " & sql)
-            WriteError(reply, 50000, ex.Message)
+            Dim message As String = If(TypeOf ex Is PostgresException, CType(ex, PostgresException).MessageText, ex.Message)
+            Console.Error.WriteLine("SQL error: " & message & " in: " & sql.Replace(vbCr, " ").Replace(vbLf, " "))
+            WriteError(reply, 50000, message)
             reply.Write(Done(doneToken, 2, 0, 0))
         End Try
         Return reply.ToArray()
