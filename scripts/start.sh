@@ -6,6 +6,7 @@ set -e
 cd "$(dirname "$0")/.."
 ROOT=$PWD
 mkdir -p run
+bash scripts/stop.sh
 export MONO_IOMAP=all
 dotnet build src/BrimeVan.vbproj -nologo -v q
 dotnet build stubs/Stubs.vbproj -nologo -v q
