@@ -259,7 +259,7 @@ create table Planning (
     pla_alarm_verwerkt int,
     pla_auto_einde int,
     pla_auto_prioriteit int,
-    pla_auto_start datetime,
+    pla_auto_start int,
     pla_auto_toewijzen int,
     pla_auto_wagen int,
     pla_barcode nvarchar(max),

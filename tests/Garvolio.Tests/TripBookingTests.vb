@@ -1,0 +1,95 @@
+' Jobs 5-11: booking, updating and deleting trips.
+Public Class TripBookingTests
+    Private Shared ReadOnly Login As Object() = {"Terminal", "12", "Logincode", "4712", "Password", "secret"}
+
+    Private Shared Function Book(method As String, ParamArray args() As Object) As XElement
+        Return Soap.Call(method, Login.Concat(args).ToArray())
+    End Function
+
+    <Fact>
+    Public Sub InsertGarvolioTripInsertsThenUpdatesTheSameTrip()
+        Dim inserted = Book("InsertGarvolioTrip", "Trip", Struct("GarvolioPlanning", "pla_bdr_id", 1, "pla_extern", 7001, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Dam", "pla_ophstad", "Amsterdam", "pla_bedrag", "23.50"))
+        Assert.Equal("INSERTED", Field(inserted, "ResultMessage"))
+        Dim trip = Db.Rows("select pla_id, pla_ophstraat, pla_bedrag, pla_reiziger, pla_tarief_bedrijf, pla_soortvervoer from Planning where pla_extern_ritnummer = 7001").Rows.Cast(Of DataRow).Single()
+        Assert.Equal({"Dam", 23.5D, 301, 7, "P"}, {trip("pla_ophstraat"), trip("pla_bedrag"), trip("pla_reiziger"), trip("pla_tarief_bedrijf"), trip("pla_soortvervoer")})
+        Dim updated = Book("InsertGarvolioTrip", "Trip", Struct("GarvolioPlanning", "pla_id", trip("pla_id"), "pla_extern", 7001, "pla_taxis", 12, "pla_ophstraat", "Rokin"))
+        Assert.Equal({"1", "UPDATED"}, {Field(updated, "ResultCode"), Field(updated, "ResultMessage")})
+        Assert.Equal("Rokin", Db.Scalar("select pla_ophstraat from Planning where pla_id = @id", "@id", trip("pla_id")))
+        Assert.Equal(2, CInt(Db.Scalar("select count(*) from Transacties where tra_code in (91, 92) and tra_opmerking = '7001'")))
+    End Sub
+
+    <Fact>
+    Public Sub InsertGarvolioTripFromDossierStoresTheProjectAsOwner()
+        Dim result = Book("InsertGarvolioTripFromDossier", "Trip", Struct("GarvolioPlanningDossier", "pla_bdr_id", 1, "pla_extern", 7101, "pla_taxis", 12, "pla_status", "W", "pla_extern_projectnummer", "PRJ-9", "pla_beststad", "Utrecht"))
+        Assert.Equal("INSERTED", Field(result, "ResultMessage"))
+        Assert.Equal("PRJ-9|Utrecht", Db.Scalar("select pla_eigenaar + '|' + pla_beststad from Planning where pla_extern_ritnummer = 7101"))
+    End Sub
+
+    <Fact>
+    Public Sub InsertGarvolioOwnedTripNeedsAKnownOwnerAndUpdatesItsOwnTrip()
+        Dim trip = Struct("GarvolioPlanning", "pla_bdr_id", 1, "pla_extern", 7201, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Spui")
+        Assert.Equal("OWNER NOT FOUND", Field(Book("InsertGarvolioOwnedTrip", "Owner", "NOBODY", "Trip", trip), "ResultMessage"))
+        Assert.Equal("INSERTED", Field(Book("InsertGarvolioOwnedTrip", "Owner", "PARTNER1", "Trip", trip), "ResultMessage"))
+        Assert.Equal("PARTNER1", Db.Scalar("select pla_eigenaar from Planning where pla_extern_ritnummer = 7201"))
+        Dim moved = Struct("GarvolioPlanning", "pla_bdr_id", 1, "pla_extern", 7201, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Plein")
+        Assert.Equal("UPDATED", Field(Book("InsertGarvolioOwnedTrip", "Owner", "PARTNER1", "Trip", moved), "ResultMessage"))
+        Assert.Equal("Plein", Db.Scalar("select pla_ophstraat from Planning where pla_extern_ritnummer = 7201"))
+    End Sub
+
+    <Fact>
+    Public Sub InsertGarvolioTripFromSoaplinkPicksUpAtThePassengersAddress()
+        Dim result = Book("InsertGarvolioTripFromSoaplink", "pla_naam_reiziger", "K. de Boer", "pla_opmerking", "", "pla_telefoon", "0201234567", "pla_tekst", "",
+                          "pla_datum_tijd", "2026-12-21T08:30:00", "pla_lopers", 0, "pla_rollers", 0, "pla_rolstoel", 1, "pla_soortwagen", "", "pla_soortvervoer", "", "pla_rc", 0, "pla_reiziger", 302)
+        Assert.Equal("INSERTED", Field(result, "ResultMessage"))
+        Dim trip = Db.Rows("select pla_ophstraat, pla_ophnummer, pla_ophnummertoe, pla_ophstad, pla_rolstoel from Planning where pla_naam_reiziger = 'K. de Boer'").Rows(0)
+        Assert.Equal({"Damrak", "5", "A", "Amsterdam", "1"}, trip.ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub InsertGarvolioTripToCentraleChecksTheKeyAndTheBlockList()
+        Dim trip = Struct("GarvolioPlanning", "pla_bdr_id", 1, "pla_extern", 7301, "pla_taxis", 12, "pla_status", "W", "pla_ophstad", "Den Haag")
+        Assert.Equal("USER NOT FOUND", Field(Soap.Call("InsertGarvolioTripToCentrale", "GarvolioOwner", "P", "GarvolioTaxisnetKey", "WRONG", "Trip", trip, "Language", "NL", "CarIMEI", "1"), "ResultMessage"))
+        Assert.Equal("BLOCKED", Field(Soap.Call("InsertGarvolioTripToCentrale", "GarvolioOwner", "P", "GarvolioTaxisnetKey", "TN-KEY-1", "Trip", trip, "Language", "NL", "CarIMEI", "999000111"), "ResultMessage"))
+        Dim result = Soap.Call("InsertGarvolioTripToCentrale", "GarvolioOwner", "P", "GarvolioTaxisnetKey", "TN-KEY-1", "Trip", trip, "Language", "NL", "CarIMEI", "356000111")
+        Assert.Equal({"1", "Rit ontvangen"}, {Field(result, "ResultCode"), Field(result, "ResultMessage")})
+        Dim row = Db.Rows("select pla_reiziger, pla_filter, pla_tarief_bedrijf, pla_temp from Planning where pla_extern = 7301").Rows(0)
+        Assert.Equal({"302", "NET", "8", "356000111"}, row.ItemArray.Select(Function(v) CStr(v)).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub InsertUpdateGarvolioTripFromClientConnectsThroughItsKeyFile()
+        Dim keyFile As String = IO.Path.Combine(Soap.SourceFolder, "CLIENTKEY1.dat")
+        IO.File.Copy(IO.Path.Combine(Soap.SourceFolder, "TaxisGarvolioSoap.dat"), keyFile, True)
+        Try
+            Dim trip = Function(action As Integer, street As String) Struct("GarvolioTripExtended", "ResultActioncode", action, "pla_id", "8801", "pla_bdr_id", 1, "pla_status", "W", "pla_ophstraat", street)
+            Assert.Equal("INSERTED", Field(Soap.Call("InsertUpdateGarvolioTripFromClient", "GarvolioKey", "CLIENTKEY1", "Trip", trip(1, "Coolsingel")), "ResultMessage"))
+            Assert.Equal("CLIENTKEY1|Coolsingel", Db.Scalar("select pla_temp + '|' + pla_ophstraat from Planning where pla_taxis = 8801"))
+            Soap.Call("InsertUpdateGarvolioTripFromClient", "GarvolioKey", "CLIENTKEY1", "Trip", trip(2, "Blaak"))
+            Assert.Equal("Blaak", Db.Scalar("select pla_ophstraat from Planning where pla_taxis = 8801"))
+            Soap.Call("InsertUpdateGarvolioTripFromClient", "GarvolioKey", "CLIENTKEY1", "Trip", trip(3, ""))
+            Assert.Equal(0, CInt(Db.Scalar("select count(*) from Planning where pla_taxis = 8801")))
+        Finally
+            IO.File.Delete(keyFile)
+        End Try
+        Assert.Equal("-1", Field(Soap.Call("InsertUpdateGarvolioTripFromClient", "GarvolioKey", "NOKEYFILE", "Trip", Struct("GarvolioTripExtended", "ResultActioncode", 1)), "ResultCode"))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteCallsMarkOnlyWaitingTripsTheyMayReach()
+        Assert.Equal("NO AUTORISATION", Field(Book("DeleteGarvolioTripFromDossier", "Dossier", 999, "TripID", 601), "ResultMessage"))
+        Assert.Equal("FLAGGED", Field(Book("DeleteGarvolioTripFromDossier", "Dossier", 501, "TripID", 601), "ResultMessage"))
+        Assert.Equal("(VERWIJDERD DOOR KLANT)", Db.Scalar("select pla_opmerking from Planning where pla_id = 601"))
+        Assert.Equal("MARKED", Field(Book("DeleteGarvolioTripByInternalID", "TripID", 602), "ResultMessage"))
+        Book("DeleteGarvolioTripByInternalID", "TripID", 603)
+        Assert.Equal({"(VERWIJDERD DOOR 12)", ""}, {Db.Scalar("select pla_opmerking from Planning where pla_id = 602"), Db.Scalar("select pla_opmerking from Planning where pla_id = 603")})
+        Assert.Equal("NOT ALLOWED", Field(Book("DeleteGarvolioTripByExternalID", "TripExternal", 9003, "TripID", 0), "ResultMessage"))
+        Assert.Equal("MARKED", Field(Book("DeleteGarvolioTripByExternalID", "TripExternal", 9002, "TripID", 602), "ResultMessage"))
+        Assert.Equal(3, CInt(Db.Scalar("select count(*) from Transacties where tra_code = 93")))
+    End Sub
+
+    <Fact>
+    Public Sub BookingRefusesAWrongLogin()
+        Dim result = Soap.Call("InsertGarvolioTrip", "Terminal", "12", "Logincode", "4712", "Password", "wrong", "Trip", Struct("GarvolioPlanning"))
+        Assert.Equal({"-1", "USER NOT FOUND"}, {Field(result, "ResultCode"), Field(result, "ResultMessage")})
+    End Sub
+End Class
