@@ -636,3 +636,7 @@ create table Skype (
     SkypeRitnummer int
 )
 GO
+create procedure proc_routestatus_controle @WAGEN int as
+update Ritstaten set lsn_route = isnull((select min(pla_route) from Planning where pla_wagen = @WAGEN and pla_status in ('T', 'K', 'R') and pla_route > 0), 0)
+where lsn_status = 0 and lsn_wag_id = @WAGEN
+GO

@@ -39,6 +39,17 @@ end $$;"
         code = Regex.Replace(code, "\bn?varchar\s*\(\s*max\s*\)|\bntext\b", "text", RegexOptions.IgnoreCase)
         code = Regex.Replace(code, "\bnvarchar\b", "varchar", RegexOptions.IgnoreCase)
         code = Regex.Replace(code, "\bdatetime\b", "timestamp(3)", RegexOptions.IgnoreCase)
+        Dim procedure As Match = Regex.Match(code, "^\s*create\s+proc(?:edure)?\s+(\w+)\s+(.*?)\s+as\s+(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+        If procedure.Success Then
+            ' A stored procedure becomes a function that returns the number of rows its last statement changed.
+            Dim parameters As String() = procedure.Groups(2).Value.Split(","c).Select(Function(p) p.Trim()).ToArray()
+            Dim body As String = procedure.Groups(3).Value
+            For i As Integer = 0 To parameters.Length - 1
+                body = Regex.Replace(body, Regex.Escape(parameters(i).Split(" "c)(0)) & "\b", "$$" & (i + 1), RegexOptions.IgnoreCase)
+            Next
+            code = "create or replace function " & procedure.Groups(1).Value & "(" & String.Join(", ", parameters.Select(Function(p) p.Substring(p.IndexOf(" "c) + 1))) &
+                   ") returns integer language plpgsql as $procedure$ declare affected integer; begin " & body & "; get diagnostics affected = row_count; return affected; end $procedure$"
+        End If
         Dim found As Match = Top.Match(code)
         While found.Success
             Dim limit As String = " limit " & found.Groups(2).Value
@@ -57,7 +68,8 @@ end $$;"
 
     ''' <summary>
     ''' The result's column names as the query spells them: PostgreSQL folds them to lower case,
-    ''' and names an expression without alias after its function, where SQL Server leaves it empty.
+    ''' and names an expression without alias after its function, where SQL Server leaves it empty;
+    ''' columns of a * keep their names.
     ''' </summary>
     Public Function ColumnNames(sql As String, pgNames As String()) As String()
         Dim code As String = Literal.Replace(sql, "''")
@@ -65,6 +77,7 @@ end $$;"
         For Each name As Match In Regex.Matches(code, "\b([A-Za-z_][A-Za-z0-9_]*)\b(?!\s*\()")
             If Not spelled.ContainsKey(name.Value) Then spelled(name.Value) = name.Value
         Next
-        Return pgNames.Select(Function(name) If(spelled.ContainsKey(name), spelled(name), "")).ToArray()
+        Dim functions As New HashSet(Of String)(Regex.Matches(code, "\b(\w+)\s*\(").Select(Function(m) m.Groups(1).Value), StringComparer.OrdinalIgnoreCase)
+        Return pgNames.Select(Function(name) If(spelled.ContainsKey(name), spelled(name), If(name = "?column?" OrElse functions.Contains(name), "", name))).ToArray()
     End Function
 End Module

@@ -140,9 +140,10 @@ Public Class TdsServer
             values.Add(New KeyValuePair(Of String, Object)(name, ReadValue(r)))
         End While
         ' sp_executesql: the statement, the parameters' declarations, then their values. A stored
-        ' procedure is called as the PostgreSQL function of that name, its parameters by name.
+        ' procedure is the PostgreSQL function of that name (see TSql.Rewrite), its parameters in
+        ' order; the rows it changed come back as the count.
         If procedure.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then Return Execute(pg, CStr(values(0).Value), values.Skip(2).ToList(), True)
-        Return Execute(pg, "select * from " & procedure & "(" & String.Join(", ", values.Select(Function(v) v.Key.TrimStart("@"c) & " => " & v.Key)) & ")", values, True)
+        Return Execute(pg, "select " & procedure & "(" & String.Join(", ", values.Select(Function(v) v.Key)) & ")", values, True, True)
     End Function
 
     Private Shared Function ReadValue(r As BinaryReader) As Object
@@ -218,7 +219,7 @@ Public Class TdsServer
         Loop
     End Function
 
-    Private Function Execute(pg As NpgsqlConnection, sql As String, values As List(Of KeyValuePair(Of String, Object)), rpc As Boolean) As Byte()
+    Private Function Execute(pg As NpgsqlConnection, sql As String, values As List(Of KeyValuePair(Of String, Object)), rpc As Boolean, Optional procedure As Boolean = False) As Byte()
         Dim reply As New MemoryStream()
         Dim doneToken As Byte = If(rpc, &HFE, &HFD)
         Try
@@ -226,7 +227,9 @@ Public Class TdsServer
                 For Each value In If(values, New List(Of KeyValuePair(Of String, Object)))
                     command.Parameters.Add(PgParameter(value.Key, value.Value))
                 Next
-                Dim changed As Long = 0, anyChange As Boolean = False
+                Dim changed As Long = 0, anyChange As Boolean = procedure
+                If procedure Then changed = CLng(command.ExecuteScalar())
+                If Not procedure Then
                 Using reader As NpgsqlDataReader = command.ExecuteReader()
                     Do
                         If reader.FieldCount > 0 Then WriteResult(reply, reader, sql, If(rpc, &HFF, &HFD))
@@ -235,6 +238,7 @@ Public Class TdsServer
                         If statement.StatementType <> StatementType.Select Then changed += CLng(statement.Rows) : anyChange = True
                     Next
                 End Using
+                End If
                 reply.Write(Done(doneToken, If(anyChange, &H10, 0), If(anyChange, &HC3, 0), changed))
             End Using
         Catch ex As Exception When TypeOf ex Is NpgsqlException OrElse TypeOf ex Is NotSupportedException OrElse TypeOf ex Is InvalidOperationException

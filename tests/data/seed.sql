@@ -25,3 +25,22 @@ insert into Planning (pla_id, pla_bdr_id, pla_status, pla_taxis, pla_extern_ritn
 insert into Planning (pla_id, pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (602, 1, 'W', 12, 9002, '000', '');
 insert into Planning (pla_id, pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (603, 1, 'K', 12, 9003, '000', '');
 GO
+insert into Bedrijven (bdr_id, bdr_bedrijfsnaam, bdr_straat, bdr_huisnummer, bdr_postcode, bdr_stad, bdr_btwnummer, bdr_telefoon, bdr_email, bdr_kvk) values (1, 'Taxi Centrale Garvolio', 'Stationsplein', '1', '1012 AB', 'Amsterdam', 'NL001234567B01', '0201112233', 'info@taxi.example', '12345678');
+insert into Ritstaten (lsn_id, lsn_bdr_id, lsn_wag_id, lsn_chf_id, lsn_status, lsn_aanvang, lsn_route, lsn_actie, lsn_rit) values (701, 1, 101, 201, 0, '2026-12-20 06:00', 0, 'B', 0);
+insert into Planning (pla_id, pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_tijdstip, pla_tijdstip_bestemmen, pla_tijdstip_vrijmelden,
+  pla_ophstraat, pla_ophnummer, pla_ophnummertoe, pla_ophpostcode, pla_ophstad, pla_besstraat, pla_bestnummer, pla_bestnummertoe, pla_bestpostcode, pla_beststad,
+  pla_opmerking, pla_lopers, pla_rollers, pla_rolstoel, pla_soortvervoer, pla_soortwagen, pla_naam_reiziger, pla_totaal, pla_btw, pla_btw_perc, pla_netto,
+  pla_pasnummer, pla_odo_start, pla_odo_stop, pla_zone_aantal, pla_status, pla_planning, pla_planning_taxis, pla_planning_chauffeur, pla_route, pla_van, pla_naar,
+  pla_eigenaar, pla_lsn, pla_wagen, pla_chauffeur, pla_taxis, pla_reiziger, pla_soap_status, pla_datumtijd)
+values (610, 1, 9010, '2026-12-20', '2026-12-20 09:00', '2026-12-20 09:05', '2026-12-20 09:30',
+  'Dam', '1', '', '1012 JS', 'Amsterdam', 'Coolsingel', '40', '', '3011 AD', 'Rotterdam',
+  'Graag bellen', 0, 0, 0, 'P', 'T', 'Kees de Boer', 121.00, 21.00, 21, 100.00,
+  '', 1000, 1075, '', 'V', 0, 0, 0, 0, 0, 0,
+  '000', 701, 101, 201, 12, 302, 13, '2026-12-20 09:00');
+GO
+update Planning set pla_mut = 1 where pla_id = 610;
+insert into Planning (pla_id, pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_datumtijd, pla_status, pla_mut, pla_wagen, pla_lsn, pla_route, pla_van, pla_naar, pla_ophstraat, pla_ophstad, pla_taxis, pla_eigenaar, pla_reiziger)
+  values (611, 1, 9011, '2026-12-20 11:00', '2026-12-20 11:00', 'V', 1, 101, 701, 1, 0, 0, 'Spui', 'Den Haag', 12, '000', 302);
+insert into Planning (pla_id, pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_datumtijd, pla_status, pla_mut, pla_wagen, pla_planning, pla_lsn, pla_ophstraat, pla_ophstad, pla_taxis, pla_eigenaar)
+  values (612, 1, 9012, '2026-12-21 08:00', '2026-12-21 08:00', 'W', 1, 0, 101, 0, 'Stationshal', 'Utrecht', 12, '000');
+GO
