@@ -106,7 +106,7 @@ create table Constanten (
 GO
 create table Coupons (
     cou_actief int,
-    cou_gebruik int,
+    cou_gebruik datetime,
     cou_referentie nvarchar(max),
     cou_rit int,
     cou_vervaldatum datetime

@@ -18,6 +18,11 @@ Public Module Db
         End Using
     End Function
 
+    ''' <summary>The first row's values as text (dates as yyyy-MM-dd HH:mm).</summary>
+    Public Function Values(sql As String, ParamArray args() As Object) As String()
+        Return Rows(sql, args).Rows(0).ItemArray.Select(Function(v) If(TypeOf v Is Date, CDate(v).ToString("yyyy-MM-dd HH:mm"), Convert.ToString(v, Globalization.CultureInfo.InvariantCulture))).ToArray()
+    End Function
+
     ''' <summary>The first value of the first row, as text.</summary>
     Public Function Scalar(sql As String, ParamArray args() As Object) As String
         Dim table As DataTable = Rows(sql, args)

@@ -1,3 +1,6 @@
+' The tests share one database, so they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class ServiceTests
     <Fact>
     Public Sub CheckGarvolioSoapAnswersItsVersion()

@@ -76,14 +76,14 @@ Public Class TripBookingTests
 
     <Fact>
     Public Sub DeleteCallsMarkOnlyWaitingTripsTheyMayReach()
-        Assert.Equal("NO AUTORISATION", Field(Book("DeleteGarvolioTripFromDossier", "Dossier", 999, "TripID", 601), "ResultMessage"))
-        Assert.Equal("FLAGGED", Field(Book("DeleteGarvolioTripFromDossier", "Dossier", 501, "TripID", 601), "ResultMessage"))
-        Assert.Equal("(VERWIJDERD DOOR KLANT)", Db.Scalar("select pla_opmerking from Planning where pla_id = 601"))
-        Assert.Equal("MARKED", Field(Book("DeleteGarvolioTripByInternalID", "TripID", 602), "ResultMessage"))
-        Book("DeleteGarvolioTripByInternalID", "TripID", 603)
-        Assert.Equal({"(VERWIJDERD DOOR 12)", ""}, {Db.Scalar("select pla_opmerking from Planning where pla_id = 602"), Db.Scalar("select pla_opmerking from Planning where pla_id = 603")})
+        Assert.Equal("NO AUTORISATION", Field(Book("DeleteGarvolioTripFromDossier", "Dossier", 999, "TripID", 1), "ResultMessage"))
+        Assert.Equal("FLAGGED", Field(Book("DeleteGarvolioTripFromDossier", "Dossier", 501, "TripID", 1), "ResultMessage"))
+        Assert.Equal("(VERWIJDERD DOOR KLANT)", Db.Scalar("select pla_opmerking from Planning where pla_id = 1"))
+        Assert.Equal("MARKED", Field(Book("DeleteGarvolioTripByInternalID", "TripID", 2), "ResultMessage"))
+        Book("DeleteGarvolioTripByInternalID", "TripID", 3)
+        Assert.Equal({"(VERWIJDERD DOOR 12)", ""}, {Db.Scalar("select pla_opmerking from Planning where pla_id = 2"), Db.Scalar("select pla_opmerking from Planning where pla_id = 3")})
         Assert.Equal("NOT ALLOWED", Field(Book("DeleteGarvolioTripByExternalID", "TripExternal", 9003, "TripID", 0), "ResultMessage"))
-        Assert.Equal("MARKED", Field(Book("DeleteGarvolioTripByExternalID", "TripExternal", 9002, "TripID", 602), "ResultMessage"))
+        Assert.Equal("MARKED", Field(Book("DeleteGarvolioTripByExternalID", "TripExternal", 9002, "TripID", 2), "ResultMessage"))
         Assert.Equal(3, CInt(Db.Scalar("select count(*) from Transacties where tra_code = 93")))
     End Sub
 

@@ -1,4 +1,5 @@
--- Test data, loaded through the SQL Server stand-in after the schema.
+-- Test data, loaded through the SQL Server stand-in after the schema. Trips and driver sheets
+-- get their ids in the order they are inserted here (Planning 1-8, Ritstaten 1-2).
 insert into Constanten (con_bdr_id, con_iphone_chf, con_iphone_zone, con_aanvraag_verzenden) values (1, 1, 0, 0);
 GO
 insert into Terminals (ter_code, ter_inlognaam, ter_paswoord, ter_actief, ter_wagen, ter_chauffeur, ter_debiteur) values ('12', '4712', 'secret', 1, 101, 201, 0);
@@ -21,26 +22,34 @@ GO
 insert into portaal (por_id, por_inlogcode, por_paswoord, por_actief, por_leerling, por_bedrijf) values (1, '4712', 'secret', 1, 302, 1);
 insert into Dossiers (dos_id, dos_debiteur, dos_bdr_id, dos_omschrijving, dos_status) values (501, 302, 1, 'Schoolvervoer', 0);
 GO
-insert into Planning (pla_id, pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (601, 1, 'W', 12, 9001, '000', '');
-insert into Planning (pla_id, pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (602, 1, 'W', 12, 9002, '000', '');
-insert into Planning (pla_id, pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (603, 1, 'K', 12, 9003, '000', '');
+insert into Planning (pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (1, 'W', 12, 9001, '000', '');
+insert into Planning (pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (1, 'W', 12, 9002, '000', '');
+insert into Planning (pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (1, 'K', 12, 9003, '000', '');
 GO
 insert into Bedrijven (bdr_id, bdr_bedrijfsnaam, bdr_straat, bdr_huisnummer, bdr_postcode, bdr_stad, bdr_btwnummer, bdr_telefoon, bdr_email, bdr_kvk) values (1, 'Taxi Centrale Garvolio', 'Stationsplein', '1', '1012 AB', 'Amsterdam', 'NL001234567B01', '0201112233', 'info@taxi.example', '12345678');
-insert into Ritstaten (lsn_id, lsn_bdr_id, lsn_wag_id, lsn_chf_id, lsn_status, lsn_aanvang, lsn_route, lsn_actie, lsn_rit) values (701, 1, 101, 201, 0, '2026-12-20 06:00', 0, 'B', 0);
-insert into Planning (pla_id, pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_tijdstip, pla_tijdstip_bestemmen, pla_tijdstip_vrijmelden,
+insert into Ritstaten (lsn_bdr_id, lsn_wag_id, lsn_chf_id, lsn_status, lsn_aanvang, lsn_route, lsn_actie, lsn_rit) values (1, 101, 201, 0, '2026-12-20 06:00', 0, 'B', 0);
+insert into Ritstaten (lsn_bdr_id, lsn_wag_id, lsn_chf_id, lsn_status, lsn_aanvang, lsn_route, lsn_actie, lsn_rit) values (1, 102, 202, 0, '2026-12-20 06:30', 0, 'B', 0);
+insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_tijdstip, pla_tijdstip_bestemmen, pla_tijdstip_vrijmelden,
   pla_ophstraat, pla_ophnummer, pla_ophnummertoe, pla_ophpostcode, pla_ophstad, pla_besstraat, pla_bestnummer, pla_bestnummertoe, pla_bestpostcode, pla_beststad,
   pla_opmerking, pla_lopers, pla_rollers, pla_rolstoel, pla_soortvervoer, pla_soortwagen, pla_naam_reiziger, pla_totaal, pla_btw, pla_btw_perc, pla_netto,
   pla_pasnummer, pla_odo_start, pla_odo_stop, pla_zone_aantal, pla_status, pla_planning, pla_planning_taxis, pla_planning_chauffeur, pla_route, pla_van, pla_naar,
   pla_eigenaar, pla_lsn, pla_wagen, pla_chauffeur, pla_taxis, pla_reiziger, pla_soap_status, pla_datumtijd)
-values (610, 1, 9010, '2026-12-20', '2026-12-20 09:00', '2026-12-20 09:05', '2026-12-20 09:30',
+values (1, 9010, '2026-12-20', '2026-12-20 09:00', '2026-12-20 09:05', '2026-12-20 09:30',
   'Dam', '1', '', '1012 JS', 'Amsterdam', 'Coolsingel', '40', '', '3011 AD', 'Rotterdam',
   'Graag bellen', 0, 0, 0, 'P', 'T', 'Kees de Boer', 121.00, 21.00, 21, 100.00,
   '', 1000, 1075, '', 'V', 0, 0, 0, 0, 0, 0,
-  '000', 701, 101, 201, 12, 302, 13, '2026-12-20 09:00');
+  '000', 1, 101, 201, 12, 301, 13, '2026-12-20 09:00');
 GO
-update Planning set pla_mut = 1 where pla_id = 610;
-insert into Planning (pla_id, pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_datumtijd, pla_status, pla_mut, pla_wagen, pla_lsn, pla_route, pla_van, pla_naar, pla_ophstraat, pla_ophstad, pla_taxis, pla_eigenaar, pla_reiziger)
-  values (611, 1, 9011, '2026-12-20 11:00', '2026-12-20 11:00', 'V', 1, 101, 701, 1, 0, 0, 'Spui', 'Den Haag', 12, '000', 302);
-insert into Planning (pla_id, pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_datumtijd, pla_status, pla_mut, pla_wagen, pla_planning, pla_lsn, pla_ophstraat, pla_ophstad, pla_taxis, pla_eigenaar)
-  values (612, 1, 9012, '2026-12-21 08:00', '2026-12-21 08:00', 'W', 1, 0, 101, 0, 'Stationshal', 'Utrecht', 12, '000');
+update Planning set pla_mut = 1 where pla_extern_ritnummer = 9010;
+insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_datumtijd, pla_status, pla_mut, pla_wagen, pla_lsn, pla_route, pla_van, pla_naar, pla_ophstraat, pla_ophstad, pla_taxis, pla_eigenaar, pla_reiziger)
+  values (1, 9011, '2026-12-20 11:00', '2026-12-20 11:00', 'V', 1, 101, 1, 1, 0, 0, 'Spui', 'Den Haag', 12, '000', 302);
+insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_datumtijd, pla_status, pla_mut, pla_wagen, pla_planning, pla_lsn, pla_ophstraat, pla_ophstad, pla_taxis, pla_eigenaar)
+  values (1, 9012, '2026-12-21 08:00', '2026-12-21 08:00', 'W', 1, 0, 101, 0, 'Stationshal', 'Utrecht', 12, '000');
+GO
+insert into Coupons (cou_referentie, cou_actief, cou_vervaldatum) values ('TB-100', 1, '2030-01-01');
+insert into Coupons (cou_referentie, cou_actief, cou_vervaldatum) values ('TB-OLD', 1, '2020-01-01');
+insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_status, pla_mut, pla_wagen, pla_lsn, pla_ophstraat, pla_ophstad, pla_taxis, pla_eigenaar, pla_van)
+  values (1, 9013, '2026-12-20 12:00', 'T', 1, 102, 2, 'Spui', 'Den Haag', 12, '000', 0);
+insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_status, pla_mut, pla_wagen, pla_lsn, pla_ophstraat, pla_ophstad, pla_taxis, pla_eigenaar, pla_van)
+  values (1, 9014, '2026-12-20 13:00', 'T', 1, 102, 2, 'Dam', 'Amsterdam', 12, '000', 0);
 GO
