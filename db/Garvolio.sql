@@ -195,7 +195,7 @@ GO
 create table Ritstaten (
     lsn_id int identity(1,1),
     lsn_aanvang datetime,
-    lsn_actie nvarchar(max),
+    lsn_actie nvarchar(max) default 'B',
     lsn_bdr_id int,
     lsn_bedrag_afgedragen decimal(18,2),
     lsn_bedrag_contant decimal(18,2),
@@ -598,11 +598,11 @@ GO
 create table Wagens (
     wag_id int identity(1,1),
     wag_actief int,
-    wag_apk int,
+    wag_apk datetime,
     wag_apk_datum datetime,
-    wag_bct_activering int,
+    wag_bct_activering datetime,
     wag_bct_identificatie nvarchar(max),
-    wag_bct_keuring int,
+    wag_bct_keuring datetime,
     wag_bdr_id int,
     wag_dat_id int,
     wag_gps int,
@@ -613,10 +613,10 @@ create table Wagens (
     wag_model nvarchar(max),
     wag_omschrijving nvarchar(max),
     wag_rollers int,
-    wag_taxameter_keuring int,
+    wag_taxameter_keuring datetime,
     wag_taxis int,
     wag_type nvarchar(max),
-    wag_vergunning int,
+    wag_vergunning datetime,
     wag_zoeker nvarchar(max)
 )
 GO
@@ -639,4 +639,8 @@ GO
 create procedure proc_routestatus_controle @WAGEN int as
 update Ritstaten set lsn_route = isnull((select min(pla_route) from Planning where pla_wagen = @WAGEN and pla_status in ('T', 'K', 'R') and pla_route > 0), 0)
 where lsn_status = 0 and lsn_wag_id = @WAGEN
+GO
+create procedure BIJWERKENLSN @LSN int, @BDR int as
+update Ritstaten set lsn_ritten = (select count(*) from Planning where pla_lsn = @LSN), lsn_pauze = (select count(*) from Pauzes where pau_lsn_id = @LSN)
+where lsn_id = @LSN and lsn_bdr_id = @BDR
 GO

@@ -320,6 +320,7 @@ Partial Public Class Garvolio
                 sqlCmd.Parameters.Add("@Latitude", SqlDbType.Decimal).Value = CarGPS.Latitude
                 sqlCmd.Parameters.Add("@Longitude", SqlDbType.Decimal).Value = CarGPS.Longitude
                 sqlCmd.Parameters.Add("@Speed", SqlDbType.Int).Value = CarGPS.Speed
+                sqlCmd.ExecuteNonQuery()
                 Confirmation.ResultCode = 0
                 Confirmation.ResultMessage = "SUCCESS"
             Catch ex As Exception

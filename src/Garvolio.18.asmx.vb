@@ -53,7 +53,7 @@ Partial Public Class Garvolio
             cmdDBWork.Parameters.Add("@Speed", SqlDbType.Int).Value = CarGPS.Speed
             cmdDBWork.Parameters.Add("@IMEI", SqlDbType.NVarChar).Value = If(CarIMEI, "")
             cmdDBWork.Parameters.Add("@Status", SqlDbType.NVarChar).Value = If(DriverStatus, "")
-       
+            cmdDBWork.ExecuteNonQuery()
             result.ResultCode = 0
             result.ResultMessage = "SUCCESS"
         Catch ex As Exception

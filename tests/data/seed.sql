@@ -4,11 +4,16 @@ insert into Constanten (con_bdr_id, con_iphone_chf, con_iphone_zone, con_aanvraa
 GO
 insert into Terminals (ter_code, ter_inlognaam, ter_paswoord, ter_actief, ter_wagen, ter_chauffeur, ter_debiteur) values ('12', '4712', 'secret', 1, 101, 201, 0);
 GO
-insert into Wagens (wag_id, wag_bdr_id, wag_taxis, wag_imei, wag_actief, wag_dat_id, wag_gps, wag_omschrijving, wag_kenteken) values (101, 1, 12, '356938035643809', 1, 0, 1, 'Mercedes E', '12-ABC-3');
-insert into Wagens (wag_id, wag_bdr_id, wag_taxis, wag_imei, wag_actief, wag_dat_id, wag_gps, wag_omschrijving, wag_kenteken) values (102, 1, 801, '356938035643810', 1, 0, 1, 'Toyota Prius', '34-XYZ-5');
+insert into Wagens (wag_id, wag_bdr_id, wag_taxis, wag_imei, wag_actief, wag_dat_id, wag_gps, wag_omschrijving, wag_kenteken, wag_model, wag_merk, wag_type, wag_bct_identificatie, wag_apk, wag_vergunning, wag_apk_datum, wag_taxameter_keuring, wag_bct_keuring, wag_bct_activering, wag_lopers, wag_rollers)
+  values (101, 1, 12, '356938035643809', 1, 0, 1, 'Mercedes E', '12-ABC-3', 'E 220', 'Mercedes-Benz', 'T', 'BCT-101', '2027-03-01', '2028-01-01', '2027-03-01', '2027-06-01', '2027-06-01', '2024-06-01', 4, 0);
+insert into Wagens (wag_id, wag_bdr_id, wag_taxis, wag_imei, wag_actief, wag_dat_id, wag_gps, wag_omschrijving, wag_kenteken, wag_model, wag_merk, wag_type, wag_bct_identificatie, wag_apk, wag_vergunning, wag_apk_datum, wag_taxameter_keuring, wag_bct_keuring, wag_bct_activering, wag_lopers, wag_rollers)
+  values (102, 1, 801, '356938035643810', 1, 0, 1, 'Toyota Prius', '34-XYZ-5', 'Prius', 'Toyota', 'T', 'BCT-102', '2027-04-01', '2028-01-01', '2027-04-01', '2027-06-01', '2027-06-01', '2024-06-01', 4, 1);
+insert into Wagens (wag_id, wag_bdr_id, wag_taxis, wag_imei, wag_actief, wag_dat_id, wag_gps, wag_omschrijving, wag_kenteken, wag_model, wag_merk, wag_type, wag_bct_identificatie, wag_apk, wag_vergunning, wag_apk_datum, wag_taxameter_keuring, wag_bct_keuring, wag_bct_activering, wag_lopers, wag_rollers)
+  values (103, 1, 803, '356938035643811', 1, 0, 1, 'Skoda Octavia', '56-DEF-7', 'Octavia', 'Skoda', 'T', 'BCT-103', '2027-05-01', '2028-01-01', '2027-05-01', '2027-06-01', '2027-06-01', '2024-06-01', 4, 0);
 GO
 insert into Chauffeurs (chf_id, chf_bdr_id, chf_taxis, chf_actief, chf_naam, chf_voornaam, chf_zoeknaam) values (201, 1, 4711, 1, 'Jansen', 'Piet', 'JANSEN');
 insert into Chauffeurs (chf_id, chf_bdr_id, chf_taxis, chf_actief, chf_naam, chf_voornaam, chf_zoeknaam) values (202, 1, 5001, 1, 'de Vries', 'Anna', 'VRIES');
+insert into Chauffeurs (chf_id, chf_bdr_id, chf_taxis, chf_actief, chf_naam, chf_voornaam, chf_zoeknaam) values (203, 1, 6001, 1, 'Bakker', 'Jan', 'BAKKER');
 GO
 update Constanten set con_contant = 301, con_tarief = 7 where con_bdr_id = 1;
 insert into ExterneBronnen (ebr_code) values ('PARTNER1');
