@@ -58,3 +58,12 @@ insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_status, p
 insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_status, pla_mut, pla_wagen, pla_lsn, pla_ophstraat, pla_ophstad, pla_taxis, pla_eigenaar, pla_van)
   values (1, 9014, '2026-12-20 13:00', 'T', 1, 102, 2, 'Dam', 'Amsterdam', 12, '000', 0);
 GO
+insert into WagenSoorten (wso_id, wso_omschrijving) values ('T', 'Taxi');
+insert into WagenSoorten (wso_id, wso_omschrijving) values ('B', 'Rolstoelbus');
+insert into TaxisNet (tax_bedrijfsnaam, tax_stad, tax_postcode, tax_provincie, tax_land, tax_target, tax_actief, tax_vervaldatum, tax_type, tax_tel_centrale, tax_email_centrale, tax_soap_adres, tax_subcentrale, tax_methode)
+  values ('Taxi Amsterdam', 'Amsterdam', '1017 AA', 'Noord-Holland', 'NL', 0, 1, '2030-01-01', 1, '0206777777', 'info@tca.example', 'http://127.0.0.1:8080/Garvolio.asmx', '1', '1');
+insert into TaxisNet (tax_bedrijfsnaam, tax_stad, tax_postcode, tax_provincie, tax_land, tax_target, tax_actief, tax_vervaldatum, tax_type, tax_tel_centrale, tax_email_centrale, tax_soap_adres, tax_subcentrale, tax_methode)
+  values ('Taxi Utrecht', 'Utrecht', '3511 AA', 'Utrecht', 'NL', 0, 1, '2030-01-01', 2, '0302300400', 'info@tcu.example', 'http://127.0.0.1:8080/Garvolio.asmx', '0', '2');
+insert into TaxisNet (tax_bedrijfsnaam, tax_stad, tax_postcode, tax_provincie, tax_land, tax_target, tax_actief, tax_vervaldatum, tax_type, tax_tel_centrale, tax_email_centrale, tax_soap_adres, tax_subcentrale, tax_methode)
+  values ('Taxi Rotterdam', 'Rotterdam', '3011 AA', 'Zuid-Holland', 'NL', 0, 1, '2020-01-01', 2, '0104626060', 'info@rtc.example', '', '0', '1');
+GO
