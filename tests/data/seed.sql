@@ -23,9 +23,13 @@ GO
 insert into Reizigers (rei_id, rei_bdr_id, rei_naam, rei_voornaam, rei_taxis, rei_primair, rei_actief) values (301, 1, 'Contant', '', 0, 0, 1);
 insert into Reizigers (rei_id, rei_bdr_id, rei_naam, rei_voornaam, rei_taxis, rei_primair, rei_actief) values (302, 1, 'de Boer', 'Kees', 77, 401, 1);
 insert into Adressen (adr_id, adr_rei_id, adr_straat, adr_huisnummer, adr_toevoeging, adr_postcode, adr_stad, adr_land) values (401, 302, 'Damrak', '5', 'A', '1012 LG', 'Amsterdam', 'NL');
+insert into Reizigers (rei_id, rei_bdr_id, rei_naam, rei_voornaam, rei_taxis, rei_primair, rei_actief) values (303, 1, 'Smit', 'Anouk', 79, 402, 1);
+insert into Adressen (adr_id, adr_rei_id, adr_straat, adr_huisnummer, adr_toevoeging, adr_postcode, adr_stad, adr_land) values (402, 303, 'Spaarne', '1', '', '2011 CL', 'Haarlem', 'NL');
 GO
 insert into portaal (por_id, por_inlogcode, por_paswoord, por_actief, por_leerling, por_bedrijf) values (1, '4712', 'secret', 1, 302, 1);
-insert into Dossiers (dos_id, dos_debiteur, dos_bdr_id, dos_omschrijving, dos_status) values (501, 302, 1, 'Schoolvervoer', 0);
+insert into Dossiers (dos_id, dos_debiteur, dos_bdr_id, dos_omschrijving, dos_status, dos_status_planning, dos_aanmaakdatum, dos_sluitverwacht, dos_sluitdatum, dos_betalende,
+  dos_betalende_naam, dos_betalende_voornaam, dos_betalende_adres, dos_betalende_huisnummer, dos_betalende_postcode, dos_betalende_stad, dos_betalende_land, dos_budget, dos_realisatie, dos_sub_omschrijving)
+  values (501, 302, 1, 'Schoolvervoer', 0, 1, '2026-09-01', '2027-07-01', '2027-07-15', 302, 'de Boer', 'Kees', 'Damrak', '5', '1012 LG', 'Amsterdam', 'NL', 2500.00, 812.50, 'Schooljaar 2026');
 GO
 insert into Planning (pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (1, 'W', 12, 9001, '000', '');
 insert into Planning (pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (1, 'W', 12, 9002, '000', '');
@@ -66,4 +70,17 @@ insert into TaxisNet (tax_bedrijfsnaam, tax_stad, tax_postcode, tax_provincie, t
   values ('Taxi Utrecht', 'Utrecht', '3511 AA', 'Utrecht', 'NL', 0, 1, '2030-01-01', 2, '0302300400', 'info@tcu.example', 'http://127.0.0.1:8080/Garvolio.asmx', '0', '2');
 insert into TaxisNet (tax_bedrijfsnaam, tax_stad, tax_postcode, tax_provincie, tax_land, tax_target, tax_actief, tax_vervaldatum, tax_type, tax_tel_centrale, tax_email_centrale, tax_soap_adres, tax_subcentrale, tax_methode)
   values ('Taxi Rotterdam', 'Rotterdam', '3011 AA', 'Zuid-Holland', 'NL', 0, 1, '2020-01-01', 2, '0104626060', 'info@rtc.example', '', '0', '1');
+GO
+update Constanten set con_mobile_actief = 1, con_mobile_start = '1900-01-01 07:30', con_mobile_eindtijd = '1900-01-01 23:15' where con_bdr_id = 1;
+insert into Nieuwsberichten (nie_bericht, nie_code, nie_datum, nie_actief, nie_tos) values ('Winterdienst actief', 1, '2026-12-01', 1, 'FFFFFFFFFF');
+insert into Nieuwsberichten (nie_bericht, nie_code, nie_datum, nie_actief, nie_tos) values ('Kerstrooster staat online', 2, '2026-12-10', 1, 'FFFFFFFFFF');
+insert into Nieuwsberichten (nie_bericht, nie_code, nie_datum, nie_actief, nie_tos) values ('Nieuwe tarieven', 3, '2026-12-12', 1, 'TOS-1');
+insert into Grootboeken (gro_bdr_id, gro_actief, gro_grootboek, gro_omschrijving, gro_zoeker) values (1, 1, '8000', 'Omzet taxi', 'OMZET');
+insert into Grootboeken (gro_bdr_id, gro_actief, gro_grootboek, gro_omschrijving, gro_zoeker) values (1, 1, '8100', 'Omzet zorgvervoer', 'ZORG');
+insert into Grootboeken (gro_bdr_id, gro_actief, gro_grootboek, gro_omschrijving, gro_zoeker) values (1, 0, '8900', 'Vervallen', 'OUD');
+insert into BedrijfsTarieven (bta_bdr_id, bta_actief, bta_omschrijving, bta_bedrag, bta_extra, bta_km_grens, bta_soort, bta_iata, bta_stad) values (1, 1, 'Schiphol vast', 49.50, 5.00, 25, 1, 1, 'Schiphol');
+insert into BedrijfsTarieven (bta_bdr_id, bta_actief, bta_omschrijving, bta_bedrag, bta_extra, bta_km_grens, bta_soort, bta_iata, bta_stad) values (1, 1, 'Stadsrit', 12.00, 0, 5, 2, null, 'Amsterdam');
+insert into Straten (str_wijkcode, str_lettercombinatie, str_huisnr_van, str_huisnr_tm, str_reeksindicatie, str_straatnaam, str_straatnaam_ptt, str_straatnaam_nen, str_plaatsnaam, str_plaatsnaam_ptt, str_gemeentenaam, str_gemeentecode, str_cebucocode, str_provincienaam, str_zone)
+  values (1012, 'JS', 1, 25, '1', 'Dam', 'DAM', 'Dam', 'Amsterdam', 'AMSTERDAM', 'Amsterdam', 363, 1, 'Noord-Holland', 4);
+insert into ESVGebruikers (ege_inlognaam, ege_wachtwoord, ege_actief, ege_deb_id) values ('esv1', 'esvpw', 1, 302);
 GO
