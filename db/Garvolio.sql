@@ -157,7 +157,7 @@ create table ESVGebruikers (
 )
 GO
 create table ESVBerichten (
-    esv_datum datetime,
+    esv_datum datetime default getdate(),
     esv_ege_id int,
     esv_inhoud nvarchar(max),
     esv_latitude decimal(18,8),

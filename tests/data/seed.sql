@@ -84,3 +84,10 @@ insert into Straten (str_wijkcode, str_lettercombinatie, str_huisnr_van, str_hui
   values (1012, 'JS', 1, 25, '1', 'Dam', 'DAM', 'Dam', 'Amsterdam', 'AMSTERDAM', 'Amsterdam', 363, 1, 'Noord-Holland', 4);
 insert into ESVGebruikers (ege_inlognaam, ege_wachtwoord, ege_actief, ege_deb_id) values ('esv1', 'esvpw', 1, 302);
 GO
+insert into BerichtenBox (bbo_wag_id, bbo_datum, bbo_pakket, bbo_actie, bbo_verwerkt) values (101, '2026-12-20 08:00', 'Graag naar Schiphol', 98, 0);
+insert into BerichtenBox (bbo_wag_id, bbo_datum, bbo_pakket, bbo_actie, bbo_verwerkt) values (101, '2026-12-20 08:05', 'Rit 5 vervalt', 99, 0);
+insert into BerichtenBox (bbo_wag_id, bbo_datum, bbo_pakket, bbo_actie, bbo_verwerkt) values (102, '2026-12-20 08:06', 'Andere wagen', 98, 0);
+insert into Coupons (cou_referentie, cou_actief, cou_vervaldatum) values ('TB-200', 1, '2030-01-01');
+update Planning set pla_soortrit = 'S' where pla_extern_ritnummer = 9011;
+update Reizigers set rei_bsn = '1234 56782', rei_gebdatum = '1950-04-02' where rei_id = 302;
+GO
