@@ -1,6 +1,6 @@
 ' Stand-in for Microsoft SQL Server (no SQL Server can be had here). It listens on 127.0.0.1:1433,
 ' speaks the part of TDS 7.4 that Mono's SqlClient uses (PRELOGIN without encryption, LOGIN7,
-' SQL batches, RPC sp_executesql) and does no SQL work itself: every statement goes on to
+' SQL batches, RPC sp_executesql and stored procedures) and does no SQL work itself: every statement goes on to
 ' PostgreSQL through Npgsql, after TSql.Rewrite, as the login's user and password.
 Imports System.IO
 
@@ -149,7 +149,7 @@ Public Class TdsServer
     Private Shared Function ReadValue(r As BinaryReader) As Object
         Dim type As Byte = r.ReadByte()
         Select Case type
-            Case &H26, &H68, &H6D, &H6F, &H6E, &H24
+            Case &H26, &H68, &H6D, &H6F
                 r.ReadByte()
                 Dim size As Integer = r.ReadByte()
                 If size = 0 Then Return DBNull.Value
@@ -158,11 +158,9 @@ Public Class TdsServer
                     Case &H26 : Return If(size = 8, CObj(BitConverter.ToInt64(data, 0)), If(size = 4, BitConverter.ToInt32(data, 0), If(size = 2, BitConverter.ToInt16(data, 0), data(0))))
                     Case &H68 : Return CInt(data(0))
                     Case &H6D : Return If(size = 8, BitConverter.ToDouble(data, 0), CDbl(BitConverter.ToSingle(data, 0)))
-                    Case &H6F
+                    Case Else
                         If size = 4 Then Return New Date(1900, 1, 1).AddDays(BitConverter.ToUInt16(data, 0)).AddMinutes(BitConverter.ToUInt16(data, 2))
                         Return New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(data, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(data, 4) * 10 / 3.0))
-                    Case &H6E : Return If(size = 8, CDec((CLng(BitConverter.ToInt32(data, 0)) << 32 Or BitConverter.ToUInt32(data, 4))) / 10000D, BitConverter.ToInt32(data, 0) / 10000D)
-                    Case Else : Return New Guid(data)
                 End Select
             Case &H6A, &H6C
                 r.ReadByte() : r.ReadByte()
@@ -172,9 +170,9 @@ Public Class TdsServer
                 Dim positive As Boolean = r.ReadByte() = 1
                 Dim magnitude As Byte() = r.ReadBytes(size - 1).Concat(New Byte(15) {}).ToArray()
                 Return New Decimal(BitConverter.ToInt32(magnitude, 0), BitConverter.ToInt32(magnitude, 4), BitConverter.ToInt32(magnitude, 8), Not positive, scale)
-            Case &HE7, &HA7, &HEF, &HAF, &HA5, &HAD
+            Case &HE7, &HA7
                 Dim maxLength As Integer = r.ReadUInt16()
-                If type <> &HA5 And type <> &HAD Then r.ReadBytes(5)
+                r.ReadBytes(5)
                 Dim data As Byte()
                 If maxLength = &HFFFF Then
                     data = ReadPlp(r)
@@ -183,27 +181,13 @@ Public Class TdsServer
                     data = If(size = &HFFFF, Nothing, r.ReadBytes(size))
                 End If
                 If data Is Nothing Then Return DBNull.Value
-                If type = &HA5 Or type = &HAD Then Return data
-                Return If(type = &HE7 Or type = &HEF, Text.Encoding.Unicode.GetString(data), Text.Encoding.Latin1.GetString(data))
-            Case &H23, &H63, &H22
-                r.ReadInt32()
-                If type <> &H22 Then r.ReadBytes(5)
+                Return If(type = &HE7, Text.Encoding.Unicode.GetString(data), Text.Encoding.Latin1.GetString(data))
+            Case &H23, &H63
+                r.ReadInt32() : r.ReadBytes(5)
                 Dim size As Integer = r.ReadInt32()
                 If size = -1 Then Return DBNull.Value
                 Dim data As Byte() = r.ReadBytes(size)
-                Return If(type = &H63, Text.Encoding.Unicode.GetString(data), If(type = &H23, CObj(Text.Encoding.Latin1.GetString(data)), data))
-            Case &H2A, &H28
-                Dim scale As Integer = If(type = &H2A, r.ReadByte(), 0)
-                Dim size As Integer = r.ReadByte()
-                If size = 0 Then Return DBNull.Value
-                Dim data As Byte() = r.ReadBytes(size).Concat(New Byte(7) {}).ToArray()
-                Dim timeLength As Integer = size - 3
-                Dim ticks As Long = 0
-                For i As Integer = timeLength - 1 To 0 Step -1
-                    ticks = ticks << 8 Or data(i)
-                Next
-                Dim days As Integer = data(timeLength) Or CInt(data(timeLength + 1)) << 8 Or CInt(data(timeLength + 2)) << 16
-                Return New Date(1, 1, 1).AddDays(days).AddTicks(ticks * CLng(Math.Pow(10, 7 - scale)))
+                Return If(type = &H63, Text.Encoding.Unicode.GetString(data), Text.Encoding.Latin1.GetString(data))
             Case Else
                 Throw New NotSupportedException("TDS type " & type)
         End Select
@@ -285,7 +269,7 @@ Public Class TdsServer
                     kinds(i) = "d"c
                     scales(i) = CByte(rows.Where(Function(row) TypeOf row(column) Is Decimal).Select(Function(row) CInt((Decimal.GetBits(CDec(row(column)))(3) >> 16) And 255)).DefaultIfEmpty(0).Max())
                     meta.Write({&H6A, 17, 38, scales(i)})
-                Case type Is GetType(Date), type Is GetType(DateTimeOffset)
+                Case type Is GetType(Date)
                     kinds(i) = "t"c : meta.Write({&H6F, 8})
                 Case Else
                     Dim isLong As Boolean = rows.Any(Function(row) row(column) IsNot DBNull.Value AndAlso Convert.ToString(row(column), Globalization.CultureInfo.InvariantCulture).Length > 4000)
@@ -321,7 +305,7 @@ Public Class TdsServer
                 reply.Write(BitConverter.GetBytes(0))
             Case "t"c
                 If isNull Then reply.WriteByte(0) : Return
-                Dim moment As Date = If(TypeOf value Is DateTimeOffset, CType(value, DateTimeOffset).LocalDateTime, CDate(value))
+                Dim moment As Date = CDate(value)
                 Dim since As TimeSpan = moment - New Date(1900, 1, 1)
                 reply.WriteByte(8) : reply.Write(BitConverter.GetBytes(CInt(Math.Floor(since.TotalDays))))
                 reply.Write(BitConverter.GetBytes(CUInt(Math.Round((moment.TimeOfDay.TotalMilliseconds) * 0.3))))
