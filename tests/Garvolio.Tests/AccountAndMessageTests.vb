@@ -1,15 +1,6 @@
 ' Jobs 3, 4 and 29-38: licence answer, accounts, ESV, chat, vouchers, payments, devices and messages.
 Public Class AccountAndMessageTests
-    Private Shared ReadOnly Login As Object() = {"Terminal", "12", "Logincode", "4712", "Password", "secret"}
     Private Const Imei As String = "356938035643809"
-
-    Private Shared Function Ask(method As String, ParamArray args() As Object) As XElement
-        Return Soap.Call(method, Login.Concat(args).ToArray())
-    End Function
-
-    Private Shared Function Gps() As XElement()
-        Return Struct("GarvolioGPS", "Latitude", "52.3735", "Longitude", "4.8920", "Speed", 0)
-    End Function
 
     Private Shared Function Esv(method As String, ParamArray args() As Object) As XElement
         Return Soap.Call(method, New Object() {"Logincode", "esv1", "Password", "esvpw"}.Concat(args).ToArray())
@@ -48,7 +39,7 @@ Public Class AccountAndMessageTests
         ' The chat box answers the last open message of the terminal's car.
         Dim box = Ask("RequestGarvolioChatbox", "TotalRecords", 10)
         Assert.Equal({"Rit 5 vervalt", "SUCCESS"}, {Field(box, "bbo_pakket"), Field(box, "ResultMessage")})
-        Assert.Equal("SUCCESS", Field(Ask("UpdateGarvolioChatMessage", "Status", 1, "CarIMEI", Imei, "CarGPS", Gps(), "MessageID", Field(box, "bbo_id")), "ResultMessage"))
+        Assert.Equal("SUCCESS", Field(Ask("UpdateGarvolioChatMessage", "Status", 1, "CarIMEI", Imei, "CarGPS", Gps("52.3735", "4.8920"), "MessageID", Field(box, "bbo_id")), "ResultMessage"))
         Assert.Equal("1", Db.Scalar("select bbo_verwerkt from BerichtenBox where bbo_id = @id", "@id", CInt(Field(box, "bbo_id"))))
         Assert.Equal("96", Db.Scalar("select mel_status from StatusMeldingen where mel_opmerking = 'Chatbericht'"))
         Assert.Equal("Graag naar Schiphol", Field(Ask("RequestGarvolioChatbox", "TotalRecords", 10), "bbo_pakket"))
@@ -58,20 +49,20 @@ Public Class AccountAndMessageTests
     Public Sub TaxibonsAreCheckedAndUsedOnce()
         Assert.Equal("SUCCESS", Field(Ask("CheckGarvolioTaxibon", "Taxibon", "TB-200"), "ResultMessage"))
         Assert.Equal("TAXIBON INVALID", Field(Ask("CheckGarvolioTaxibon", "Taxibon", "TB-OLD"), "ResultMessage"))
-        Assert.Equal("1", Field(Ask("UpdateGarvolioTaxibon", "Status", 0, "CarIMEI", Imei, "CarGPS", Gps(), "Trip", 5, "Taxibon", "TB-200"), "ResultCode"))
+        Assert.Equal("1", Field(Ask("UpdateGarvolioTaxibon", "Status", 0, "CarIMEI", Imei, "CarGPS", Gps("52.3735", "4.8920"), "Trip", 5, "Taxibon", "TB-200"), "ResultCode"))
         Assert.Equal({"0", "5"}, Db.Values("select cou_actief, cou_rit from Coupons where cou_referentie = 'TB-200'"))
         Assert.Equal("TAXIBON INVALID", Field(Ask("CheckGarvolioTaxibon", "Taxibon", "TB-200"), "ResultMessage"))
     End Sub
 
     <Fact>
     Public Sub TaxameterTransactionAndFuelStopAreRecorded()
-        Assert.Equal("SUCCESS", Field(Ask("SendGarvolioTaxameterStatus", "Status", 1, "CarIMEI", "TAXAMETER-1", "CarGPS", Gps(), "TripID", 5, "Taxameter", Struct("GarvolioTaxameter")), "ResultMessage"))
+        Assert.Equal("SUCCESS", Field(Ask("SendGarvolioTaxameterStatus", "Status", 1, "CarIMEI", "TAXAMETER-1", "CarGPS", Gps("52.3735", "4.8920"), "TripID", 5, "Taxameter", Struct("GarvolioTaxameter")), "ResultMessage"))
         Assert.Equal("104", Db.Scalar("select soa_actie from SoapActiviteit where soa_installatiecode = 'TAXAMETER-1'"))
-        Assert.Equal("SUCCESS", Field(Ask("SendGarvolioTransactionStatus", "Status", 61, "CarIMEI", Imei, "CarGPS", Gps(), "TripID", 5, "Remark", "PIN 23,50"), "ResultMessage"))
+        Assert.Equal("SUCCESS", Field(Ask("SendGarvolioTransactionStatus", "Status", 61, "CarIMEI", Imei, "CarGPS", Gps("52.3735", "4.8920"), "TripID", 5, "Remark", "PIN 23,50"), "ResultMessage"))
         Assert.Equal({"101", "5"}, Db.Values("select tra_wagen, tra_rit from Transacties where tra_code = 61 and tra_opmerking = 'PIN 23,50'"))
-        Assert.Equal("NO AUTORISATION", Field(Ask("SendGarvolioTransactionStatus", "Status", 61, "CarIMEI", "000", "CarGPS", Gps(), "TripID", 5, "Remark", ""), "ResultMessage"))
-        Ask("InsertGarvolioFuelStop", "CarIMEI", Imei, "Fuel", Struct("GarvolioFuel", "Odometer", 1200, "Amount", 65.4, "Quantity", 40), "CarGPS", Gps())
-        Ask("InsertGarvolioFuelStop", "CarIMEI", Imei, "Fuel", Struct("GarvolioFuel", "Odometer", 1650, "Amount", 70, "Quantity", 42), "CarGPS", Gps())
+        Assert.Equal("NO AUTORISATION", Field(Ask("SendGarvolioTransactionStatus", "Status", 61, "CarIMEI", "000", "CarGPS", Gps("52.3735", "4.8920"), "TripID", 5, "Remark", ""), "ResultMessage"))
+        Ask("InsertGarvolioFuelStop", "CarIMEI", Imei, "Fuel", Struct("GarvolioFuel", "Odometer", 1200, "Amount", 65.4, "Quantity", 40), "CarGPS", Gps("52.3735", "4.8920"))
+        Ask("InsertGarvolioFuelStop", "CarIMEI", Imei, "Fuel", Struct("GarvolioFuel", "Odometer", 1650, "Amount", 70, "Quantity", 42), "CarGPS", Gps("52.3735", "4.8920"))
         Assert.Equal({"42", "70.00", "1650.00", "1200.00"}, Db.Values("select bra_liters, bra_bedrag, bra_odometer_huidig, bra_odometer_vorig from Brandstof where bra_wag_id = 101 order by bra_odometer_huidig desc"))
     End Sub
 
@@ -90,9 +81,9 @@ Public Class AccountAndMessageTests
     <Fact>
     Public Sub SmsAndSkypeCallsFollowTheirRules()
         Assert.Equal("NO AUTORISATION", Field(Ask("SendGarvolioSMS", "SMS", Struct("GarvolioSMS")), "ResultMessage"))
-        Assert.Equal("1", Field(Ask("SendGarvolioSkypeStatus", "Status", 0, "CarIMEI", Imei, "CarGPS", Gps(), "TripID", 5, "PhoneNumber", "0201234567", "Remark", ""), "ResultCode"))
+        Assert.Equal("1", Field(Ask("SendGarvolioSkypeStatus", "Status", 0, "CarIMEI", Imei, "CarGPS", Gps("52.3735", "4.8920"), "TripID", 5, "PhoneNumber", "0201234567", "Remark", ""), "ResultCode"))
         Assert.Equal({"0201234567", "0", "5"}, Db.Values("select SkypeNumber, SkypeResultByte, SkypeRitnummer from Skype"))
-        Ask("SendGarvolioSkypeStatus", "Status", 4, "CarIMEI", Imei, "CarGPS", Gps(), "TripID", 5, "PhoneNumber", "0201234567", "Remark", "")
+        Ask("SendGarvolioSkypeStatus", "Status", 4, "CarIMEI", Imei, "CarGPS", Gps("52.3735", "4.8920"), "TripID", 5, "PhoneNumber", "0201234567", "Remark", "")
         Assert.Equal({"0201234567", "Telefoon werd niet opgenomen"}, Db.Rows("select tra_opmerking from Transacties where tra_code in (100, 101) order by tra_code").Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))).ToArray())
     End Sub
 

@@ -1,14 +1,5 @@
 ' Jobs 17-22 and 25: car status, driver status, GPS and zones, car information, centrales, drivers.
 Public Class CarAndDriverTests
-    Private Shared ReadOnly Login As Object() = {"Terminal", "12", "Logincode", "4712", "Password", "secret"}
-
-    Private Shared Function Ask(method As String, ParamArray args() As Object) As XElement
-        Return Soap.Call(method, Login.Concat(args).ToArray())
-    End Function
-
-    Private Shared Function Gps(latitude As String, longitude As String) As XElement()
-        Return Struct("GarvolioGPS", "Latitude", latitude, "Longitude", longitude, "Speed", 40)
-    End Function
 
     Private Shared Function DriverStatus(status As String) As String
         Return Field(Ask("UpdateGarvolioDriverStatusV2", "CarIMEI", "356938035643811", "CarGPS", Gps("52.3735", "4.8920"), "DriverStatus", status, "DriverID", 6001, "Odometer", 5100), "ResultMessage")

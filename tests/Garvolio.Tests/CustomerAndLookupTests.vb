@@ -1,10 +1,5 @@
 ' Jobs 23, 24 and 26-28: customers and addresses, dossiers, company information and look-ups.
 Public Class CustomerAndLookupTests
-    Private Shared ReadOnly Login As Object() = {"Terminal", "12", "Logincode", "4712", "Password", "secret"}
-
-    Private Shared Function Ask(method As String, ParamArray args() As Object) As XElement
-        Return Soap.Call(method, Login.Concat(args).ToArray())
-    End Function
 
     <Fact>
     Public Sub InsertGarvolioCustomerInsertsThenUpdatesByTaxisNumber()

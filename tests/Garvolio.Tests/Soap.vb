@@ -49,6 +49,15 @@ Public Module Soap
         Return IO.Path.Combine(folder, "src")
     End Function
 
+    ''' <summary>Calls a web method with the seeded terminal's login (terminal 12) before the arguments.</summary>
+    Public Function Ask(method As String, ParamArray args() As Object) As XElement
+        Return [Call](method, New Object() {"Terminal", "12", "Logincode", "4712", "Password", "secret"}.Concat(args).ToArray())
+    End Function
+
+    Public Function Gps(latitude As String, longitude As String) As XElement()
+        Return Struct("GarvolioGPS", "Latitude", latitude, "Longitude", longitude, "Speed", 30)
+    End Function
+
     Public Function Field(result As XElement, name As String) As String
         Return result.Element(Ns + name)?.Value
     End Function

@@ -1,18 +1,13 @@
 ' Jobs 5-11: booking, updating and deleting trips.
 Public Class TripBookingTests
-    Private Shared ReadOnly Login As Object() = {"Terminal", "12", "Logincode", "4712", "Password", "secret"}
-
-    Private Shared Function Book(method As String, ParamArray args() As Object) As XElement
-        Return Soap.Call(method, Login.Concat(args).ToArray())
-    End Function
 
     <Fact>
     Public Sub InsertGarvolioTripInsertsThenUpdatesTheSameTrip()
-        Dim inserted = Book("InsertGarvolioTrip", "Trip", Struct("GarvolioPlanning", "pla_bdr_id", 1, "pla_extern", 7001, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Dam", "pla_ophstad", "Amsterdam", "pla_bedrag", "23.50"))
+        Dim inserted = Ask("InsertGarvolioTrip", "Trip", Struct("GarvolioPlanning", "pla_bdr_id", 1, "pla_extern", 7001, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Dam", "pla_ophstad", "Amsterdam", "pla_bedrag", "23.50"))
         Assert.Equal("INSERTED", Field(inserted, "ResultMessage"))
         Dim trip = Db.Rows("select pla_id, pla_ophstraat, pla_bedrag, pla_reiziger, pla_tarief_bedrijf, pla_soortvervoer from Planning where pla_extern_ritnummer = 7001").Rows.Cast(Of DataRow).Single()
         Assert.Equal({"Dam", 23.5D, 301, 7, "P"}, {trip("pla_ophstraat"), trip("pla_bedrag"), trip("pla_reiziger"), trip("pla_tarief_bedrijf"), trip("pla_soortvervoer")})
-        Dim updated = Book("InsertGarvolioTrip", "Trip", Struct("GarvolioPlanning", "pla_id", trip("pla_id"), "pla_extern", 7001, "pla_taxis", 12, "pla_ophstraat", "Rokin"))
+        Dim updated = Ask("InsertGarvolioTrip", "Trip", Struct("GarvolioPlanning", "pla_id", trip("pla_id"), "pla_extern", 7001, "pla_taxis", 12, "pla_ophstraat", "Rokin"))
         Assert.Equal({"1", "UPDATED"}, {Field(updated, "ResultCode"), Field(updated, "ResultMessage")})
         Assert.Equal("Rokin", Db.Scalar("select pla_ophstraat from Planning where pla_id = @id", "@id", trip("pla_id")))
         Assert.Equal(2, CInt(Db.Scalar("select count(*) from Transacties where tra_code in (91, 92) and tra_opmerking = '7001'")))
@@ -20,7 +15,7 @@ Public Class TripBookingTests
 
     <Fact>
     Public Sub InsertGarvolioTripFromDossierStoresTheProjectAsOwner()
-        Dim result = Book("InsertGarvolioTripFromDossier", "Trip", Struct("GarvolioPlanningDossier", "pla_bdr_id", 1, "pla_extern", 7101, "pla_taxis", 12, "pla_status", "W", "pla_extern_projectnummer", "PRJ-9", "pla_beststad", "Utrecht"))
+        Dim result = Ask("InsertGarvolioTripFromDossier", "Trip", Struct("GarvolioPlanningDossier", "pla_bdr_id", 1, "pla_extern", 7101, "pla_taxis", 12, "pla_status", "W", "pla_extern_projectnummer", "PRJ-9", "pla_beststad", "Utrecht"))
         Assert.Equal("INSERTED", Field(result, "ResultMessage"))
         Assert.Equal("PRJ-9|Utrecht", Db.Scalar("select pla_eigenaar + '|' + pla_beststad from Planning where pla_extern_ritnummer = 7101"))
     End Sub
@@ -28,17 +23,17 @@ Public Class TripBookingTests
     <Fact>
     Public Sub InsertGarvolioOwnedTripNeedsAKnownOwnerAndUpdatesItsOwnTrip()
         Dim trip = Struct("GarvolioPlanning", "pla_bdr_id", 1, "pla_extern", 7201, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Spui")
-        Assert.Equal("OWNER NOT FOUND", Field(Book("InsertGarvolioOwnedTrip", "Owner", "NOBODY", "Trip", trip), "ResultMessage"))
-        Assert.Equal("INSERTED", Field(Book("InsertGarvolioOwnedTrip", "Owner", "PARTNER1", "Trip", trip), "ResultMessage"))
+        Assert.Equal("OWNER NOT FOUND", Field(Ask("InsertGarvolioOwnedTrip", "Owner", "NOBODY", "Trip", trip), "ResultMessage"))
+        Assert.Equal("INSERTED", Field(Ask("InsertGarvolioOwnedTrip", "Owner", "PARTNER1", "Trip", trip), "ResultMessage"))
         Assert.Equal("PARTNER1", Db.Scalar("select pla_eigenaar from Planning where pla_extern_ritnummer = 7201"))
         Dim moved = Struct("GarvolioPlanning", "pla_bdr_id", 1, "pla_extern", 7201, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Plein")
-        Assert.Equal("UPDATED", Field(Book("InsertGarvolioOwnedTrip", "Owner", "PARTNER1", "Trip", moved), "ResultMessage"))
+        Assert.Equal("UPDATED", Field(Ask("InsertGarvolioOwnedTrip", "Owner", "PARTNER1", "Trip", moved), "ResultMessage"))
         Assert.Equal("Plein", Db.Scalar("select pla_ophstraat from Planning where pla_extern_ritnummer = 7201"))
     End Sub
 
     <Fact>
     Public Sub InsertGarvolioTripFromSoaplinkPicksUpAtThePassengersAddress()
-        Dim result = Book("InsertGarvolioTripFromSoaplink", "pla_naam_reiziger", "K. de Boer", "pla_opmerking", "", "pla_telefoon", "0201234567", "pla_tekst", "",
+        Dim result = Ask("InsertGarvolioTripFromSoaplink", "pla_naam_reiziger", "K. de Boer", "pla_opmerking", "", "pla_telefoon", "0201234567", "pla_tekst", "",
                           "pla_datum_tijd", "2026-12-21T08:30:00", "pla_lopers", 0, "pla_rollers", 0, "pla_rolstoel", 1, "pla_soortwagen", "", "pla_soortvervoer", "", "pla_rc", 0, "pla_reiziger", 302)
         Assert.Equal("INSERTED", Field(result, "ResultMessage"))
         Dim trip = Db.Rows("select pla_ophstraat, pla_ophnummer, pla_ophnummertoe, pla_ophstad, pla_rolstoel from Planning where pla_naam_reiziger = 'K. de Boer'").Rows(0)
@@ -76,14 +71,14 @@ Public Class TripBookingTests
 
     <Fact>
     Public Sub DeleteCallsMarkOnlyWaitingTripsTheyMayReach()
-        Assert.Equal("NO AUTORISATION", Field(Book("DeleteGarvolioTripFromDossier", "Dossier", 999, "TripID", 1), "ResultMessage"))
-        Assert.Equal("FLAGGED", Field(Book("DeleteGarvolioTripFromDossier", "Dossier", 501, "TripID", 1), "ResultMessage"))
+        Assert.Equal("NO AUTORISATION", Field(Ask("DeleteGarvolioTripFromDossier", "Dossier", 999, "TripID", 1), "ResultMessage"))
+        Assert.Equal("FLAGGED", Field(Ask("DeleteGarvolioTripFromDossier", "Dossier", 501, "TripID", 1), "ResultMessage"))
         Assert.Equal("(VERWIJDERD DOOR KLANT)", Db.Scalar("select pla_opmerking from Planning where pla_id = 1"))
-        Assert.Equal("MARKED", Field(Book("DeleteGarvolioTripByInternalID", "TripID", 2), "ResultMessage"))
-        Book("DeleteGarvolioTripByInternalID", "TripID", 3)
+        Assert.Equal("MARKED", Field(Ask("DeleteGarvolioTripByInternalID", "TripID", 2), "ResultMessage"))
+        Ask("DeleteGarvolioTripByInternalID", "TripID", 3)
         Assert.Equal({"(VERWIJDERD DOOR 12)", ""}, {Db.Scalar("select pla_opmerking from Planning where pla_id = 2"), Db.Scalar("select pla_opmerking from Planning where pla_id = 3")})
-        Assert.Equal("NOT ALLOWED", Field(Book("DeleteGarvolioTripByExternalID", "TripExternal", 9003, "TripID", 0), "ResultMessage"))
-        Assert.Equal("MARKED", Field(Book("DeleteGarvolioTripByExternalID", "TripExternal", 9002, "TripID", 2), "ResultMessage"))
+        Assert.Equal("NOT ALLOWED", Field(Ask("DeleteGarvolioTripByExternalID", "TripExternal", 9003, "TripID", 0), "ResultMessage"))
+        Assert.Equal("MARKED", Field(Ask("DeleteGarvolioTripByExternalID", "TripExternal", 9002, "TripID", 2), "ResultMessage"))
         Assert.Equal(3, CInt(Db.Scalar("select count(*) from Transacties where tra_code = 93")))
     End Sub
 

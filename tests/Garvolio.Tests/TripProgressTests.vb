@@ -1,15 +1,6 @@
 ' Jobs 12-16: trip status, tickets, trip lists, trip progress from the car and pickup.
 Public Class TripProgressTests
-    Private Shared ReadOnly Login As Object() = {"Terminal", "12", "Logincode", "4712", "Password", "secret"}
     Private Const Imei As String = "356938035643810"
-
-    Private Shared Function Ask(method As String, ParamArray args() As Object) As XElement
-        Return Soap.Call(method, Login.Concat(args).ToArray())
-    End Function
-
-    Private Shared Function Gps(latitude As String, longitude As String) As XElement()
-        Return Struct("GarvolioGPS", "Latitude", latitude, "Longitude", longitude, "Speed", 30)
-    End Function
 
     Private Shared Function TripIds(result As XElement) As String()
         Return result.Descendants("Planning").Select(Function(row) row.Element("pla_id").Value).ToArray()
