@@ -18,6 +18,7 @@ Public Class Geocoder
             Dim context As HttpListenerContext = listener.GetContext()
             Dim body As Byte() = Encoding.UTF8.GetBytes(Answer(context.Request.QueryString("q")))
             context.Response.ContentType = "text/xml; charset=utf-8"
+            context.Response.KeepAlive = False
             context.Response.OutputStream.Write(body, 0, body.Length)
             context.Response.Close()
         Loop
