@@ -158,9 +158,7 @@ Public Class TdsServer
                     Case &H26 : Return If(size = 8, CObj(BitConverter.ToInt64(data, 0)), If(size = 4, BitConverter.ToInt32(data, 0), If(size = 2, BitConverter.ToInt16(data, 0), data(0))))
                     Case &H68 : Return CInt(data(0))
                     Case &H6D : Return If(size = 8, BitConverter.ToDouble(data, 0), CDbl(BitConverter.ToSingle(data, 0)))
-                    Case Else
-                        If size = 4 Then Return New Date(1900, 1, 1).AddDays(BitConverter.ToUInt16(data, 0)).AddMinutes(BitConverter.ToUInt16(data, 2))
-                        Return New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(data, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(data, 4) * 10 / 3.0))
+                    Case Else : Return New Date(1900, 1, 1).AddDays(BitConverter.ToInt32(data, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(data, 4) * 10 / 3.0))
                 End Select
             Case &H6A, &H6C
                 r.ReadByte() : r.ReadByte()
@@ -212,16 +210,17 @@ Public Class TdsServer
                     command.Parameters.Add(PgParameter(value.Key, value.Value))
                 Next
                 Dim changed As Long = 0, anyChange As Boolean = procedure
-                If procedure Then changed = CLng(command.ExecuteScalar())
-                If Not procedure Then
-                Using reader As NpgsqlDataReader = command.ExecuteReader()
-                    Do
-                        If reader.FieldCount > 0 Then WriteResult(reply, reader, sql, If(rpc, &HFF, &HFD))
-                    Loop While reader.NextResult()
-                    For Each statement In reader.Statements
-                        If statement.StatementType <> StatementType.Select Then changed += CLng(statement.Rows) : anyChange = True
-                    Next
-                End Using
+                If procedure Then
+                    changed = CLng(command.ExecuteScalar())
+                Else
+                    Using reader As NpgsqlDataReader = command.ExecuteReader()
+                        Do
+                            If reader.FieldCount > 0 Then WriteResult(reply, reader, sql, If(rpc, &HFF, &HFD))
+                        Loop While reader.NextResult()
+                        For Each statement In reader.Statements
+                            If statement.StatementType <> StatementType.Select Then changed += CLng(statement.Rows) : anyChange = True
+                        Next
+                    End Using
                 End If
                 reply.Write(Done(doneToken, If(anyChange, &H10, 0), If(anyChange, &HC3, 0), changed))
             End Using
