@@ -23,7 +23,7 @@ Partial Public Class Garvolio
 
         Dim update As Boolean = False
 
-        update = CheckTrip(Trip.pla_id, "000")
+        update = CheckTrip(Trip.pla_id, Trip.pla_extern_projectnummer)
 
         Dim strInsert As String = ""
         Dim cnn As SqlClient.SqlConnection

@@ -255,6 +255,7 @@ Partial Public Class Garvolio
                 ' This owner value is used only in the WHERE clause. The stored pla_eigenaar is
                 ' never rewritten by an update.
                 cmd.Parameters.Add("@pla_eigenaar", SqlDbType.VarChar).Value = Owner.ToString
+                cmd.Parameters.Add("@pla_id", SqlDbType.Int).Value = Trip.pla_id
                 ' ResultCode is the number of rows the WHERE clause matched. It is 0 when no row
                 ' matched, and the message still reads "UPDATED".
                 trip_result.ResultCode = cmd.ExecuteNonQuery

@@ -18,6 +18,10 @@ Public Class TripBookingTests
         Dim result = Ask("InsertGarvolioTripFromDossier", "Trip", Struct("GarvolioPlanningDossier", "pla_bdr_id", 1, "pla_extern", 7101, "pla_taxis", 12, "pla_status", "W", "pla_extern_projectnummer", "PRJ-9", "pla_beststad", "Utrecht"))
         Assert.Equal("INSERTED", Field(result, "ResultMessage"))
         Assert.Equal("PRJ-9|Utrecht", Db.Scalar("select pla_eigenaar + '|' + pla_beststad from Planning where pla_extern_ritnummer = 7101"))
+        Dim id As String = Db.Scalar("select pla_id from Planning where pla_extern_ritnummer = 7101")
+        Dim again = Ask("InsertGarvolioTripFromDossier", "Trip", Struct("GarvolioPlanningDossier", "pla_id", id, "pla_bdr_id", 1, "pla_extern", 7101, "pla_taxis", 12, "pla_status", "W", "pla_extern_projectnummer", "PRJ-9", "pla_ophstraat", "Neude"))
+        Assert.Equal("UPDATED", Field(again, "ResultMessage"))
+        Assert.Equal("Neude", Db.Scalar("select min(pla_ophstraat) from Planning where pla_extern_ritnummer = 7101 having count(*) = 1"))
     End Sub
 
     <Fact>
@@ -26,9 +30,12 @@ Public Class TripBookingTests
         Assert.Equal("OWNER NOT FOUND", Field(Ask("InsertGarvolioOwnedTrip", "Owner", "NOBODY", "Trip", trip), "ResultMessage"))
         Assert.Equal("INSERTED", Field(Ask("InsertGarvolioOwnedTrip", "Owner", "PARTNER1", "Trip", trip), "ResultMessage"))
         Assert.Equal("PARTNER1", Db.Scalar("select pla_eigenaar from Planning where pla_extern_ritnummer = 7201"))
-        Dim moved = Struct("GarvolioPlanning", "pla_bdr_id", 1, "pla_extern", 7201, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Plein")
-        Assert.Equal("UPDATED", Field(Ask("InsertGarvolioOwnedTrip", "Owner", "PARTNER1", "Trip", moved), "ResultMessage"))
-        Assert.Equal("Plein", Db.Scalar("select pla_ophstraat from Planning where pla_extern_ritnummer = 7201"))
+        Assert.Equal("INSERTED", Field(Ask("InsertGarvolioOwnedTrip", "Owner", "PARTNER1", "Trip", Struct("GarvolioPlanning", "pla_bdr_id", 1, "pla_extern", 7202, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Spui")), "ResultMessage"))
+        Dim id As String = Db.Scalar("select pla_id from Planning where pla_extern_ritnummer = 7201")
+        Dim moved = Struct("GarvolioPlanning", "pla_id", id, "pla_bdr_id", 1, "pla_extern", 7201, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Plein")
+        Dim updated = Ask("InsertGarvolioOwnedTrip", "Owner", "PARTNER1", "Trip", moved)
+        Assert.Equal({"1", "UPDATED"}, {Field(updated, "ResultCode"), Field(updated, "ResultMessage")})
+        Assert.Equal({"Plein", "Spui"}, {Db.Scalar("select pla_ophstraat from Planning where pla_extern_ritnummer = 7201"), Db.Scalar("select pla_ophstraat from Planning where pla_extern_ritnummer = 7202")})
     End Sub
 
     <Fact>
