@@ -505,7 +505,7 @@ Partial Public Class Garvolio
 				GarvolioNightStatus.Actief = (CInt(dbReader.Item(0)) <> 0)
 			Loop
 			dbReader.Close()
-			Return CInt(GarvolioNightStatus.Actief)
+			Return If(GarvolioNightStatus.Actief, 1, 0)
 		Finally
 			dbConnection.Close()
 		End Try

@@ -127,6 +127,7 @@ Partial Public Class Garvolio
                 iCount += 1
             End While
             rdr.Close()
+            ReDim Preserve objGarvolioInfo(iCount - 1)
             Return objGarvolioInfo
         Finally
             con.Close()

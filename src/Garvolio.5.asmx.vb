@@ -71,6 +71,7 @@ Partial Public Class Garvolio
                 i += 1
             End While
             myReader.Close()
+            ReDim Preserve MyArr(i - 1)
 
             Return MyArr
         Finally

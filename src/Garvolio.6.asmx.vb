@@ -330,6 +330,7 @@ Partial Public Class Garvolio
                 _serviceReferentie.lsn_kosten = dr(19)
                 _serviceReferentie.lsn_bedrag_verschil_kosten = dr(20)
                 _serviceReferentie.lsn_kilometerstand_aanvang = dr(21)
+                _serviceReferentie.lsn_kilometerstand_einde = dr(22)
                 _serviceReferentie.lsn_bdr_id = dr(23)
                 _serviceReferentie.lsn_pau_id = dr(24)
                 _serviceReferentie.Resultcode = 0

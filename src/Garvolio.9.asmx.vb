@@ -92,7 +92,7 @@ Partial Public Class Garvolio
                 Dim ncmd As New SqlCommand(strQuery, cn)
                 ncmd.Parameters.Add("@rei_bdr_id", SqlDbType.Int).Value = Customer.rei_bdr_id
                 ncmd.Parameters.Add("@rei_gebdatum", SqlDbType.DateTime).Value = Customer.rei_gebdatum
-                ncmd.Parameters.Add("@rei_rolstoel", SqlDbType.Int).Value = Customer.rei_rc
+                ncmd.Parameters.Add("@rei_rolstoel", SqlDbType.Int).Value = Customer.rei_rolstoel
                 ncmd.Parameters.Add("@rei_voorin", SqlDbType.Int).Value = Customer.rei_voorin
                 ncmd.Parameters.Add("@rei_combineren", SqlDbType.Int).Value = Customer.rei_combineren
                 ncmd.Parameters.Add("@rei_begeleiding", SqlDbType.Int).Value = Customer.rei_begeleiding
@@ -151,7 +151,7 @@ Partial Public Class Garvolio
                 Dim ncmd As New SqlCommand(strQuery, cn)
                 ncmd.Parameters.Add("@rei_bdr_id", SqlDbType.Int).Value = Customer.rei_bdr_id
                 ncmd.Parameters.Add("@rei_gebdatum", SqlDbType.DateTime).Value = Customer.rei_gebdatum
-                ncmd.Parameters.Add("@rei_rolstoel", SqlDbType.Int).Value = Customer.rei_rc
+                ncmd.Parameters.Add("@rei_rolstoel", SqlDbType.Int).Value = Customer.rei_rolstoel
                 ncmd.Parameters.Add("@rei_voorin", SqlDbType.Int).Value = Customer.rei_voorin
                 ncmd.Parameters.Add("@rei_combineren", SqlDbType.Int).Value = Customer.rei_combineren
                 ncmd.Parameters.Add("@rei_begeleiding", SqlDbType.Int).Value = Customer.rei_begeleiding

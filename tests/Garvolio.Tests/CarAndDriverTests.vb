@@ -56,11 +56,12 @@ Public Class CarAndDriverTests
     <Fact>
     Public Sub CarInformationComesFromTheCarsAndTheirSheets()
         Dim sheet = Ask("RequestGarvolioCarSheetInfo", "TransferCar", "801", "DriverID", 5001)
-        Assert.Equal({"2", "202", "102"}, {Field(sheet, "lsn_id"), Field(sheet, "lsn_chf_id"), Field(sheet, "lsn_wag_id")})
+        Assert.Equal({"2", "202", "102", "5230"}, {Field(sheet, "lsn_id"), Field(sheet, "lsn_chf_id"), Field(sheet, "lsn_wag_id"), Field(sheet, "lsn_kilometerstand_einde")})
         Assert.Equal({"Taxi", "Rolstoelbus"}, Names(Ask("RequestGarvolioCarTypesInfo"), Ns + "wso_omschrijving"))
         Dim locations = Ask("RequestGarvolioCarLocations", "TotalRecords", 10)
         Assert.Equal({"12", "801"}, Names(locations, Ns + "Wagen"))
         Assert.Contains("Piet", Names(locations, Ns + "Chauffeur")(0))
+        Assert.Equal({"12"}, Names(Ask("RequestGarvolioCarLocations", "TotalRecords", 1), Ns + "Wagen"))
         Assert.Equal("12,801,803", Field(Ask("RequestGarvolioCarsByTaxisNumber"), "CommaSeparatedCars"))
         Assert.Equal("803", Field(Ask("RequestGarvolioNotActiveCars"), "CommaSeparatedCars"))
     End Sub

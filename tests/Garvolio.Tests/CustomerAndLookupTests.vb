@@ -3,11 +3,12 @@ Public Class CustomerAndLookupTests
 
     <Fact>
     Public Sub InsertGarvolioCustomerInsertsThenUpdatesByTaxisNumber()
-        Dim customer = Function(name As String, customerId As Object) Struct("GarvolioCustomer", "rei_id", customerId, "rei_bdr_id", 1, "rei_taxis", 88, "rei_naam", name, "rei_voornaam", "Els", "rei_gebdatum", "1950-04-02T00:00:00")
-        Assert.Equal("INSERTED", Field(Ask("InsertGarvolioCustomer", "Customer", customer("Visser", 0)), "ResultMessage"))
+        Dim customer = Function(name As String, customerId As Object, wheelchair As Integer) Struct("GarvolioCustomer", "rei_id", customerId, "rei_bdr_id", 1, "rei_taxis", 88, "rei_naam", name, "rei_voornaam", "Els", "rei_gebdatum", "1950-04-02T00:00:00", "rei_rolstoel", wheelchair, "rei_rc", 1 - wheelchair)
+        Assert.Equal("INSERTED", Field(Ask("InsertGarvolioCustomer", "Customer", customer("Visser", 0, 0)), "ResultMessage"))
+        Assert.Equal({"0", "1"}, Db.Values("select rei_rolstoel, rei_rc from Reizigers where rei_taxis = 88"))
         Dim id As String = Db.Scalar("select rei_id from Reizigers where rei_taxis = 88")
-        Assert.Equal("UPDATED", Field(Ask("InsertGarvolioCustomer", "Customer", customer("Visser-de Wit", id)), "ResultMessage"))
-        Assert.Equal({"Visser-de Wit", "Els", "1950-04-02 00:00"}, Db.Values("select rei_naam, rei_voornaam, rei_gebdatum from Reizigers where rei_taxis = 88"))
+        Assert.Equal("UPDATED", Field(Ask("InsertGarvolioCustomer", "Customer", customer("Visser-de Wit", id, 1)), "ResultMessage"))
+        Assert.Equal({"Visser-de Wit", "Els", "1950-04-02 00:00", "1", "0"}, Db.Values("select rei_naam, rei_voornaam, rei_gebdatum, rei_rolstoel, rei_rc from Reizigers where rei_taxis = 88"))
         Dim byTaxis = Ask("RequestGarvolioCustomerByTaxis", "Taxis", 88)
         Assert.Equal(id, byTaxis.Element(Ns + "Customer").Element(Ns + "rei_id").Value)
     End Sub

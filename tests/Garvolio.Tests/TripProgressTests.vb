@@ -51,6 +51,8 @@ Public Class TripProgressTests
     Public Sub TripTimeStatusStoresTimesAmountsAndTaxibons()
         Ask("UpdateGarvolioTripTimeStatus", "CarIMEI", Imei, "CarGPS", Gps("52.3735", "4.8920"), "Trip", Struct("PTime", "pla_id", 8, "pla_status", "K", "pla_cardnumber", "PAS-1", "pla_tijdstip_actie", "2026-12-20T13:05:00", "pla_oph_latitude", "52.3735"))
         Assert.Equal({"K", "PAS-1", "12", "2026-12-20 13:05"}, Db.Values("select pla_status, pla_pasnummer, pla_soap_status, pla_tijdstip_bestemmen from Planning where pla_id = 8"))
+        Ask("UpdateGarvolioTripTimeStatusV2", "CarIMEI", Imei, "CarGPS", Gps("52.3735", "4.8920"), "Trip", Struct("PTripAmounts", "pla_id", 8, "pla_status", "W"))
+        Assert.Equal({"8", "1"}, Db.Values("select iac_rit, iac_code from InterneActies"))
         Ask("UpdateGarvolioTripTimeStatusV2", "CarIMEI", Imei, "CarGPS", Gps("52.3735", "4.8920"), "Trip", Struct("PTripAmounts", "pla_id", 8, "pla_status", "V", "pla_odometer", 1234, "pla_amount", 2350, "pla_amount_extra", 150))
         Assert.Equal({"V", "1234.00", "23.50", "1.50"}, Db.Values("select pla_status, pla_odo_stop, pla_bedrag_1, pla_bedrag_4 from Planning where pla_id = 8"))
         Dim expired = Ask("UpdateGarvolioTripTimeStatusV3", "CarIMEI", Imei, "CarGPS", Gps("52.3735", "4.8920"), "Trip", Struct("PTripAmountsTaxibon", "pla_id", 8, "pla_status", "V", "pla_taxibon", "TB-OLD"))

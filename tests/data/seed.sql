@@ -1,6 +1,6 @@
 -- Test data, loaded through the SQL Server stand-in after the schema. Trips and driver sheets
 -- get their ids in the order they are inserted here (Planning 1-8, Ritstaten 1-2).
-insert into Constanten (con_bdr_id, con_iphone_chf, con_iphone_zone, con_aanvraag_verzenden) values (1, 1, 0, 0);
+insert into Constanten (con_bdr_id, con_iphone_chf, con_iphone_zone, con_aanvraag_verzenden) values (1, 1, 0, 1);
 GO
 insert into Terminals (ter_code, ter_inlognaam, ter_paswoord, ter_actief, ter_wagen, ter_chauffeur, ter_debiteur) values ('12', '4712', 'secret', 1, 101, 201, 0);
 GO
@@ -37,7 +37,7 @@ insert into Planning (pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, p
 GO
 insert into Bedrijven (bdr_id, bdr_bedrijfsnaam, bdr_straat, bdr_huisnummer, bdr_postcode, bdr_stad, bdr_btwnummer, bdr_telefoon, bdr_email, bdr_kvk) values (1, 'Taxi Centrale Garvolio', 'Stationsplein', '1', '1012 AB', 'Amsterdam', 'NL001234567B01', '0201112233', 'info@taxi.example', '12345678');
 insert into Ritstaten (lsn_bdr_id, lsn_wag_id, lsn_chf_id, lsn_status, lsn_aanvang, lsn_route, lsn_actie, lsn_rit) values (1, 101, 201, 0, '2026-12-20 06:00', 0, 'B', 0);
-insert into Ritstaten (lsn_bdr_id, lsn_wag_id, lsn_chf_id, lsn_status, lsn_aanvang, lsn_route, lsn_actie, lsn_rit) values (1, 102, 202, 0, '2026-12-20 06:30', 0, 'B', 0);
+insert into Ritstaten (lsn_bdr_id, lsn_wag_id, lsn_chf_id, lsn_status, lsn_aanvang, lsn_route, lsn_actie, lsn_rit, lsn_kilometerstand_einde) values (1, 102, 202, 0, '2026-12-20 06:30', 0, 'B', 0, 5230);
 insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_tijdstip, pla_tijdstip_bestemmen, pla_tijdstip_vrijmelden,
   pla_ophstraat, pla_ophnummer, pla_ophnummertoe, pla_ophpostcode, pla_ophstad, pla_besstraat, pla_bestnummer, pla_bestnummertoe, pla_bestpostcode, pla_beststad,
   pla_opmerking, pla_lopers, pla_rollers, pla_rolstoel, pla_soortvervoer, pla_soortwagen, pla_naam_reiziger, pla_totaal, pla_btw, pla_btw_perc, pla_netto,
@@ -80,6 +80,8 @@ insert into Grootboeken (gro_bdr_id, gro_actief, gro_grootboek, gro_omschrijving
 insert into Grootboeken (gro_bdr_id, gro_actief, gro_grootboek, gro_omschrijving, gro_zoeker) values (1, 0, '8900', 'Vervallen', 'OUD');
 insert into BedrijfsTarieven (bta_bdr_id, bta_actief, bta_omschrijving, bta_bedrag, bta_extra, bta_km_grens, bta_soort, bta_iata, bta_stad) values (1, 1, 'Schiphol vast', 49.50, 5.00, 25, 1, 1, 'Schiphol');
 insert into BedrijfsTarieven (bta_bdr_id, bta_actief, bta_omschrijving, bta_bedrag, bta_extra, bta_km_grens, bta_soort, bta_iata, bta_stad) values (1, 1, 'Stadsrit', 12.00, 0, 5, 2, null, 'Amsterdam');
+insert into BedrijfsTarieven (bta_bdr_id, bta_actief, bta_omschrijving, bta_bedrag, bta_extra, bta_km_grens, bta_soort, bta_iata, bta_stad) values (1, 0, 'Vervallen', 10.00, 0, 5, 2, 0, 'Amsterdam');
+insert into BedrijfsTarieven (bta_bdr_id, bta_actief, bta_omschrijving, bta_bedrag, bta_extra, bta_km_grens, bta_soort, bta_iata, bta_stad) values (2, 1, 'Ander bedrijf', 11.00, 0, 5, 2, 0, 'Utrecht');
 insert into Straten (str_wijkcode, str_lettercombinatie, str_huisnr_van, str_huisnr_tm, str_reeksindicatie, str_straatnaam, str_straatnaam_ptt, str_straatnaam_nen, str_plaatsnaam, str_plaatsnaam_ptt, str_gemeentenaam, str_gemeentecode, str_cebucocode, str_provincienaam, str_zone)
   values (1012, 'JS', 1, 25, '1', 'Dam', 'DAM', 'Dam', 'Amsterdam', 'AMSTERDAM', 'Amsterdam', 363, 1, 'Noord-Holland', 4);
 insert into ESVGebruikers (ege_inlognaam, ege_wachtwoord, ege_actief, ege_deb_id) values ('esv1', 'esvpw', 1, 302);
