@@ -28,6 +28,12 @@ Public Class AccountAndMessageTests
         Assert.Equal({"2", "Lift kapot", "Graag extra hulp"}, {"MessageType", "Description", "Content"}.Select(Function(f) Field(messages.Descendants(Ns + "GarvolioESVMessage").First(), f)).ToArray())
         Dim trips = Esv("RequestGarvolioESVTrips", "Pushcode", "", "StartDate", "2026-12-20T00:00:00", "EndDate", "2026-12-21T00:00:00").Descendants(Ns + "GarvolioESVTrip").ToArray()
         Assert.Equal({"5|Verwerkt|Spui |Den Haag"}, trips.Select(Function(t) Field(t, "Ritnummer") & "|" & Field(t, "Status") & "|" & Field(t, "Ophaaladres") & "|" & Field(t, "Ophaalstad").Trim()).ToArray())
+        For Each moment In {"2031-03-04T09:15:00", "2031-03-04T17:40:00"}
+            Ask("InsertGarvolioTripFromSoaplink", "pla_naam_reiziger", "Kees de Boer", "pla_opmerking", "", "pla_telefoon", "", "pla_tekst", "", "pla_datum_tijd", moment,
+                "pla_lopers", 0, "pla_rollers", 0, "pla_rolstoel", 0, "pla_soortwagen", "", "pla_soortvervoer", "", "pla_rc", 0, "pla_reiziger", 302)
+        Next
+        Dim booked = Esv("RequestGarvolioESVTrips", "Pushcode", "", "StartDate", "2031-03-04T00:00:00", "EndDate", "2031-03-05T00:00:00").Descendants(Ns + "GarvolioESVTrip")
+        Assert.Equal({"2031-03-04T17:40:00", "2031-03-04T09:15:00"}, booked.Select(Function(t) Field(t, "TK")).ToArray())
         Dim byBsn = Esv("RequestGarvolioESVRelations", "BirthDate", "2000-01-01T00:00:00", "Zip", "", "BSN", "123456782")
         Dim byBirth = Esv("RequestGarvolioESVRelations", "BirthDate", "1950-04-02T00:00:00", "Zip", "1012LG", "BSN", "")
         Assert.Equal({"302", "302"}, {byBsn, byBirth}.Select(Function(r) Field(r.Descendants(Ns + "GarvolioESVRelation").First(), "Sleutel")).ToArray())

@@ -12,6 +12,10 @@ Public Class TripProgressTests
         Assert.Equal({"0", "9010", "Dam", "Rotterdam", "V", "121.00"}, {"Resultcode", "pla_extern", "pla_ophstraat", "pla_beststad", "pla_status", "pla_totaal"}.Select(Function(f) Field(internal, f)).ToArray())
         Assert.Equal("4", Field(Ask("RequestGarvolioTripExternalInfo", "ExternalTripID", 9010), "pla_id"))
         Assert.Equal("FAILED", Field(Ask("RequestGarvolioTripInternalInfo", "InternalTripID", 999999), "ResultMessage"))
+        Ask("InsertGarvolioTrip", "Trip", Struct("GarvolioPlanning", "pla_bdr_id", 1, "pla_extern", 7401, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Rokin"))
+        Dim booked = Ask("RequestGarvolioTripExternalInfo", "ExternalTripID", 7401)
+        Assert.Equal({"0", "Rokin", "0.00", "0.00"}, {"Resultcode", "pla_ophstraat", "pla_totaal", "pla_netto"}.Select(Function(f) Field(booked, f)).ToArray())
+        Assert.Equal("0.00", Field(Ask("RequestGarvolioTripInternalInfo", "InternalTripID", CInt(Field(booked, "pla_id"))), "pla_totaal"))
     End Sub
 
     <Fact>
@@ -20,6 +24,9 @@ Public Class TripProgressTests
         Assert.Equal({"0", "Taxi Centrale Garvolio", "12-ABC-3", "JANSEN", "100.00"}, {"Resultcode", "bdr_bedrijfsnaam", "wag_kenteken", "chf_zoeknaam", "pla_netto"}.Select(Function(f) Field(ticket, f)).ToArray())
         Assert.Equal("4", Field(Ask("RequestGarvolioTicketInfoByExternalID", "TripID", 9010), "pla_id"))
         Assert.Equal("-1", Field(Ask("RequestGarvolioTicketInfoByExternalID", "TripID", 999999), "Resultcode"))
+        Ask("SendGarvolioPickup", "Status", 1, "CarIMEI", "356938035643809", "CarGPS", Gps("52.0895", "5.1100"), "Zone", 3)
+        Dim pickup = Ask("RequestGarvolioTicketInfo", "TripID", CInt(Db.Scalar("select max(pla_id) from Planning where pla_opmerking = 'Instaprit'")))
+        Assert.Equal({"0", "Stationshal", "0.00", "0"}, {"Resultcode", "pla_ophstraat", "pla_totaal", "pla_zone_aantal"}.Select(Function(f) Field(pickup, f)).ToArray())
     End Sub
 
     <Fact>
@@ -66,7 +73,7 @@ Public Class TripProgressTests
     Public Sub SendGarvolioPickupBooksATripWhereTheCarStands()
         Dim result = Ask("SendGarvolioPickup", "Status", 1, "CarIMEI", "356938035643809", "CarGPS", Gps("52.0895", "5.1100"), "Zone", 3)
         Assert.Equal("SUCCESS", Field(result, "ResultMessage"))
-        Dim trip = Db.Rows("select pla_id, pla_ophstraat, pla_ophstad, pla_ophpostcode, pla_lsn, pla_chauffeur from Planning where pla_opmerking = 'Instaprit'").Rows(0)
+        Dim trip = Db.Rows("select pla_id, pla_ophstraat, pla_ophstad, pla_ophpostcode, pla_lsn, pla_chauffeur from Planning where pla_opmerking = 'Instaprit' order by pla_id desc").Rows(0)
         Assert.Equal({"Stationshal", "Utrecht", "3511 CE", "1", "201"}, trip.ItemArray.Skip(1).Select(Function(v) CStr(v)).ToArray())
         Assert.Equal(CStr(trip("pla_id")), Db.Scalar("select lsn_rit from Ritstaten where lsn_id = 1"))
         Assert.Equal("NO AUTORISATION", Field(Ask("SendGarvolioPickup", "Status", 1, "CarIMEI", "000", "CarGPS", Gps("52.0895", "5.1100"), "Zone", 3), "ResultMessage"))

@@ -41,18 +41,18 @@ insert into Ritstaten (lsn_bdr_id, lsn_wag_id, lsn_chf_id, lsn_status, lsn_aanva
 insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_tijdstip, pla_tijdstip_bestemmen, pla_tijdstip_vrijmelden,
   pla_ophstraat, pla_ophnummer, pla_ophnummertoe, pla_ophpostcode, pla_ophstad, pla_besstraat, pla_bestnummer, pla_bestnummertoe, pla_bestpostcode, pla_beststad,
   pla_opmerking, pla_lopers, pla_rollers, pla_rolstoel, pla_soortvervoer, pla_soortwagen, pla_naam_reiziger, pla_totaal, pla_btw, pla_btw_perc, pla_netto,
-  pla_pasnummer, pla_odo_start, pla_odo_stop, pla_zone_aantal, pla_status, pla_planning, pla_planning_taxis, pla_planning_chauffeur, pla_route, pla_van, pla_naar,
-  pla_eigenaar, pla_lsn, pla_wagen, pla_chauffeur, pla_taxis, pla_reiziger, pla_soap_status, pla_datumtijd)
+  pla_pasnummer, pla_odo_start, pla_odo_stop, pla_status, pla_planning, pla_planning_taxis, pla_planning_chauffeur, pla_route, pla_van, pla_naar,
+  pla_eigenaar, pla_lsn, pla_wagen, pla_chauffeur, pla_taxis, pla_reiziger, pla_soap_status)
 values (1, 9010, '2026-12-20', '2026-12-20 09:00', '2026-12-20 09:05', '2026-12-20 09:30',
   'Dam', '1', '', '1012 JS', 'Amsterdam', 'Coolsingel', '40', '', '3011 AD', 'Rotterdam',
   'Graag bellen', 0, 0, 0, 'P', 'T', 'Kees de Boer', 121.00, 21.00, 21, 100.00,
-  '', 1000, 1075, '', 'V', 0, 0, 0, 0, 0, 0,
-  '000', 1, 101, 201, 12, 301, 13, '2026-12-20 09:00');
+  '', 1000, 1075, 'V', 0, 0, 0, 0, 0, 0,
+  '000', 1, 101, 201, 12, 301, 13);
 GO
 update Planning set pla_mut = 1 where pla_extern_ritnummer = 9010;
-insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_datumtijd, pla_status, pla_mut, pla_wagen, pla_lsn, pla_route, pla_van, pla_naar, pla_ophstraat, pla_ophstad, pla_taxis, pla_eigenaar, pla_reiziger)
+insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_tijdstip, pla_status, pla_mut, pla_wagen, pla_lsn, pla_route, pla_van, pla_naar, pla_ophstraat, pla_ophstad, pla_taxis, pla_eigenaar, pla_reiziger)
   values (1, 9011, '2026-12-20 11:00', '2026-12-20 11:00', 'V', 1, 101, 1, 1, 0, 0, 'Spui', 'Den Haag', 12, '000', 302);
-insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_datumtijd, pla_status, pla_mut, pla_wagen, pla_planning, pla_lsn, pla_ophstraat, pla_ophstad, pla_taxis, pla_eigenaar)
+insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_tijdstip, pla_status, pla_mut, pla_wagen, pla_planning, pla_lsn, pla_ophstraat, pla_ophstad, pla_taxis, pla_eigenaar)
   values (1, 9012, '2026-12-21 08:00', '2026-12-21 08:00', 'W', 1, 0, 101, 0, 'Stationshal', 'Utrecht', 12, '000');
 GO
 insert into Coupons (cou_referentie, cou_actief, cou_vervaldatum) values ('TB-100', 1, '2030-01-01');
