@@ -206,8 +206,17 @@ Public Class TdsServer
         Dim doneToken As Byte = If(rpc, &HFE, &HFD)
         Try
             Using command As New NpgsqlCommand(TSql.Rewrite(sql), pg)
-                For Each value In If(values, New List(Of KeyValuePair(Of String, Object)))
-                    command.Parameters.Add(PgParameter(value.Key, value.Value))
+                Dim given As List(Of KeyValuePair(Of String, Object)) = If(values, New List(Of KeyValuePair(Of String, Object)))
+                Dim blank = Function(value As Object) TypeOf value Is String AndAlso CStr(value).Trim() = ""
+                ' SQL Server reads a blank string as 0 where it expects an integer: PostgreSQL tells where that is.
+                Dim integers As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+                If given.Any(Function(value) blank(value.Value)) Then
+                    NpgsqlCommandBuilder.DeriveParameters(command)
+                    integers.UnionWith(command.Parameters.Where(Function(p) {NpgsqlTypes.NpgsqlDbType.Smallint, NpgsqlTypes.NpgsqlDbType.Integer, NpgsqlTypes.NpgsqlDbType.Bigint}.Contains(p.NpgsqlDbType)).Select(Function(p) p.ParameterName))
+                    command.Parameters.Clear()
+                End If
+                For Each value In given
+                    command.Parameters.Add(PgParameter(value.Key, If(blank(value.Value) AndAlso integers.Contains(value.Key.TrimStart("@"c)), 0, value.Value)))
                 Next
                 Dim changed As Long = 0, anyChange As Boolean = procedure
                 If procedure Then

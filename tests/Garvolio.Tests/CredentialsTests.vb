@@ -14,5 +14,7 @@ Public Class CredentialsTests
         Assert.Equal("SUCCESS", Field(Soap.Call("CheckGarvolioCredentials", "Terminal", "801", "Logincode", "5001", "Password", "pin"), "ResultMessage"))
         Assert.Equal("USER NOT FOUND", Field(Soap.Call("CheckGarvolioCredentials", "Terminal", "801", "Logincode", "5999", "Password", "pin"), "ResultMessage"))
         Assert.Equal("USER NOT FOUND", Field(Soap.Call("CheckGarvolioCredentials", "Terminal", "999", "Logincode", "5001", "Password", "pin"), "ResultMessage"))
+        Dim empty = Soap.Call("CheckGarvolioCredentials", "Terminal", "801", "Logincode", "", "Password", "pin")
+        Assert.Equal({"-1", "USER NOT FOUND"}, {Field(empty, "ResultCode"), Field(empty, "ResultMessage")})
     End Sub
 End Class
