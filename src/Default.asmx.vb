@@ -50,10 +50,11 @@ Partial Public Class Garvolio
                 sqlCon.ConnectionString = BuildServiceConnectionString()
                 With sqlCon
                     Dim aSql As String = ""
-                    aSql = "update planning set pla_opmerking='(VERWIJDERD DOOR KLANT)' where pla_id=" & TripID
+                    aSql = "update planning set pla_opmerking='(VERWIJDERD DOOR KLANT)' where pla_id=" & TripID & " and pla_eigenaar=@Dossier"
                     Try
                         .Open()
                         Dim sqlCmd As New SqlCommand(aSql, sqlCon)
+                        sqlCmd.Parameters.AddWithValue("@Dossier", CStr(Dossier))
                         Confirmation.ResultCode = sqlCmd.ExecuteNonQuery
                         Confirmation.ResultMessage = "FLAGGED"
                         Return Confirmation
@@ -311,7 +312,7 @@ Partial Public Class Garvolio
         sqlCon.ConnectionString = BuildServiceConnectionString()
         With sqlCon
             Dim aSql As String = ""
-            aSql = "insert into gps (gps_imei, gps_latitude, gps_longitude, gps_snelheid, gps_datum_utc, gps_statuscode, gos_bdr_id, gps_versie) VALUES (@Imei, @Latitude , @Longitude , @Speed , getdate(), @Status, (select top 1 wag_bdr_id from wagens where wag_imei=@Imei),'PI-01')"
+            aSql = "insert into gps (gps_imei, gps_latitude, gps_longitude, gps_snelheid, gps_datum_utc, gps_statuscode, gos_bdr_id, gps_versie) VALUES (@Imei, @Latitude , @Longitude , @Speed , getutcdate(), @Status, (select top 1 wag_bdr_id from wagens where wag_imei=@Imei),'PI-01')"
             Try
                 .Open()
                 Dim sqlCmd As New SqlCommand(aSql, sqlCon)

@@ -195,7 +195,7 @@ Partial Public Class Garvolio
                 command.Parameters.Add("@pla_reden", SqlDbType.Int).Value = Trip.pla_reden
                 command.Parameters.Add("@pla_machtiging", SqlDbType.Text).Value = Trip.pla_machtiging
                 command.Parameters.Add("@pla_begeleiding", SqlDbType.Int).Value = Trip.pla_begeleiding
-                command.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = Trip.pla_tekst.ToString()
+                command.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = If(Trip.pla_tekst, "")
                 command.Parameters.Add("@pla_rc", SqlDbType.Int).Value = Trip.pla_rc
                 command.Parameters.Add("@pla_tijdstip_toewijzen", SqlDbType.DateTime).Value = Trip.pla_tijdstip_toewijzen
                 command.Parameters.Add("@pla_tijdstip_bestemmen", SqlDbType.DateTime).Value = Trip.pla_tijdstip_bestemmen
@@ -250,7 +250,7 @@ Partial Public Class Garvolio
              "pla_telefoon=@pla_telefoon, pla_bellen=@pla_bellen, pla_voorin=@pla_voorin, pla_verwijzer=@pla_verwijzer, pla_reden=@pla_reden, pla_machtiging=@pla_machtiging, pla_begeleiding=@pla_begeleiding, pla_tekst=@pla_tekst, pla_rc=@pla_rc, " & _
              "pla_uzovi=@pla_uzovi, pla_vlucht=@pla_vlucht, pla_iata=@pla_iata, " & _
              " pla_vluchttijd=@pla_vluchttijd, pla_oph_land=@pla_oph_land, pla_best_land=@pla_best_land, pla_ophnummertoe=@pla_ophnummertoe, " & _
-             " pla_bestnummertoe=@pla_bestnummertoe, pla_pasnummer=@pla_pasnummer, pla_start_straat=@pla_start_straat, " & _
+             " pla_bestnummertoe=@pla_bestnummertoe, pla_pasnummer=@pla_pasnummer, pla_start_straat=@pla_start_straat, pla_start_stad=@pla_start_stad, pla_eind_straat=@pla_eind_straat, pla_eind_stad=@pla_eind_stad, " & _
              " pla_txtext_opmerking=@pla_txtext_opmerking, pla_txtext_vanaf=@pla_txtext_vanaf, pla_txtext_actief=@pla_txtext_actief, pla_tvtext_verwacht=@pla_tvtext_verwacht, " & _
              "pla_soap_status=@pla_soap_status, pla_oph_latitude=@pla_oph_latitude, pla_oph_longitude=@pla_oph_longitude, pla_best_latitude=@pla_best_latitude, " & _
              "pla_best_longitude=@pla_best_longitude " & _
@@ -277,7 +277,7 @@ Partial Public Class Garvolio
                 command.Parameters.Add("@pla_lopers", SqlDbType.Int).Value = Trip.pla_lopers
                 command.Parameters.Add("@pla_rollers", SqlDbType.Int).Value = Trip.pla_rollers
                 command.Parameters.Add("@pla_km_sqr", SqlDbType.Decimal).Value = Trip.pla_km_sqr
-                command.Parameters.Add("@pla_soortvervoer", SqlDbType.Text).Value = Trip.pla_soortvervoer
+                command.Parameters.Add("@pla_soortvervoer", SqlDbType.Text).Value = If(Len(Trip.pla_soortvervoer) > 0, Trip.pla_soortvervoer, "P")
                 command.Parameters.Add("@pla_soortwagen", SqlDbType.Text).Value = Trip.pla_soortwagen
                 command.Parameters.Add("@pla_filter", SqlDbType.Text).Value = Trip.pla_filter
                 command.Parameters.Add("@pla_bedrag", SqlDbType.Decimal).Value = Trip.pla_bedrag
@@ -289,7 +289,7 @@ Partial Public Class Garvolio
                 command.Parameters.Add("@pla_reden", SqlDbType.Int).Value = Trip.pla_reden
                 command.Parameters.Add("@pla_machtiging", SqlDbType.Text).Value = Trip.pla_machtiging
                 command.Parameters.Add("@pla_begeleiding", SqlDbType.Int).Value = Trip.pla_begeleiding
-                command.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = Trip.pla_tekst.ToString()
+                command.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = If(Trip.pla_tekst, "")
                 command.Parameters.Add("@pla_rc", SqlDbType.Int).Value = Trip.pla_rc
                 command.Parameters.Add("@pla_uzovi", SqlDbType.Int).Value = Trip.pla_uzovi
                 command.Parameters.Add("@pla_vlucht", SqlDbType.Text).Value = Trip.pla_vlucht

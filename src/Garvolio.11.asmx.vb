@@ -119,7 +119,7 @@ Partial Public Class Garvolio
                 cms.Parameters.Add("@pla_reden", SqlDbType.Int).Value = Trip.pla_reden
                 cms.Parameters.Add("@pla_machtiging", SqlDbType.Text).Value = Trip.pla_machtiging
                 cms.Parameters.Add("@pla_begeleiding", SqlDbType.Int).Value = Trip.pla_begeleiding
-                cms.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = Trip.pla_tekst.ToString()
+                cms.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = If(Trip.pla_tekst, "")
                 cms.Parameters.Add("@pla_rc", SqlDbType.Int).Value = Trip.pla_rc
                 cms.Parameters.Add("@pla_tijdstip_toewijzen", SqlDbType.DateTime).Value = Trip.pla_tijdstip_toewijzen
                 cms.Parameters.Add("@pla_tijdstip_bestemmen", SqlDbType.DateTime).Value = Trip.pla_tijdstip_bestemmen
@@ -166,8 +166,8 @@ Partial Public Class Garvolio
                 & " pla_verwijzer=@pla_verwijzer, pla_reden=@pla_reden, pla_machtiging=@pla_machtiging, pla_begeleiding=@pla_begeleiding," _
                 & " pla_tekst=@pla_tekst, pla_rc=@pla_rc, pla_uzovi=@pla_uzovi, pla_vlucht=@pla_vlucht, pla_iata=@pla_iata,  pla_vluchttijd=@pla_vluchttijd," _
                 & " pla_oph_land=@pla_oph_land, pla_best_land=@pla_best_land, pla_ophnummertoe=@pla_ophnummertoe,  pla_bestnummertoe=@pla_bestnummertoe, pla_pasnummer=@pla_pasnummer," _
-                & " pla_start_straat=@pla_start_straat, " _
-                & " pla_txtext_opmerking=@pla_txtext_opmerking, pla_txtext_vanaf=@pla_txtext_vanaf, pla_txtext_actief=@pla_txtext_actief," _
+                & " pla_start_straat=@pla_start_straat, pla_start_stad=@pla_start_stad, pla_eind_straat=@pla_eind_straat, pla_eind_stad=@pla_eind_stad, pla_taxis=@pla_taxis, " _
+                & " pla_txtext_opmerking=@pla_txtext_opmerking, pla_txtext_ontvanger=@pla_txtext_ontvanger, pla_txtext_vanaf=@pla_txtext_vanaf, pla_txtext_actief=@pla_txtext_actief," _
                 & " pla_tvtext_verwacht=@pla_tvtext_verwacht, pla_soap_status=@pla_soap_status," _
                 & " pla_oph_latitude=@pla_oph_latitude, pla_oph_longitude=@pla_oph_longitude, pla_best_latitude=@pla_best_latitude," _
                 & " pla_best_longitude=@pla_best_longitude" _
@@ -207,7 +207,7 @@ Partial Public Class Garvolio
                 cmu.Parameters.Add("@pla_reden", SqlDbType.Int).Value = Trip.pla_reden
                 cmu.Parameters.Add("@pla_machtiging", SqlDbType.Text).Value = Trip.pla_machtiging
                 cmu.Parameters.Add("@pla_begeleiding", SqlDbType.Int).Value = Trip.pla_begeleiding
-                cmu.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = Trip.pla_tekst.ToString()
+                cmu.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = If(Trip.pla_tekst, "")
                 cmu.Parameters.Add("@pla_rc", SqlDbType.Int).Value = Trip.pla_rc
                 cmu.Parameters.Add("@pla_uzovi", SqlDbType.Int).Value = Trip.pla_uzovi
                 cmu.Parameters.Add("@pla_vlucht", SqlDbType.Text).Value = Trip.pla_vlucht
@@ -223,6 +223,7 @@ Partial Public Class Garvolio
                 cmu.Parameters.Add("@pla_eind_straat", SqlDbType.Text).Value = Trip.pla_eind_straat
                 cmu.Parameters.Add("@pla_eind_stad", SqlDbType.Text).Value = Trip.pla_eind_stad
                 cmu.Parameters.Add("@pla_txtext_opmerking", SqlDbType.Text).Value = Trip.pla_txtext_opmerking
+                cmu.Parameters.Add("@pla_txtext_ontvanger", SqlDbType.Text).Value = Trip.pla_txtext_ontvanger
                 cmu.Parameters.Add("@pla_txtext_vanaf", SqlDbType.DateTime).Value = Trip.pla_txtext_vanaf
                 cmu.Parameters.Add("@pla_txtext_actief", SqlDbType.Int).Value = Trip.pla_txtext_actief
                 cmu.Parameters.Add("@pla_tvtext_verwacht", SqlDbType.DateTime).Value = Trip.pla_tvtext_verwacht

@@ -117,9 +117,7 @@ Partial Public Class Garvolio
             myCmd.Parameters.Add("@pla_reden", SqlDbType.Int).Value = Trip.pla_reden
             myCmd.Parameters.Add("@pla_machtiging", SqlDbType.Text).Value = Trip.pla_machtiging
             myCmd.Parameters.Add("@pla_begeleiding", SqlDbType.Int).Value = Trip.pla_begeleiding
-            ' If pla_tekst is Nothing, ToString throws here. The Catch block then returns -1 with
-            ' the exception message.
-            myCmd.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = Trip.pla_tekst.ToString
+            myCmd.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = If(Trip.pla_tekst, "")
             myCmd.Parameters.Add("@pla_rc", SqlDbType.Int).Value = Trip.pla_rc
             myCmd.Parameters.Add("@pla_tijdstip_toewijzen", SqlDbType.DateTime).Value = Trip.pla_tijdstip_toewijzen
             myCmd.Parameters.Add("@pla_tijdstip_bestemmen", SqlDbType.DateTime).Value = Trip.pla_tijdstip_bestemmen

@@ -244,7 +244,7 @@ Partial Public Class Garvolio
                 ' date apply to every match. The postal branch has no tax_target check: with
                 ' postal code 1012, every centre whose first four postcode digits fall in 912 to
                 ' 1112 matches.
-                wherecause = "(((isnull(cast(left(tax_postcode,4) as integer),0) " & " >= (" & locationPostalCode & " - 100)) AND (isnull(cast(left(tax_postcode,4) as integer),0) " & " <= (" & locationPostalCode & " + 100)))" & " or ((upper(tax_provincie) = upper(@AdministrativeAreaName)) AND (tax_target=1))" & " or ((upper(tax_land) = upper(@CountryNameCode)) AND (tax_target=2))" & " or (tax_target=3))" & " and (tax_actief = 1)" & " and (tax_vervaldatum >= GETDATE())"
+                wherecause = "(((isnull(try_cast(left(tax_postcode,4) as integer),0) " & " >= (" & locationPostalCode & " - 100)) AND (isnull(try_cast(left(tax_postcode,4) as integer),0) " & " <= (" & locationPostalCode & " + 100)))" & " or ((upper(tax_provincie) = upper(@AdministrativeAreaName)) AND (tax_target=1))" & " or ((upper(tax_land) = upper(@CountryNameCode)) AND (tax_target=2))" & " or (tax_target=3))" & " and (tax_actief = 1)" & " and (tax_vervaldatum >= GETDATE())"
             Else
                 wherecause = "((tax_stad = @LocalityName) AND (tax_target=0)" & " or ((upper(tax_provincie) = upper(@AdministrativeAreaName)) AND (tax_target=1))" & " or ((upper(tax_land) = upper(@CountryNameCode)) AND (tax_target=2))" & " or (tax_target=3))" & " and (tax_actief = 1)" & " and (tax_vervaldatum >= GETDATE())"
             End If

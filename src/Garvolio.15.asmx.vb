@@ -102,7 +102,7 @@ Partial Public Class Garvolio
             Return _cai
         End If
         _cai = CheckDossierByID(Dossier)
-        If _cai.dos_id > 0 Then
+        If _cai.dos_id > 0 And _cai.dos_debiteur = _ptn.Debiteur Then
             _cai.Resultcode = 0
             _cai.ResultMessage = "SUCCESS"
         Else
@@ -185,7 +185,7 @@ Partial Public Class Garvolio
             Dim _sql As String
             Dim dr As SqlDataReader
             cn.ConnectionString = BuildServiceConnectionString()
-            _sql = "select TOP 1 wag_id, wag_omschrijving, isnull(wag_taxis,0), wag_kenteken, wag_imei, isnull(wag_apk,0), isnull(wag_vergunning,0), wag_model, wag_merk, isnull(wag_apk_datum,0), isnull(wag_taxameter_keuring,0), isnull(wag_bct_keuring,0), isnull(wag_bct_activering,0), wag_bct_identificatie, wag_lopers, wag_rollers, wag_type, wag_bdr_id From Wagens where wag_actief=1 AND wag_imei = @imei"
+            _sql = "select TOP 1 wag_id, wag_omschrijving, isnull(wag_taxis,0), wag_kenteken, wag_imei, isnull(wag_apk,0), isnull(wag_vergunning,0), wag_model, wag_merk, isnull(wag_apk_datum,0), isnull(wag_taxameter_keuring,0), isnull(wag_bct_keuring,0), isnull(wag_bct_activering,0), wag_bct_identificatie, isnull(wag_lopers,0), isnull(wag_rollers,0), wag_type, wag_bdr_id From Wagens where wag_actief=1 AND wag_imei = @imei"
             Dim cm2 As New SqlCommand(_sql, cn)
             cm2.Parameters.AddWithValue("@imei", If(IMEI, ""))
             cn.Open()

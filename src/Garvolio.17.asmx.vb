@@ -311,6 +311,11 @@ Partial Public Class Garvolio
         Dim sthewagen As New GarvolioWagen
 
         sthewagen = CheckImei(CarIMEI)
+        If sthewagen.ID = 0 Then
+            pbc.ResultCode = -1
+            pbc.ResultMessage = "NO AUTORISATION"
+            Return pbc
+        End If
 
         Dim sconnect As New SqlConnection
         With sconnect
@@ -319,8 +324,7 @@ Partial Public Class Garvolio
         Dim sQuery As String
         sQuery = ""
 
-        ' The update is limited to rows where pla_wagen matches the car found by IMEI. This call
-        ' does not check the car ID first, so the car filter decides which trip row changes.
+        ' The update is limited to rows where pla_wagen matches the car found by IMEI.
         sQuery = "update planning set pla_soap_status=-2 where pla_id=@TripID and pla_wagen=@WagenID"
 
         ' Transaction 113 is registered before the update runs, so it is recorded even when the
@@ -428,7 +432,7 @@ Partial Public Class Garvolio
         ' The company id comes from a scalar subquery on the IMEI. An unknown IMEI stores NULL in
         ' gos_bdr_id. With duplicate IMEIs, TOP 1 without ORDER BY picks any one of the rows.
         sQuery = "insert into gps (gps_imei, gps_latitude, gps_longitude, gps_snelheid, gps_datum_utc, gps_statuscode, gos_bdr_id, gps_versie) " & _
-                 "VALUES (@CarIMEI, @Latitude, @Longitude , @Speed , getdate(), @CarStatus, (select top 1 wag_bdr_id from wagens where wag_imei=@CarIMEI),'PI-01')"
+                 "VALUES (@CarIMEI, @Latitude, @Longitude , @Speed , getutcdate(), @CarStatus, (select top 1 wag_bdr_id from wagens where wag_imei=@CarIMEI),'PI-01')"
 
 
         Try

@@ -42,7 +42,7 @@ Partial Public Class Garvolio
         myDBConnection.ConnectionString = BuildServiceConnectionString()
         Dim cnGarvolioDB As SqlClient.SqlConnection = myDBConnection
         Dim strDBTemp As String = ""
-        strDBTemp = "insert into gps (gps_imei, gps_latitude, gps_longitude, gps_snelheid, gps_datum_utc, gps_statuscode, gos_bdr_id, gps_versie) VALUES (@IMEI, @Latitude , @Longitude , @Speed , getdate(), @Status, (select top 1 wag_bdr_id from wagens where wag_imei=@IMEI),'PI-01')"
+        strDBTemp = "insert into gps (gps_imei, gps_latitude, gps_longitude, gps_snelheid, gps_datum_utc, gps_statuscode, gos_bdr_id, gps_versie) VALUES (@IMEI, @Latitude , @Longitude , @Speed , getutcdate(), @Status, (select top 1 wag_bdr_id from wagens where wag_imei=@IMEI),'PI-01')"
         
         Try
             cnGarvolioDB.Open()

@@ -114,7 +114,7 @@ Partial Public Class Garvolio
         End If
         Dim tLog As String = "Taxis Garvolio Soap Server"
         Dim tSource As String = "Taxis Garvolio Soap Server"
-        Dim ErrorMessage As String = "UpdateGarvolioTripTimeStatus " & vbCrLf & "Terminal: " & Terminal & vbCrLf & "Logincode: " & Logincode & vbCrLf & "Password: ********" & vbCrLf & "CarIMEI: " & CarIMEI & vbCrLf & "GPS Latitude: " & CarGPS.Latitude & vbCrLf & "GPS Longitude: " & CarGPS.Longitude & vbCrLf & "GPS Speed: " & CarGPS.Speed & vbCrLf & "Trip ID: " & Trip.pla_id & CarGPS.Speed & vbCrLf & "Carnumber: " & Trip.pla_cardnumber & vbCrLf & "Trip status: " & Trip.pla_status & vbCrLf & "Trip timestamp: " & Trip.pla_tijdstip_actie & vbCrLf & "Latitude pickup: " & Trip.pla_oph_latitude & vbCrLf & "Longitude pickup: " & Trip.pla_oph_longitude & vbCrLf & "Latitude destination: " & Trip.pla_best_latitude & vbCrLf & "Longitude destination: " & Trip.pla_best_longitude
+        Dim ErrorMessage As String = "UpdateGarvolioTripTimeStatus " & vbCrLf & "Terminal: " & Terminal & vbCrLf & "Logincode: " & Logincode & vbCrLf & "Password: ********" & vbCrLf & "CarIMEI: " & CarIMEI & vbCrLf & "GPS Latitude: " & CarGPS.Latitude & vbCrLf & "GPS Longitude: " & CarGPS.Longitude & vbCrLf & "GPS Speed: " & CarGPS.Speed & vbCrLf & "Trip ID: " & Trip.pla_id & vbCrLf & "Carnumber: " & Trip.pla_cardnumber & vbCrLf & "Trip status: " & Trip.pla_status & vbCrLf & "Trip timestamp: " & Trip.pla_tijdstip_actie & vbCrLf & "Latitude pickup: " & Trip.pla_oph_latitude & vbCrLf & "Longitude pickup: " & Trip.pla_oph_longitude & vbCrLf & "Latitude destination: " & Trip.pla_best_latitude & vbCrLf & "Longitude destination: " & Trip.pla_best_longitude
         If Not System.Diagnostics.EventLog.SourceExists(tLog) Then
             System.Diagnostics.EventLog.CreateEventSource(tLog, tSource)
         End If
@@ -134,25 +134,26 @@ Partial Public Class Garvolio
             connection.ConnectionString = BuildServiceConnectionString()
             connection.Open()
             If Trip.pla_status = "K" Then
-                strSQL = "Update planning set pla_pasnummer=@pla_pasnummer, pla_oph_latitude = @pla_oph_latitude, pla_oph_longitude = @pla_oph_longitude, pla_status= @pla_status, pla_soap_status=12, pla_tijdstip_bestemmen = @TransactionTime  where (pla_id = @pla_id)"
+                strSQL = "Update planning set pla_pasnummer=@pla_pasnummer, pla_oph_latitude = @pla_oph_latitude, pla_oph_longitude = @pla_oph_longitude, pla_status= @pla_status, pla_soap_status=12, pla_tijdstip_bestemmen = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
                 RegisterTransaction(999, 7, "", 0, 0, Trip.pla_id, 0)
             End If
             If Trip.pla_status = "V" Then
-                strSQL = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=13, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                strSQL = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=13, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
                 RegisterTransaction(999, 8, "", 0, 0, Trip.pla_id, 0)
             End If
             If Trip.pla_status = "L" Then
-                strSQL = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=14, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                strSQL = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=14, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
                 RegisterTransaction(999, 6, "", 0, 0, Trip.pla_id, 0)
             End If
             If Trip.pla_status = "W" Then
-                strSQL = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=10, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                strSQL = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=10, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
             End If
             If Trip.pla_status = "T" Then
-                strSQL = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=0, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                strSQL = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=0, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
             End If
             Dim objCommand As New SqlCommand(strSQL, connection)
             objCommand.Parameters.Add("@pla_id", SqlDbType.Int).Value = Trip.pla_id
+            objCommand.Parameters.Add("@pla_wagen", SqlDbType.Int).Value = CheckImei(CarIMEI).ID
             objCommand.Parameters.Add("@TransactionTime", SqlDbType.DateTime).Value = Trip.pla_tijdstip_actie
             objCommand.Parameters.Add("@pla_oph_latitude", SqlDbType.Decimal).Value = Trip.pla_oph_latitude
             objCommand.Parameters.Add("@pla_oph_longitude", SqlDbType.Decimal).Value = Trip.pla_oph_longitude

@@ -30,7 +30,7 @@ Partial Public Class Garvolio
 			dbConnection.Open()
 			sqlcmd = New SqlClient.SqlCommand(SQLString, dbConnection)
 			sqlcmd.Parameters.AddWithValue("@bsn", If(BSN, ""))
-			sqlcmd.Parameters.AddWithValue("@gebdatum", CStr(BirthDate))
+			sqlcmd.Parameters.AddWithValue("@gebdatum", BirthDate)
 			sqlcmd.Parameters.AddWithValue("@postcode", If(Zip, ""))
 			Aantal = sqlcmd.ExecuteScalar
 		Catch ex As Exception
@@ -63,12 +63,13 @@ Partial Public Class Garvolio
 				dbConnection.Open()
 				sqlcmd = New SqlClient.SqlCommand(SQLString, dbConnection)
 				sqlcmd.Parameters.AddWithValue("@bsn", If(BSN, ""))
-				sqlcmd.Parameters.AddWithValue("@gebdatum", CStr(BirthDate))
+				sqlcmd.Parameters.AddWithValue("@gebdatum", BirthDate)
 				sqlcmd.Parameters.AddWithValue("@postcode", If(Zip, ""))
 				Dim dbReader As SqlClient.SqlDataReader
 				dbReader = sqlcmd.ExecuteReader
 				Dim llBoo As Integer = 0
 				While dbReader.Read()
+					If llBoo > UBound(xArray) Then ReDim Preserve xArray(llBoo)
 					xArray(llBoo).Sleutel = dbReader.Item(0)
 					xArray(llBoo).Nummer = dbReader.Item(1)
 					xArray(llBoo).Voornaam = dbReader.Item(2)
@@ -134,6 +135,7 @@ Partial Public Class Garvolio
 				   ExecuteReader
 				Dim llBoo As Integer = 0
 				While dbReader.Read()
+					If llBoo > UBound(xArray) Then ReDim Preserve xArray(llBoo)
 					xArray(llBoo).Air_iata = dbReader.Item(0)
 					xArray(llBoo).Air_icao = dbReader.Item(1)
 					xArray(llBoo).Air_omschrijving = dbReader.Item(2)

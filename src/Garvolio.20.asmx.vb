@@ -37,7 +37,7 @@ Partial Public Class Garvolio
                              "GPS Longitude: " & CarGPS.Longitude & vbCrLf & _
                              "GPS Speed: " & CarGPS.Speed & vbCrLf & _
                              "Trip ID: " & Trip.pla_id & _
-                             CarGPS.Speed & vbCrLf & _
+                             vbCrLf & _
                              "Carnumber: " & Trip.pla_cardnumber & vbCrLf & _
                              "Trip status: " & Trip.pla_status & vbCrLf & _
                              "Trip timestamp: " & Trip.pla_tijdstip_actie & vbCrLf & _
@@ -72,31 +72,32 @@ Partial Public Class Garvolio
             SqlConn.Open()
 
             If Trip.pla_status = "K" Then
-                sql = "Update planning set pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_oph_latitude = @pla_oph_latitude, pla_oph_longitude = @pla_oph_longitude, pla_status= @pla_status, pla_soap_status=12, pla_tijdstip_bestemmen = @TransactionTime  where (pla_id = @pla_id)"
+                sql = "Update planning set pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_oph_latitude = @pla_oph_latitude, pla_oph_longitude = @pla_oph_longitude, pla_status= @pla_status, pla_soap_status=12, pla_tijdstip_bestemmen = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
                 RegisterTransaction(999, 7, "", 0, 0, Trip.pla_id, 0)
             End If
 
             If Trip.pla_status = "V" Then
-                sql = "Update planning set pla_odo_stop=@pla_odometer, pla_bedrag_1=(@pla_bedrag/100), pla_bedrag_4=(@pla_bedrag_extra/100), pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=13, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                sql = "Update planning set pla_odo_stop=@pla_odometer, pla_bedrag_1=(@pla_bedrag/100), pla_bedrag_4=(@pla_bedrag_extra/100), pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=13, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
                 RegisterTransaction(999, 8, "", 0, 0, Trip.pla_id, 0)
             End If
 
             If Trip.pla_status = "L" Then
-                sql = "Update planning set pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=14, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                sql = "Update planning set pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=14, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
                 RegisterTransaction(999, 6, "", 0, 0, Trip.pla_id, 0)
             End If
 
             If Trip.pla_status = "W" Then
-                sql = "Update planning set pla_van=0, pla_naar=0, pla_route=0, pla_status= @pla_status, pla_soap_status=10 where (pla_id = @pla_id) and (pla_van <> 1)"
+                sql = "Update planning set pla_van=0, pla_naar=0, pla_route=0, pla_status= @pla_status, pla_soap_status=10 where (pla_id = @pla_id) and (pla_wagen = @pla_wagen) and (pla_van <> 1)"
             End If
 
             If Trip.pla_status = "T" Then
-                sql = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=0, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                sql = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=0, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
             End If
 
 
             Dim SqlCmd1 As New SqlCommand(sql, SqlConn)
             SqlCmd1.Parameters.Add("@pla_id", SqlDbType.Int).Value = Trip.pla_id
+            SqlCmd1.Parameters.Add("@pla_wagen", SqlDbType.Int).Value = CheckImei(CarIMEI).ID
             SqlCmd1.Parameters.Add("@TransactionTime", SqlDbType.DateTime).Value = Trip.pla_tijdstip_actie
             SqlCmd1.Parameters.Add("@pla_oph_latitude", SqlDbType.Decimal).Value = Trip.pla_oph_latitude
             SqlCmd1.Parameters.Add("@pla_oph_longitude", SqlDbType.Decimal).Value = Trip.pla_oph_longitude
@@ -216,7 +217,7 @@ Partial Public Class Garvolio
                              "GPS Longitude: " & CarGPS.Longitude & vbCrLf & _
                              "GPS Speed: " & CarGPS.Speed & vbCrLf & _
                              "Trip ID: " & Trip.pla_id & _
-                             CarGPS.Speed & vbCrLf & _
+                             vbCrLf & _
                              "Carnumber: " & Trip.pla_cardnumber & vbCrLf & _
                              "Trip status: " & Trip.pla_status & vbCrLf & _
                              "Trip timestamp: " & Trip.pla_tijdstip_actie & vbCrLf & _
@@ -252,31 +253,32 @@ Partial Public Class Garvolio
             SqlConn.Open()
 
             If Trip.pla_status = "K" Then
-                sql = "Update planning set pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_oph_latitude = @pla_oph_latitude, pla_oph_longitude = @pla_oph_longitude, pla_status= @pla_status, pla_soap_status=12, pla_tijdstip_bestemmen = @TransactionTime  where (pla_id = @pla_id)"
+                sql = "Update planning set pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_oph_latitude = @pla_oph_latitude, pla_oph_longitude = @pla_oph_longitude, pla_status= @pla_status, pla_soap_status=12, pla_tijdstip_bestemmen = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
                 RegisterTransaction(999, 7, "", 0, 0, Trip.pla_id, 0)
             End If
 
             If Trip.pla_status = "V" Then
-                sql = "Update planning set pla_odo_stop=@pla_odometer, pla_bedrag_1=(@pla_bedrag/100), pla_bedrag_4=(@pla_bedrag_extra/100), pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=13, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                sql = "Update planning set pla_odo_stop=@pla_odometer, pla_bedrag_1=(@pla_bedrag/100), pla_bedrag_4=(@pla_bedrag_extra/100), pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=13, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
                 RegisterTransaction(999, 8, "", 0, 0, Trip.pla_id, 0)
             End If
 
             If Trip.pla_status = "L" Then
-                sql = "Update planning set pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=14, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                sql = "Update planning set pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=14, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
                 RegisterTransaction(999, 6, "", 0, 0, Trip.pla_id, 0)
             End If
 
             If Trip.pla_status = "W" Then
-                sql = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=10, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                sql = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=10, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
             End If
 
             If Trip.pla_status = "T" Then
-                sql = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=0, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                sql = "Update planning set pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=0, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
             End If
 
 
             Dim SqlCmd1 As New SqlCommand(sql, SqlConn)
             SqlCmd1.Parameters.Add("@pla_id", SqlDbType.Int).Value = Trip.pla_id
+            SqlCmd1.Parameters.Add("@pla_wagen", SqlDbType.Int).Value = CheckImei(CarIMEI).ID
             SqlCmd1.Parameters.Add("@TransactionTime", SqlDbType.DateTime).Value = Trip.pla_tijdstip_actie
             SqlCmd1.Parameters.Add("@pla_oph_latitude", SqlDbType.Decimal).Value = Trip.pla_oph_latitude
             SqlCmd1.Parameters.Add("@pla_oph_longitude", SqlDbType.Decimal).Value = Trip.pla_oph_longitude

@@ -55,7 +55,7 @@ Partial Public Class Garvolio
             "GPS Longitude: " & CarGPS.Longitude & vbCrLf & _
             "GPS Speed: " & CarGPS.Speed & vbCrLf & _
             "Trip ID: " & Trip.pla_id & _
-            CarGPS.Speed & vbCrLf & _
+            vbCrLf & _
             "Carnumber: " & Trip.pla_cardnumber & vbCrLf & _
             "Trip status: " & Trip.pla_status & vbCrLf & _
             "Trip timestamp: " & Trip.pla_tijdstip_actie & vbCrLf & _
@@ -95,29 +95,30 @@ Partial Public Class Garvolio
 
             If Trip.pla_status = "K" Then
                 'confirmation
-                tsql = "Update planning set pla_barcode=@pla_barcode, pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_oph_latitude = @pla_oph_latitude, pla_oph_longitude = @pla_oph_longitude, pla_status= @pla_status, pla_soap_status=12, pla_tijdstip_bestemmen = @TransactionTime  where (pla_id = @pla_id)"
+                tsql = "Update planning set pla_barcode=@pla_barcode, pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_oph_latitude = @pla_oph_latitude, pla_oph_longitude = @pla_oph_longitude, pla_status= @pla_status, pla_soap_status=12, pla_tijdstip_bestemmen = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
                 RegisterTransaction(999, 7, "", 0, 0, Trip.pla_id, 0)
             End If
             If Trip.pla_status = "V" Then
                 'vrijmelden
-                tsql = "Update planning set pla_barcode=@pla_barcode, pla_odo_stop=@pla_odometer, pla_bedrag_1=(@pla_bedrag/100), pla_bedrag_4=(@pla_bedrag_extra/100), pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=13, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                tsql = "Update planning set pla_barcode=@pla_barcode, pla_odo_stop=@pla_odometer, pla_bedrag_1=(@pla_bedrag/100), pla_bedrag_4=(@pla_bedrag_extra/100), pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=13, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
                 RegisterTransaction(999, 8, "", 0, 0, Trip.pla_id, 0)
             End If
             If Trip.pla_status = "L" Then
                 'lopend
-                tsql = "Update planning set pla_barcode=@pla_barcode, pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=14, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                tsql = "Update planning set pla_barcode=@pla_barcode, pla_odo_start=@pla_odometer, pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=14, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
                 RegisterTransaction(999, 6, "", 0, 0, Trip.pla_id, 0)
             End If
             If Trip.pla_status = "W" Then
-                tsql = "Update planning set pla_barcode=@pla_barcode, pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=10, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                tsql = "Update planning set pla_barcode=@pla_barcode, pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=10, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
             End If
             If Trip.pla_status = "T" Then
                 'cancellation by DATA2IMEI so we can verify in this imei belongs to registered terminal
-                tsql = "Update planning set pla_barcode=@pla_barcode, pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=0, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id)"
+                tsql = "Update planning set pla_barcode=@pla_barcode, pla_pasnummer=@pla_pasnummer, pla_best_latitude = @pla_best_latitude, pla_best_longitude = @pla_best_longitude, pla_status= @pla_status, pla_soap_status=0, pla_tijdstip_vrijmelden = @TransactionTime  where (pla_id = @pla_id) and (pla_wagen = @pla_wagen)"
             End If
 
             Dim retourcmd As New SqlClient.SqlCommand(tsql, conn)
             retourcmd.Parameters.Add("@pla_id", System.Data.SqlDbType.Int).Value = Trip.pla_id
+            retourcmd.Parameters.Add("@pla_wagen", System.Data.SqlDbType.Int).Value = CheckImei(CarIMEI).ID
             retourcmd.Parameters.Add("@TransactionTime", System.Data.SqlDbType.DateTime).Value = Trip.pla_tijdstip_actie
             retourcmd.Parameters.Add("@pla_oph_latitude", System.Data.SqlDbType.Decimal).Value = Trip.pla_oph_latitude
             retourcmd.Parameters.Add("@pla_oph_longitude", System.Data.SqlDbType.Decimal).Value = Trip.pla_oph_longitude
@@ -331,7 +332,7 @@ Partial Public Class Garvolio
             Confirmation.ResultMessage = "USER NOT FOUND"
             Return Confirmation
         End If
-        If TripID = "0" Then
+        If TripExternal = 0 Then
             'Not allowe to delete all trips
             Confirmation.ResultCode = -1
             Confirmation.ResultMessage = "NOT ALLOWED"

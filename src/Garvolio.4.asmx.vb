@@ -50,6 +50,7 @@ Partial Public Class Garvolio
 
             iCount = 0
             While rdr.Read()
+                If iCount > UBound(objGarvolioInfo) Then ReDim Preserve objGarvolioInfo(iCount)
                 strWsoId = rdr(0)
                 strWsoOms = rdr(1)
                 objGarvolioInfo(iCount).wso_id = strWsoId

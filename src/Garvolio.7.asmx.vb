@@ -37,39 +37,39 @@ Partial Public Class Garvolio
             sql += "isnull(pla_tijdstip,0), "
             sql += "isnull(pla_tijdstip_bestemmen,0), "
             sql += "isnull(pla_tijdstip_vrijmelden,0), "
-            sql += "pla_ophstraat, "
-            sql += "pla_ophnummer, "
-            sql += "pla_ophnummertoe, "
-            sql += "pla_ophpostcode, "
-            sql += "pla_ophstad, "
-            sql += "pla_besstraat, "
-            sql += "pla_bestnummer, "
-            sql += "pla_bestnummertoe, "
-            sql += "pla_bestpostcode, "
-            sql += "pla_beststad, "
-            sql += "pla_opmerking, "
-            sql += "pla_lopers, "
-            sql += "pla_rollers, "
-            sql += "pla_rolstoel, "
-            sql += "pla_soortvervoer, "
-            sql += "pla_soortwagen, "
-            sql += "pla_naam_reiziger, "
-            sql += "pla_totaal, "
-            sql += "pla_btw, "
-            sql += "pla_btw_perc, "
-            sql += "pla_netto, "
-            sql += "pla_pasnummer, "
-            sql += "pla_odo_start, "
-            sql += "pla_odo_stop, "
-            sql += "pla_zone_aantal, "
-            sql += "pla_status, "
+            sql += "isnull(pla_ophstraat,''), "
+            sql += "isnull(pla_ophnummer,''), "
+            sql += "isnull(pla_ophnummertoe,''), "
+            sql += "isnull(pla_ophpostcode,''), "
+            sql += "isnull(pla_ophstad,''), "
+            sql += "isnull(pla_besstraat,''), "
+            sql += "isnull(pla_bestnummer,''), "
+            sql += "isnull(pla_bestnummertoe,''), "
+            sql += "isnull(pla_bestpostcode,''), "
+            sql += "isnull(pla_beststad,''), "
+            sql += "isnull(pla_opmerking,''), "
+            sql += "isnull(pla_lopers,0), "
+            sql += "isnull(pla_rollers,0), "
+            sql += "isnull(pla_rolstoel,0), "
+            sql += "isnull(pla_soortvervoer,''), "
+            sql += "isnull(pla_soortwagen,''), "
+            sql += "isnull(pla_naam_reiziger,''), "
+            sql += "isnull(pla_totaal,0), "
+            sql += "isnull(pla_btw,0), "
+            sql += "isnull(pla_btw_perc,0), "
+            sql += "isnull(pla_netto,0), "
+            sql += "isnull(pla_pasnummer,''), "
+            sql += "isnull(pla_odo_start,0), "
+            sql += "isnull(pla_odo_stop,0), "
+            sql += "isnull(pla_zone_aantal,''), "
+            sql += "isnull(pla_status,''), "
             sql += "isnull(pla_planning,0), "
             sql += "isnull(pla_planning_taxis,0), "
             sql += "isnull(pla_planning_chauffeur,0), "
             sql += "isnull(pla_route,0), "
             sql += "isnull(pla_van,0), "
             sql += "isnull(pla_naar,0), "
-            sql += "pla_eigenaar "
+            sql += "isnull(pla_eigenaar,'') "
             sql += "from planning where pla_id = " & TripID
 
             myConnection.Open()
@@ -356,9 +356,10 @@ Partial Public Class Garvolio
             Dim myReader As SqlDataReader = myCommand2.ExecuteReader()
 
             Dim myLoop As Integer = 0
-            ' As with the ledger codes, rows are written into a fixed-size array by position. The
-            ' count query and this query must select the same set of rows.
+            ' As with the ledger codes, rows are written into the array by position; it grows when
+            ' a sheet was added after the count query.
             While myReader.Read()
+                If myLoop > UBound(tmpResult) Then ReDim Preserve tmpResult(myLoop)
                 tmpResult(myLoop).lsn_id = myReader(0)
                 tmpResult(myLoop).lsn_chf_id = myReader(1)
                 tmpResult(myLoop).lsn_wag_id = myReader(2)

@@ -20,39 +20,39 @@ Partial Public Class Garvolio
                                     "isnull(pla_tijdstip,0), " & _
                                     "isnull(pla_tijdstip_bestemmen,0), " & _
                                     "isnull(pla_tijdstip_vrijmelden,0), " & _
-                                    "pla_ophstraat, " & _
-                                    "pla_ophnummer, " & _
-                                    "pla_ophnummertoe, " & _
-                                    "pla_ophpostcode, " & _
-                                    "pla_ophstad, " & _
-                                    "pla_besstraat, " & _
-                                    "pla_bestnummer, " & _
-                                    "pla_bestnummertoe, " & _
-                                    "pla_bestpostcode, " & _
-                                    "pla_beststad, " & _
-                                    "pla_opmerking, " & _
-                                    "pla_lopers, " & _
-                                    "pla_rollers, " & _
-                                    "pla_rolstoel, " & _
-                                    "pla_soortvervoer, " & _
-                                    "pla_soortwagen, " & _
-                                    "pla_naam_reiziger, " & _
-                                    "pla_totaal, " & _
-                                    "pla_btw, " & _
-                                    "pla_btw_perc, " & _
-                                    "pla_netto, " & _
-                                    "pla_pasnummer, " & _
-                                    "pla_odo_start, " & _
-                                    "pla_odo_stop, " & _
-                                    "pla_zone_aantal, " & _
-                                    "pla_status, " & _
+                                    "isnull(pla_ophstraat,''), " & _
+                                    "isnull(pla_ophnummer,''), " & _
+                                    "isnull(pla_ophnummertoe,''), " & _
+                                    "isnull(pla_ophpostcode,''), " & _
+                                    "isnull(pla_ophstad,''), " & _
+                                    "isnull(pla_besstraat,''), " & _
+                                    "isnull(pla_bestnummer,''), " & _
+                                    "isnull(pla_bestnummertoe,''), " & _
+                                    "isnull(pla_bestpostcode,''), " & _
+                                    "isnull(pla_beststad,''), " & _
+                                    "isnull(pla_opmerking,''), " & _
+                                    "isnull(pla_lopers,0), " & _
+                                    "isnull(pla_rollers,0), " & _
+                                    "isnull(pla_rolstoel,0), " & _
+                                    "isnull(pla_soortvervoer,''), " & _
+                                    "isnull(pla_soortwagen,''), " & _
+                                    "isnull(pla_naam_reiziger,''), " & _
+                                    "isnull(pla_totaal,0), " & _
+                                    "isnull(pla_btw,0), " & _
+                                    "isnull(pla_btw_perc,0), " & _
+                                    "isnull(pla_netto,0), " & _
+                                    "isnull(pla_pasnummer,''), " & _
+                                    "isnull(pla_odo_start,0), " & _
+                                    "isnull(pla_odo_stop,0), " & _
+                                    "isnull(pla_zone_aantal,''), " & _
+                                    "isnull(pla_status,''), " & _
                                     "isnull(pla_planning,0), " & _
                                     "isnull(pla_planning_taxis,0), " & _
                                     "isnull(pla_planning_chauffeur,0), " & _
                                     "isnull(pla_route,0), " & _
                                     "isnull(pla_van,0), " & _
                                     "isnull(pla_naar,0), " & _
-                                    "pla_eigenaar " & _
+                                    "isnull(pla_eigenaar,'') " & _
                    "from planning " & _
                    "where pla_extern_ritnummer = " & TripID
             xconn.Open()
@@ -217,7 +217,7 @@ Partial Public Class Garvolio
         Dim sSQL As String
         Try
             xconn.ConnectionString = BuildServiceConnectionString()
-            sSQL = "select max(pla_id) " & _
+            sSQL = "select isnull(max(pla_id),0) " & _
                    "as Aantal From planning " & _
                    "where pla_temp=@pla_temp"
             Dim Result As Integer = 0
@@ -489,7 +489,11 @@ Partial Public Class Garvolio
     Public Function CheckGarvolioPath(ByVal Pincode As String) As String
         Try
             If Pincode = "<PINCODE>" Then
-                Return BuildServiceConnectionString()
+                ' The server's location only: the login's name and password stay on the server.
+                Dim Location As New SqlConnectionStringBuilder(BuildServiceConnectionString())
+                Location.Remove("User ID")
+                Location.Remove("Password")
+                Return Location.ConnectionString
             Else
                 Return "Wrong pincode"
             End If

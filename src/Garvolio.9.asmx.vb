@@ -73,8 +73,7 @@ Partial Public Class Garvolio
             Return newReturn
         End If
         Dim isUpdate As Boolean = False
-        ' The insert-or-update choice rests on rei_taxis, but the UPDATE matches rows on rei_id.
-        ' For an update, rei_id must therefore identify the existing row.
+        ' The insert-or-update choice rests on rei_taxis, and the UPDATE matches the row on it too.
         isUpdate = CheckCustomer(Customer.rei_taxis)
         Dim strQuery As String = ""
         Dim cn As New SqlConnection
@@ -147,7 +146,7 @@ Partial Public Class Garvolio
                 " rei_col_gezinspas=@rei_col_gezinspas, " & _
                 " rei_col_rekenregel=@rei_col_rekenregel, rei_filter=@rei_filter, rei_subcentrale=@rei_subcentrale, " & _
                 " rei_col_hoofd=@rei_col_hoofd, " & _
-                " rei_bellen=@rei_bellen WHERE (rei_id = @rei_id)"
+                " rei_bellen=@rei_bellen WHERE (rei_taxis = @rei_taxis)"
                 Dim ncmd As New SqlCommand(strQuery, cn)
                 ncmd.Parameters.Add("@rei_bdr_id", SqlDbType.Int).Value = Customer.rei_bdr_id
                 ncmd.Parameters.Add("@rei_gebdatum", SqlDbType.DateTime).Value = Customer.rei_gebdatum

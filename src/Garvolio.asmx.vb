@@ -243,6 +243,7 @@ Partial Public Class Garvolio
                 Dim ii As Integer
                 ii = 0
                 Do While rec.Read
+                    If ii > UBound(rstatus) Then ReDim Preserve rstatus(ii)
                     rstatus(ii).Zone = rec.Item(0)
                     rstatus(ii).Counter = rec.Item(1)
                     rstatus(ii).Resultcode = 0
@@ -304,6 +305,7 @@ Partial Public Class Garvolio
                 Dim ii As Integer
                 ii = 0
                 Do While rec.Read
+                    If ii > UBound(rstatus) Then ReDim Preserve rstatus(ii)
                     rstatus(ii).MessageType = rec.Item(0)
                     rstatus(ii).TimeStamp = rec.Item(1)
                     rstatus(ii).Description = rec.Item(2)

@@ -50,7 +50,7 @@ Partial Public Class Garvolio
         Dim pCustomer As GarvolioCustomerInfo = RequestGarvolioCustomerByID(Terminal, Logincode, Password, pla_reiziger)
         Dim pCustomerAddressInfo As GarvolioCustomerAddressInfo
         ' The stored address is looked up only for a customer with rei_taxis above zero. Its
-        ' fields fill the pickup and country columns of the insert.
+        ' fields fill the pickup and country columns of the insert; without it they stay empty.
         If pCustomer.Customer.rei_taxis > 0 Then
             pCustomerAddressInfo = RequestGarvolioCustomerAddressInfoByCustomerID(Terminal, Logincode, Password, pCustomer.Customer.rei_id)
             CheckAddress = True
@@ -95,10 +95,10 @@ Partial Public Class Garvolio
             SqlCommand.Parameters.Add("@pla_tijdstip_locatie", SqlDbType.DateTime).Value = pla_datum_tijd
             SqlCommand.Parameters.Add("@pla_extern", SqlDbType.Int).Value = 0
             SqlCommand.Parameters.Add("@pla_taxis", SqlDbType.Int).Value = 0
-            SqlCommand.Parameters.Add("@pla_ophstraat", SqlDbType.Text).Value = pCustomerAddressInfo.Address.adr_straat
-            SqlCommand.Parameters.Add("@pla_ophnummer", SqlDbType.Text).Value = pCustomerAddressInfo.Address.adr_huisnummer
-            SqlCommand.Parameters.Add("@pla_ophpostcode", SqlDbType.Text).Value = pCustomerAddressInfo.Address.adr_postcode
-            SqlCommand.Parameters.Add("@pla_ophstad", SqlDbType.Text).Value = pCustomerAddressInfo.Address.adr_stad
+            SqlCommand.Parameters.Add("@pla_ophstraat", SqlDbType.Text).Value = If(pCustomerAddressInfo.Address.adr_straat, "")
+            SqlCommand.Parameters.Add("@pla_ophnummer", SqlDbType.Text).Value = If(pCustomerAddressInfo.Address.adr_huisnummer, "")
+            SqlCommand.Parameters.Add("@pla_ophpostcode", SqlDbType.Text).Value = If(pCustomerAddressInfo.Address.adr_postcode, "")
+            SqlCommand.Parameters.Add("@pla_ophstad", SqlDbType.Text).Value = If(pCustomerAddressInfo.Address.adr_stad, "")
             ' No destination is taken from the call, so all destination columns start empty and
             ' all coordinates start at zero.
             SqlCommand.Parameters.Add("@pla_besstraat", SqlDbType.Text).Value = ""
@@ -145,7 +145,7 @@ Partial Public Class Garvolio
             SqlCommand.Parameters.Add("@pla_reden", SqlDbType.Int).Value = 0
             SqlCommand.Parameters.Add("@pla_machtiging", SqlDbType.Text).Value = ""
             SqlCommand.Parameters.Add("@pla_begeleiding", SqlDbType.Int).Value = 0
-            SqlCommand.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = pla_tekst.ToString
+            SqlCommand.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = If(pla_tekst, "")
             SqlCommand.Parameters.Add("@pla_rc", SqlDbType.Int).Value = pla_rc
             SqlCommand.Parameters.Add("@pla_tijdstip_toewijzen", SqlDbType.DateTime).Value = pla_datum_tijd
             SqlCommand.Parameters.Add("@pla_tijdstip_bestemmen", SqlDbType.DateTime).Value = pla_datum_tijd
@@ -154,9 +154,9 @@ Partial Public Class Garvolio
             SqlCommand.Parameters.Add("@pla_vlucht", SqlDbType.Text).Value = ""
             SqlCommand.Parameters.Add("@pla_iata", SqlDbType.Text).Value = ""
             SqlCommand.Parameters.Add("@pla_vluchttijd", SqlDbType.DateTime).Value = pla_datum_tijd
-            SqlCommand.Parameters.Add("@pla_oph_land", SqlDbType.Text).Value = pCustomerAddressInfo.Address.adr_land
+            SqlCommand.Parameters.Add("@pla_oph_land", SqlDbType.Text).Value = If(pCustomerAddressInfo.Address.adr_land, "")
             SqlCommand.Parameters.Add("@pla_best_land", SqlDbType.Text).Value = ""
-            SqlCommand.Parameters.Add("@pla_ophnummertoe", SqlDbType.Text).Value = pCustomerAddressInfo.Address.adr_toevoeging
+            SqlCommand.Parameters.Add("@pla_ophnummertoe", SqlDbType.Text).Value = If(pCustomerAddressInfo.Address.adr_toevoeging, "")
             SqlCommand.Parameters.Add("@pla_bestnummertoe", SqlDbType.Text).Value = ""
             SqlCommand.Parameters.Add("@pla_pasnummer", SqlDbType.Text).Value = ""
             SqlCommand.Parameters.Add("@pla_start_straat", SqlDbType.Text).Value = ""

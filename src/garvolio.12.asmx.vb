@@ -126,9 +126,7 @@ Partial Public Class Garvolio
                 cmd.Parameters.Add("@pla_reden", SqlDbType.Int).Value = Trip.pla_reden
                 cmd.Parameters.Add("@pla_machtiging", SqlDbType.Text).Value = Trip.pla_machtiging
                 cmd.Parameters.Add("@pla_begeleiding", SqlDbType.Int).Value = Trip.pla_begeleiding
-                ' ToString is called on pla_tekst, so a Nothing value throws here. The Catch block
-                ' then turns it into a -1 result carrying the exception message.
-                cmd.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = Trip.pla_tekst.ToString
+                cmd.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = If(Trip.pla_tekst, "")
                 cmd.Parameters.Add("@pla_rc", SqlDbType.Int).Value = Trip.pla_rc
                 cmd.Parameters.Add("@pla_tijdstip_toewijzen", SqlDbType.DateTime).Value = Trip.pla_tijdstip_toewijzen
                 cmd.Parameters.Add("@pla_tijdstip_bestemmen", SqlDbType.DateTime).Value = Trip.pla_tijdstip_bestemmen
@@ -189,7 +187,7 @@ Partial Public Class Garvolio
                     "pla_telefoon=@pla_telefoon, pla_bellen=@pla_bellen, pla_voorin=@pla_voorin, pla_verwijzer=@pla_verwijzer, pla_reden=@pla_reden, pla_machtiging=@pla_machtiging, " & _
                     "pla_begeleiding=@pla_begeleiding, pla_tekst=@pla_tekst, pla_rc=@pla_rc, pla_uzovi=@pla_uzovi, pla_vlucht=@pla_vlucht, pla_iata=@pla_iata, " & _
                     " pla_vluchttijd=@pla_vluchttijd, pla_oph_land=@pla_oph_land, pla_best_land=@pla_best_land, pla_ophnummertoe=@pla_ophnummertoe, " & _
-                    " pla_bestnummertoe=@pla_bestnummertoe, pla_pasnummer=@pla_pasnummer, pla_start_straat=@pla_start_straat, " & _
+                    " pla_bestnummertoe=@pla_bestnummertoe, pla_pasnummer=@pla_pasnummer, pla_start_straat=@pla_start_straat, pla_start_stad=@pla_start_stad, pla_eind_straat=@pla_eind_straat, pla_eind_stad=@pla_eind_stad, " & _
                     " pla_txtext_opmerking=@pla_txtext_opmerking, pla_txtext_vanaf=@pla_txtext_vanaf, pla_txtext_actief=@pla_txtext_actief, pla_tvtext_verwacht=@pla_tvtext_verwacht, " & _
                     "pla_soap_status=@pla_soap_status, pla_oph_latitude=@pla_oph_latitude, pla_oph_longitude=@pla_oph_longitude, pla_best_latitude=@pla_best_latitude, pla_best_longitude=@pla_best_longitude WHERE (pla_eigenaar = @pla_eigenaar) AND (pla_id = @pla_id)"
 
@@ -228,7 +226,7 @@ Partial Public Class Garvolio
                 cmd.Parameters.Add("@pla_reden", SqlDbType.Int).Value = Trip.pla_reden
                 cmd.Parameters.Add("@pla_machtiging", SqlDbType.Text).Value = Trip.pla_machtiging
                 cmd.Parameters.Add("@pla_begeleiding", SqlDbType.Int).Value = Trip.pla_begeleiding
-                cmd.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = Trip.pla_tekst.ToString
+                cmd.Parameters.Add("@pla_tekst", SqlDbType.Text).Value = If(Trip.pla_tekst, "")
                 cmd.Parameters.Add("@pla_rc", SqlDbType.Int).Value = Trip.pla_rc
                 cmd.Parameters.Add("@pla_uzovi", SqlDbType.Int).Value = Trip.pla_uzovi
                 cmd.Parameters.Add("@pla_vlucht", SqlDbType.Text).Value = Trip.pla_vlucht

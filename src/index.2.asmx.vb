@@ -164,7 +164,7 @@ Partial Public Class Garvolio
                 ' @IMEI is bound once but used twice. When no car has this IMEI the subquery
                 ' yields NULL, and when several do, TOP 1 without ORDER BY picks any one of them.
                 SqlStr = "insert into gps (gps_imei, gps_latitude, gps_longitude, gps_snelheid, gps_datum_utc, gps_statuscode, gos_bdr_id, gps_versie) VALUES (@IMEI, " & _
-                        "@Latitude , @Longitude , @Speed , getdate(), '" & ActionCode & "', (select top 1 wag_bdr_id from wagens where wag_imei=@IMEI),'PI-01')"
+                        "@Latitude , @Longitude , @Speed , getutcdate(), '" & ActionCode & "', (select top 1 wag_bdr_id from wagens where wag_imei=@IMEI),'PI-01')"
                 Try
                     sConn.Open()
                     Dim NewRecord As New SqlCommand(SqlStr, sConn)

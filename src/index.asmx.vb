@@ -9,8 +9,8 @@ Partial Public Class Garvolio
 #Region "SOAP Interface Database Interaction"
 
     ''' <summary>
-    ''' Handles one driver status report for the car whose device has this IMEI. OD1, SD1, PAU and
-    ''' PST are validated against open trip sheets (lsn_status=0) and then written. VIR only reports
+    ''' Handles one driver status report for the car whose device has this IMEI. An unknown car or
+    ''' driver is refused first. OD1, SD1, PAU and PST are validated against open trip sheets (lsn_status=0) and then written. VIR only reports
     ''' success. Any other code returns "NO VALID STATUS" without writing anything.
     ''' </summary>
     Private Function Dienst(ByVal IMEI As String, ByVal DriverID As Integer, ByVal DriverStatus As String, ByVal Odometer As Double) As GarvolioConfirmation
@@ -92,6 +92,15 @@ Partial Public Class Garvolio
         ' check if driver is registered with garvolio
         Dim chauf As GarvolioDriverInfo = New GarvolioDriverInfo
         chauf = CheckDriverInfo(DriverID)
+        ' An unknown or inactive car or driver gets no sheet.
+        If wagenInfo.wag_id = 0 Then
+            result.ResultMessage = "INVALID IMEI"
+            Return result
+        End If
+        If chauf.chf_id = 0 Then
+            result.ResultMessage = "DRIVER NOT FOUND"
+            Return result
+        End If
 
         ' Start of shift is refused while any open sheet exists for this car and driver, for the
         ' car alone, or for the driver alone. The pair is checked first, so it gets the most
@@ -329,11 +338,10 @@ Partial Public Class Garvolio
             Dim SQL As String = ""
 
             ' lsn_einde is set provisionally to 9 hours after the start. ltrim strips the leading
-            ' spaces STR pads with. Month and day are not zero-padded, so month 1 day 12 and month
-            ' 11 day 2 both give the text "112".
+            ' spaces STR pads with; month and day are padded to two digits.
             SQL = "insert into Ritstaten (lsn_kilometerstand_aanvang, lsn_bdr_id, lsn_aanvang, lsn_status, lsn_einde, lsn_omschrijving, " & _
                                         "lsn_wag_id, lsn_chf_id) VALUES (@odometer," & wagenInfo.wag_bdr_id & ", getdate(), 0, dateadd(hour,9,getdate())," & _
-                                        "'SOA-' + ltrim(str(YEAR(getdate()))) + ltrim(str(MONTH(getdate())))+ ltrim(str(DAY(getdate())))," & _
+                                        "'SOA-' + ltrim(str(YEAR(getdate()))) + right('0' + ltrim(str(MONTH(getdate()))), 2)+ right('0' + ltrim(str(DAY(getdate()))), 2)," & _
                                         wagenInfo.wag_id & "," & chauf.chf_id & ")"
 
             Try

@@ -82,9 +82,8 @@ Partial Public Class Garvolio
             Dim cmdPlanning As New SqlCommand(Query, cnGarvolio)
 
             ' One parameter list serves all three statements, so a parameter added for INSERT or
-            ' UPDATE must be added here once. A property left Nothing is not sent as NULL.
-            ' SqlClient then reports the parameter as not supplied, and the whole call returns -1.
-            ' Only DBNull.Value becomes a database NULL.
+            ' UPDATE must be added here once. A text property left Nothing is sent as an empty
+            ' string below, as SqlClient would otherwise report the parameter as not supplied.
             cmdPlanning.Parameters.Add("@pla_bdr_id", SqlDbType.Int).Value = Trip.pla_bdr_id
             ' SqlDbType.DateTime covers the SQL datetime range, which starts in the year 1753. A
             ' .NET DateTime left at its default of year 1 falls below that range. The statement
@@ -289,6 +288,9 @@ Partial Public Class Garvolio
             ' sent as an empty string so the parameter always has a value. The 4000 size cuts
             ' longer keys to that length.
             cmdPlanning.Parameters.Add("@pla_where_temp", SqlDbType.NVarChar, 4000).Value = If(GarvolioKey, "")
+            For Each Parameter As SqlParameter In cmdPlanning.Parameters
+                If Parameter.Value Is Nothing Then Parameter.Value = ""
+            Next
 
             If Trip.ResultActioncode = 1 Then
                 ' ExecuteNonQuery returns the affected row count, normally 1 for an insert. If a

@@ -30,6 +30,8 @@ Public Class CarAndDriverTests
         Assert.Equal("6", Db.Scalar("select count(*) from GPS where gps_imei = '356938035643811'"))
         Dim busy = Ask("UpdateGarvolioDriverStatus", "CarIMEI", "356938035643810", "CarGPS", Gps("52.3735", "4.8920"), "DriverStatus", "OD1", "DriverID", 5001)
         Assert.Equal("PENDING SERVICE", Field(busy, "ResultMessage"))
+        Assert.Equal("INVALID IMEI", Field(Ask("UpdateGarvolioDriverStatus", "CarIMEI", "000", "CarGPS", Gps("52.3735", "4.8920"), "DriverStatus", "OD1", "DriverID", 5001), "ResultMessage"))
+        Assert.Equal("DRIVER NOT FOUND", Field(Ask("UpdateGarvolioDriverStatus", "CarIMEI", "356938035643809", "CarGPS", Gps("52.3735", "4.8920"), "DriverStatus", "OD1", "DriverID", 9999), "ResultMessage"))
     End Sub
 
     <Fact>
@@ -78,7 +80,9 @@ Public Class CarAndDriverTests
         Dim driver = Ask("RequestGarvolioDriverInfo", "DriverID", 4711)
         Assert.Equal({"201", "Piet", "Jansen", "0"}, {Field(driver, "chf_id"), Field(driver, "chf_voornaam"), Field(driver, "chf_naam"), Field(driver, "Resultcode")})
         Assert.Equal("-1", Field(Ask("RequestGarvolioDriverInfo", "DriverID", 9999), "Resultcode"))
+        Db.Rows("update Wagens set wag_lopers = null where wag_id = 101")
         Dim sheet = Ask("RequestGarvolioDriverSheetInfo", "IMEI", "356938035643809", "DriverID", 4711)
+        Db.Rows("update Wagens set wag_lopers = 4 where wag_id = 101")
         Assert.Equal({"1", "201"}, {Field(sheet, "lsn_id"), Field(sheet, "lsn_chf_id")})
         Assert.Equal({"1"}, Names(Ask("RequestGarvolioDriverSheetsInfo", "IMEI", "356938035643809", "DriverID", 4711), Ns + "lsn_id"))
     End Sub

@@ -12,5 +12,8 @@ Public Class ServiceTests
     <Fact>
     Public Sub CheckGarvolioPathRefusesAWrongPincode()
         Assert.Equal("Wrong pincode", Soap.Call("CheckGarvolioPath", "Pincode", "0000").Value)
+        Dim location As String = Soap.Call("CheckGarvolioPath", "Pincode", "<PINCODE>").Value
+        Assert.Contains("Initial Catalog=garvolio", location)
+        Assert.DoesNotContain("Password", location)
     End Sub
 End Class

@@ -56,6 +56,9 @@ Public Class TripProgressTests
 
     <Fact>
     Public Sub TripTimeStatusStoresTimesAmountsAndTaxibons()
+        ' Trip 8 runs on car 102: another car's report leaves it as it is.
+        Ask("UpdateGarvolioTripTimeStatus", "CarIMEI", "356938035643809", "CarGPS", Gps("52.3735", "4.8920"), "Trip", Struct("PTime", "pla_id", 8, "pla_status", "K", "pla_cardnumber", "PAS-X"))
+        Assert.Equal({"T", ""}, Db.Values("select pla_status, pla_pasnummer from Planning where pla_id = 8"))
         Ask("UpdateGarvolioTripTimeStatus", "CarIMEI", Imei, "CarGPS", Gps("52.3735", "4.8920"), "Trip", Struct("PTime", "pla_id", 8, "pla_status", "K", "pla_cardnumber", "PAS-1", "pla_tijdstip_actie", "2026-12-20T13:05:00", "pla_oph_latitude", "52.3735"))
         Assert.Equal({"K", "PAS-1", "12", "2026-12-20 13:05"}, Db.Values("select pla_status, pla_pasnummer, pla_soap_status, pla_tijdstip_bestemmen from Planning where pla_id = 8"))
         Ask("UpdateGarvolioTripTimeStatusV2", "CarIMEI", Imei, "CarGPS", Gps("52.3735", "4.8920"), "Trip", Struct("PTripAmounts", "pla_id", 8, "pla_status", "W"))

@@ -30,8 +30,9 @@ insert into portaal (por_id, por_inlogcode, por_paswoord, por_actief, por_leerli
 insert into Dossiers (dos_id, dos_debiteur, dos_bdr_id, dos_omschrijving, dos_status, dos_status_planning, dos_aanmaakdatum, dos_sluitverwacht, dos_sluitdatum, dos_betalende,
   dos_betalende_naam, dos_betalende_voornaam, dos_betalende_adres, dos_betalende_huisnummer, dos_betalende_postcode, dos_betalende_stad, dos_betalende_land, dos_budget, dos_realisatie, dos_sub_omschrijving)
   values (501, 302, 1, 'Schoolvervoer', 0, 1, '2026-09-01', '2027-07-01', '2027-07-15', 302, 'de Boer', 'Kees', 'Damrak', '5', '1012 LG', 'Amsterdam', 'NL', 2500.00, 812.50, 'Schooljaar 2026');
+insert into Dossiers (dos_id, dos_debiteur, dos_bdr_id, dos_omschrijving, dos_status, dos_status_planning, dos_aanmaakdatum, dos_sluitverwacht, dos_sluitdatum) values (502, 303, 1, 'Dagbesteding', 0, 1, '2026-09-01', '2027-07-01', '2027-07-15');
 GO
-insert into Planning (pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (1, 'W', 12, 9001, '000', '');
+insert into Planning (pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (1, 'W', 12, 9001, '501', '');
 insert into Planning (pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (1, 'W', 12, 9002, '000', '');
 insert into Planning (pla_bdr_id, pla_status, pla_taxis, pla_extern_ritnummer, pla_eigenaar, pla_opmerking) values (1, 'K', 12, 9003, '000', '');
 GO
@@ -44,7 +45,7 @@ insert into Planning (pla_bdr_id, pla_extern_ritnummer, pla_datum, pla_tijdstip,
   pla_pasnummer, pla_odo_start, pla_odo_stop, pla_status, pla_planning, pla_planning_taxis, pla_planning_chauffeur, pla_route, pla_van, pla_naar,
   pla_eigenaar, pla_lsn, pla_wagen, pla_chauffeur, pla_taxis, pla_reiziger, pla_soap_status)
 values (1, 9010, '2026-12-20', '2026-12-20 09:00', '2026-12-20 09:05', '2026-12-20 09:30',
-  'Dam', '1', '', '1012 JS', 'Amsterdam', 'Coolsingel', '40', '', '3011 AD', 'Rotterdam',
+  'Dam', '1', '', '1012 JS', 'Amsterdam', 'Coolsingel', '40', null, '3011 AD', 'Rotterdam',
   'Graag bellen', 0, 0, 0, 'P', 'T', 'Kees de Boer', 121.00, 21.00, 21, 100.00,
   '', 1000, 1075, 'V', 0, 0, 0, 0, 0, 0,
   '000', 1, 101, 201, 12, 301, 13);
@@ -70,6 +71,8 @@ insert into TaxisNet (tax_bedrijfsnaam, tax_stad, tax_postcode, tax_provincie, t
   values ('Taxi Utrecht', 'Utrecht', '3511 AA', 'Utrecht', 'NL', 0, 1, '2030-01-01', 2, '0302300400', 'info@tcu.example', 'http://127.0.0.1:8080/Garvolio.asmx', '0', '2');
 insert into TaxisNet (tax_bedrijfsnaam, tax_stad, tax_postcode, tax_provincie, tax_land, tax_target, tax_actief, tax_vervaldatum, tax_type, tax_tel_centrale, tax_email_centrale, tax_soap_adres, tax_subcentrale, tax_methode)
   values ('Taxi Rotterdam', 'Rotterdam', '3011 AA', 'Zuid-Holland', 'NL', 0, 1, '2020-01-01', 2, '0104626060', 'info@rtc.example', '', '0', '1');
+insert into TaxisNet (tax_bedrijfsnaam, tax_stad, tax_postcode, tax_provincie, tax_land, tax_target, tax_actief, tax_vervaldatum, tax_type, tax_tel_centrale, tax_email_centrale, tax_soap_adres, tax_subcentrale, tax_methode)
+  values ('Taxi Brussel', 'Brussel', 'B-1000', 'Brussel', 'BE', 0, 1, '2030-01-01', 1, '022682020', 'info@tbx.example', '', '0', '1');
 GO
 update Constanten set con_mobile_actief = 1, con_mobile_start = '1900-01-01 07:30', con_mobile_eindtijd = '1900-01-01 23:15' where con_bdr_id = 1;
 insert into Nieuwsberichten (nie_bericht, nie_code, nie_datum, nie_actief, nie_tos) values ('Winterdienst actief', 1, '2026-12-01', 1, 'FFFFFFFFFF');
