@@ -189,7 +189,7 @@ Partial Public Class Garvolio
                 ncmd.Parameters.Add("@rei_bellen", SqlDbType.Int).Value = Customer.rei_bellen
 
                 ncmd.Parameters.Add("@rei_id", SqlDbType.Int).Value = Customer.rei_id
-                ' Returns 0 when no row has this rei_id. The message still reads "UPDATED", so
+                ' Returns 0 when no row has this rei_taxis. The message still reads "UPDATED", so
                 ' callers must check for ResultCode 0.
                 okay.ResultCode = ncmd.ExecuteNonQuery()
                 okay.ResultMessage = "UPDATED"
