@@ -33,9 +33,10 @@ Public Class TripBookingTests
         Assert.Equal("PARTNER1", Db.Scalar("select pla_eigenaar from Planning where pla_extern_ritnummer = 7201"))
         Assert.Equal("INSERTED", Field(Ask("InsertGarvolioOwnedTrip", "Owner", "PARTNER1", "Trip", Struct("GarvolioPlanning", "pla_bdr_id", 1, "pla_extern", 7202, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Spui")), "ResultMessage"))
         Dim id As String = Db.Scalar("select pla_id from Planning where pla_extern_ritnummer = 7201")
-        Dim moved = Struct("GarvolioPlanning", "pla_id", id, "pla_bdr_id", 1, "pla_extern", 7201, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Plein")
+        Dim moved = Struct("GarvolioPlanning", "pla_id", id, "pla_bdr_id", 1, "pla_extern", 7201, "pla_taxis", 12, "pla_status", "W", "pla_ophstraat", "Plein", "pla_eind_stad", "Delft")
         Dim updated = Ask("InsertGarvolioOwnedTrip", "Owner", "PARTNER1", "Trip", moved)
         Assert.Equal({"1", "UPDATED"}, {Field(updated, "ResultCode"), Field(updated, "ResultMessage")})
+        Assert.Equal("Delft", Db.Scalar("select pla_eind_stad from Planning where pla_extern_ritnummer = 7201"))
         Assert.Equal({"Plein", "Spui"}, {Db.Scalar("select pla_ophstraat from Planning where pla_extern_ritnummer = 7201"), Db.Scalar("select pla_ophstraat from Planning where pla_extern_ritnummer = 7202")})
     End Sub
 
