@@ -7,7 +7,7 @@ Imports System.Diagnostics
 Partial Public Class Garvolio
     Inherits System.Web.Services.WebService
 
-#Region "shared webmethods"
+#Region "Car, terminal, zip and station lookups"
 
     Private Function CheckCarImei(ByVal Imei As String) As GarvolioWagen
         CheckCarImei = Nothing

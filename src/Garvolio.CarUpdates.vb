@@ -7,9 +7,6 @@ Imports System.Data.SqlClient
 Partial Public Class Garvolio
     Inherits System.Web.Services.WebService
 
-#Region "Globals"
-#End Region
-
 #Region "Soap Services"
 
 #Region "Trip Functions"

@@ -12,8 +12,6 @@ Imports System.Math
 Partial Public Class Garvolio
     Inherits System.Web.Services.WebService
 
-    'Plannings
-
 #Region "Insert Trip(Dossier)"
     <WebMethod(Description:="Insert or update trip record from dossier in Taxis Garvolio database")> _
     Public Function InsertGarvolioTripFromDossier(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal Trip As GarvolioPlanningDossier) As GarvolioConfirmation

@@ -9,7 +9,7 @@ Imports System.Security.Cryptography
 Partial Public Class Garvolio
     Inherits System.Web.Services.WebService
 
-#Region "Webservice structures"
+#Region "Tariff and ticket information"
     Private Function CheckTariffInfo(ByVal isok As Boolean) As GarvolioTariffInfo()
         Dim MyArr() As GarvolioTariffInfo
         Dim conn As New SqlConnection
@@ -246,5 +246,5 @@ Partial Public Class Garvolio
             conn.Close()
         End Try
     End Function
-#End Region 'Webservice structures
+#End Region
 End Class

@@ -12,7 +12,7 @@ Partial Public Class Garvolio
     Inherits System.Web.Services.WebService
 
 
-#Region "UTIL - garvolioTripStatusInfo"
+#Region "Trip status information"
     ''' <summary>
     ''' Returns the first planning row whose pla_id equals TripID. Resultcode stays -1 with "FAILED"
     ''' unless a row is read, so callers must check Resultcode before using the trip fields.
@@ -133,7 +133,7 @@ Partial Public Class Garvolio
 #End Region
 
 
-#Region "UTIL - garvolioGetLedgerCodes"
+#Region "Ledger codes"
     ''' <summary>
     ''' Returns the active ledger codes, ordered by gro_zoeker. When isok is False it returns one
     ''' element with Resultcode -1 instead.
@@ -211,7 +211,7 @@ Partial Public Class Garvolio
 #End Region
 
 
-#Region "garvolioUpdateDriverSheet"
+#Region "Driver sheets"
     ''' <summary>
     ''' Reads one driver sheet with lsn_status 0 for this vehicle and driver pair. Resultcode stays
     ''' -1 when none exists.
@@ -402,7 +402,7 @@ Partial Public Class Garvolio
 #End Region
 
 
-#Region "UTIL - garvolioGetAuthenticationInfo"
+#Region "Driver and car lookups"
     ''' <summary>
     ''' Looks up the first active driver whose chf_taxis equals the given dispatch number. The value
     ''' is sent as a parameter, not concatenated into the SQL.

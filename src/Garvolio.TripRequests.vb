@@ -13,12 +13,6 @@ Imports System.Data.OleDb
 Partial Public Class Garvolio
     Inherits System.Web.Services.WebService
 
-#Region " private vars "
-
-#End Region
-
-#Region " Webservice Constructor "
-
 #Region " Methods "
 
     <WebMethod(Description:="Request mobile trips by driversheet from Taxis Garvolio server (limited dataset)")> Public Function RequestGarvolioMobileTripsByDriverSheet(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal TotalRecords As Integer, ByVal DriverSheetID As Integer) As DataSet
@@ -264,8 +258,6 @@ Partial Public Class Garvolio
             Return ThisConfirmation
         End Try
     End Function
-
-#End Region
 
 #End Region
 

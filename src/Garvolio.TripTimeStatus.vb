@@ -12,7 +12,7 @@ Imports System.Web
 Partial Public Class Garvolio
     Inherits System.Web.Services.WebService
 
-#Region "Metertrip Changes (4)"
+#Region "Meter trips"
     <WebMethod(Description:="Update triptime, amount, odometer and status in Taxis Garvolio database")> _
     Public Function UpdateGarvolioTripTimeStatusV2(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal CarIMEI As String, ByVal CarGPS As GarvolioGPS, ByVal Trip As PTripAmounts) As GarvolioConfirmation
         Dim MetersNormal As Integer

@@ -66,7 +66,7 @@ Partial Public Class Garvolio
             "Taxibon: " & Trip.pla_taxibon
         If (System.Diagnostics.EventLog.SourceExists(eventlog) = False) Then
             System.Diagnostics.EventLog.CreateEventSource(eventlog, eventsource)
-            'defines the logsource as Taxis Garvolio Website within the eventlog Taxis Garvolio Soap Server
+            'registers the source Taxis Garvolio Soap Server within the event log of the same name
         End If
         System.Diagnostics.EventLog.WriteEntry(eventlog, logline, EventLogEntryType.Information, 234)
 
@@ -83,11 +83,11 @@ Partial Public Class Garvolio
             localityname = GPSAddress.LocalityName
         End If
 
-        'update rstate?
+        'update the trip
         Dim tsql As String
         tsql = ""
 
-        ' connect to the database based on ccmrm table
+        ' connect to the database
         Dim conn As New SqlClient.SqlConnection
         Try
             conn.ConnectionString = BuildServiceConnectionString()
@@ -165,7 +165,7 @@ Partial Public Class Garvolio
         Dim currentcar As New GarvolioWagen
         currentcar = CheckImei(CarIMEI)
         Dim carstateconnection As New SqlClient.SqlConnection
-        '    ' connect to the database based on ccmrm table
+        ' connect to the database
         carstateconnection.ConnectionString = BuildServiceConnectionString()
         Dim conn2 As SqlClient.SqlConnection = carstateconnection
         tsql = ""
@@ -261,7 +261,7 @@ Partial Public Class Garvolio
             "Ritnummer: " & TripID & vbNewLine
         If (System.Diagnostics.EventLog.SourceExists(eventlog) = False) Then
             System.Diagnostics.EventLog.CreateEventSource(eventlog, eventsource)
-            'defines the logsource as Taxis Garvolio Website within the eventlog Taxis Garvolio Soap Server
+            'registers the source Taxis Garvolio Soap Server within the event log of the same name
         End If
         System.Diagnostics.EventLog.WriteEntry(eventlog, logline, EventLogEntryType.Information, 234)
 
@@ -317,7 +317,7 @@ Partial Public Class Garvolio
             "Ritnummer: " & TripID & vbNewLine
         If (System.Diagnostics.EventLog.SourceExists(eventlog) = False) Then
             System.Diagnostics.EventLog.CreateEventSource(eventlog, eventsource)
-            'defines the logsource as Taxis Garvolio Website within the eventlog Taxis Garvolio Soap Server
+            'registers the source Taxis Garvolio Soap Server within the event log of the same name
         End If
         System.Diagnostics.EventLog.WriteEntry(eventlog, logline, EventLogEntryType.Information, 234)
 
