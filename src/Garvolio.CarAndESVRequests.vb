@@ -29,8 +29,8 @@ Partial Public Class Garvolio
             result.ResultMessage = "USER NOT FOUND"
             Return result
         End If
-        Dim CarCatchingInfo As New GarvolioCarInfo
-        Dim DriverCatchingInfo As New GarvolioDriverInfo
+        Dim CarInfo As New GarvolioCarInfo
+        Dim DriverInfo As New GarvolioDriverInfo
         Dim cnDatabase As New SqlConnection
         Dim cmDatabase As New SqlCommand
         Dim sql As String
@@ -49,41 +49,41 @@ Partial Public Class Garvolio
 
             ' TOP 1 means this loop runs at most once.
             While sdrReader.Read()
-                CarCatchingInfo.wag_id = sdrReader.Item(0)
-                CarCatchingInfo.wag_omschrijving = sdrReader.Item(1)
-                CarCatchingInfo.wag_taxis = sdrReader.Item(2)
-                CarCatchingInfo.wag_kenteken = sdrReader.Item(3)
-                CarCatchingInfo.wag_imei = sdrReader.Item(4)
-                CarCatchingInfo.wag_apk = sdrReader.Item(5)
-                CarCatchingInfo.wag_vergunning = sdrReader.Item(6)
-                CarCatchingInfo.wag_model = sdrReader.Item(7)
-                CarCatchingInfo.wag_merk = sdrReader.Item(8)
-                CarCatchingInfo.wag_apk_datum = sdrReader.Item(9)
-                CarCatchingInfo.wag_taxameter_keuring = sdrReader.Item(10)
-                CarCatchingInfo.wag_bct_keuring = sdrReader.Item(11)
-                CarCatchingInfo.wag_bct_activering = sdrReader.Item(12)
-                CarCatchingInfo.wag_bct_identificatie = sdrReader.Item(13)
-                CarCatchingInfo.wag_lopers = sdrReader.Item(14)
-                CarCatchingInfo.wag_rollers = sdrReader.Item(15)
-                CarCatchingInfo.wag_type = sdrReader.Item(16)
-                CarCatchingInfo.wag_bdr_id = sdrReader.Item(17)
-                CarCatchingInfo.Resultcode = 0
-                CarCatchingInfo.ResultMessage = "SUCCESS"
+                CarInfo.wag_id = sdrReader.Item(0)
+                CarInfo.wag_omschrijving = sdrReader.Item(1)
+                CarInfo.wag_taxis = sdrReader.Item(2)
+                CarInfo.wag_kenteken = sdrReader.Item(3)
+                CarInfo.wag_imei = sdrReader.Item(4)
+                CarInfo.wag_apk = sdrReader.Item(5)
+                CarInfo.wag_vergunning = sdrReader.Item(6)
+                CarInfo.wag_model = sdrReader.Item(7)
+                CarInfo.wag_merk = sdrReader.Item(8)
+                CarInfo.wag_apk_datum = sdrReader.Item(9)
+                CarInfo.wag_taxameter_keuring = sdrReader.Item(10)
+                CarInfo.wag_bct_keuring = sdrReader.Item(11)
+                CarInfo.wag_bct_activering = sdrReader.Item(12)
+                CarInfo.wag_bct_identificatie = sdrReader.Item(13)
+                CarInfo.wag_lopers = sdrReader.Item(14)
+                CarInfo.wag_rollers = sdrReader.Item(15)
+                CarInfo.wag_type = sdrReader.Item(16)
+                CarInfo.wag_bdr_id = sdrReader.Item(17)
+                CarInfo.Resultcode = 0
+                CarInfo.ResultMessage = "SUCCESS"
             End While
             sdrReader.Close()
         Finally
             cnDatabase.Close()
         End Try
-        DriverCatchingInfo = CheckDriverInfo(DriverID)
+        DriverInfo = CheckDriverInfo(DriverID)
 
 
-        Dim CarSheetCatchingInfo As GarvolioDriverSheetInfo
+        Dim CarSheetInfo As GarvolioDriverSheetInfo
         ' Only wag_id from the car read above reaches the response. If no active car matched,
-        ' CarCatchingInfo keeps its initial values and the sheet is looked up with that id.
-        CarSheetCatchingInfo = CheckDriverSheetInfoByCarNumber(CarCatchingInfo.wag_id)
+        ' CarInfo keeps its initial values and the sheet is looked up with that id.
+        CarSheetInfo = CheckDriverSheetInfoByCarNumber(CarInfo.wag_id)
 
         ' Resultcode and ResultMessage here come from the sheet lookup, not from the car query.
-        Return CarSheetCatchingInfo
+        Return CarSheetInfo
     End Function
 
 
@@ -225,10 +225,10 @@ Partial Public Class Garvolio
             Dim TaxisnetFields As String
 
 
-            Dim wherecause As String
+            Dim WhereClause As String
             sqlSelect = ""
             TaxisnetFields = ""
-            wherecause = ""
+            WhereClause = ""
             Dim locationPostalCode As Integer = 0
             ' Only the first four characters count, so "1012 AB" gives 1012. A missing or
             ' non-numeric code gives 0, which switches the query to matching on the locality name.
@@ -244,12 +244,12 @@ Partial Public Class Garvolio
                 ' date apply to every match. The postal branch has no tax_target check: with
                 ' postal code 1012, every centre whose first four postcode digits fall in 912 to
                 ' 1112 matches.
-                wherecause = "(((isnull(try_cast(left(tax_postcode,4) as integer),0) " & " >= (" & locationPostalCode & " - 100)) AND (isnull(try_cast(left(tax_postcode,4) as integer),0) " & " <= (" & locationPostalCode & " + 100)))" & " or ((upper(tax_provincie) = upper(@AdministrativeAreaName)) AND (tax_target=1))" & " or ((upper(tax_land) = upper(@CountryNameCode)) AND (tax_target=2))" & " or (tax_target=3))" & " and (tax_actief = 1)" & " and (tax_vervaldatum >= GETDATE())"
+                WhereClause = "(((isnull(try_cast(left(tax_postcode,4) as integer),0) " & " >= (" & locationPostalCode & " - 100)) AND (isnull(try_cast(left(tax_postcode,4) as integer),0) " & " <= (" & locationPostalCode & " + 100)))" & " or ((upper(tax_provincie) = upper(@AdministrativeAreaName)) AND (tax_target=1))" & " or ((upper(tax_land) = upper(@CountryNameCode)) AND (tax_target=2))" & " or (tax_target=3))" & " and (tax_actief = 1)" & " and (tax_vervaldatum >= GETDATE())"
             Else
-                wherecause = "((tax_stad = @LocalityName) AND (tax_target=0)" & " or ((upper(tax_provincie) = upper(@AdministrativeAreaName)) AND (tax_target=1))" & " or ((upper(tax_land) = upper(@CountryNameCode)) AND (tax_target=2))" & " or (tax_target=3))" & " and (tax_actief = 1)" & " and (tax_vervaldatum >= GETDATE())"
+                WhereClause = "((tax_stad = @LocalityName) AND (tax_target=0)" & " or ((upper(tax_provincie) = upper(@AdministrativeAreaName)) AND (tax_target=1))" & " or ((upper(tax_land) = upper(@CountryNameCode)) AND (tax_target=2))" & " or (tax_target=3))" & " and (tax_actief = 1)" & " and (tax_vervaldatum >= GETDATE())"
             End If
 
-            sqlSelect = "select " & TaxisnetFields & " from taxisnet where " & wherecause & " order by tax_bedrijfsnaam"
+            sqlSelect = "select " & TaxisnetFields & " from taxisnet where " & WhereClause & " order by tax_bedrijfsnaam"
 
             strSource = "Taxis Garvolio Soap Server"
             strLog = "Taxis Garvolio Soap Server"

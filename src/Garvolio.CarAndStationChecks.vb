@@ -18,13 +18,13 @@ Partial Public Class Garvolio
             ' Get Database Connection
             appcon.ConnectionString = BuildServiceConnectionString()
             Dim reader As SqlDataReader
-            Dim sSondQry As String = "select TOP 1 wag_bdr_id, " & _
+            Dim sQuery As String = "select TOP 1 wag_bdr_id, " & _
                                                   "wag_id, " & _
                                                   "wag_imei, " & _
                                                   "isnull(wag_dat_id,0) " & _
                                      "From Wagens where wag_actief=1 AND wag_imei=@imei"
             appcon.Open()
-            com = New SqlCommand(sSondQry, appcon)
+            com = New SqlCommand(sQuery, appcon)
             ' A Nothing argument is sent as an empty string, so it matches only rows whose
             ' wag_imei is empty.
             com.Parameters.AddWithValue("@imei", If(Imei, ""))
@@ -54,7 +54,7 @@ Partial Public Class Garvolio
             ' Get Database Connection
             appcon.ConnectionString = BuildServiceConnectionString()
             Dim reader As SqlDataReader
-            Dim sSondQry As String = "select TOP 1 ter_id, " & _
+            Dim sQuery As String = "select TOP 1 ter_id, " & _
                                      "isnull(ter_debiteur,0), " & _
                                      "isnull(ter_wagen,0), " & _
                                      "isnull(ter_chauffeur,0) " & _
@@ -62,7 +62,7 @@ Partial Public Class Garvolio
                                            "ter_code = @terminal AND " & _
                                            "ter_inlognaam = @logincode AND " & _
                                            "ter_paswoord = @password"
-            Dim myCommand As New SqlCommand(sSondQry, appcon)
+            Dim myCommand As New SqlCommand(sQuery, appcon)
             myCommand.Parameters.AddWithValue("@terminal", If(Terminal, ""))
             myCommand.Parameters.AddWithValue("@logincode", If(Logincode, ""))
             myCommand.Parameters.AddWithValue("@password", If(Password, ""))
@@ -104,7 +104,7 @@ Partial Public Class Garvolio
             ' Get Database Connection
             appcon.ConnectionString = BuildServiceConnectionString()
             Dim reader As SqlDataReader
-            Dim sSondQry As String = "select TOP 1 wag_id, " & _
+            Dim sQuery As String = "select TOP 1 wag_id, " & _
                                                   "isnull(wag_omschrijving,''), " & _
                                                   "isnull(wag_taxis,0), " & _
                                                   "isnull(wag_kenteken,''), " & _
@@ -123,7 +123,7 @@ Partial Public Class Garvolio
                                                   "wag_type " & _
                                                   "From Wagens where wag_actief=1 AND wag_id = " & tinfo.Wagen
             appcon.Open()
-            com = New SqlCommand(sSondQry, appcon)
+            com = New SqlCommand(sQuery, appcon)
             reader = com.ExecuteReader
             ' The index reads below depend on the column order of the select list. Adding or
             ' moving a column means shifting every Item index after it. wag_type is the only
@@ -171,7 +171,7 @@ Partial Public Class Garvolio
             ' When several Straten rows share the postcode and letters, which one TOP 1 returns is
             ' not fixed, because there is no ORDER BY. Only the letter part is a parameter.
             ' ZipCode 1234 becomes "str_wijkcode = 1234" in the text.
-            Dim sSondQry As String = "select TOP 1 str_id, " & _
+            Dim sQuery As String = "select TOP 1 str_id, " & _
                                      "str_wijkcode, " & _
                                      "str_lettercombinatie, " & _
                                      "str_huisnr_van, " & _
@@ -189,7 +189,7 @@ Partial Public Class Garvolio
                                      "str_zone " & _
                                      "From Straten where str_wijkcode = " & ZipCode & " AND str_lettercombinatie=@zipletters"
             appcon.Open()
-            com = New SqlCommand(sSondQry, appcon)
+            com = New SqlCommand(sQuery, appcon)
             com.Parameters.AddWithValue("@zipletters", If(ZipLetters, ""))
             reader = com.ExecuteReader
             ' resultcode stays -1 with FAILED when the postcode is not found. Columns here are not
@@ -230,13 +230,13 @@ Partial Public Class Garvolio
             ' Get Database Connection
             appcon.ConnectionString = BuildServiceConnectionString()
             Dim reader As SqlDataReader
-            Dim sSondQry As String = "select TOP 1 wag_bdr_id, " & _
+            Dim sQuery As String = "select TOP 1 wag_bdr_id, " & _
                                                   "wag_id, " & _
                                                   "wag_imei, " & _
                                                   "isnull(wag_dat_id,0) " & _
                                      "From Wagens where wag_actief=1 AND wag_taxis=@taxiswagen"
             appcon.Open()
-            com = New SqlCommand(sSondQry, appcon)
+            com = New SqlCommand(sQuery, appcon)
             ' Same lookup shape as CheckCarImei but keyed on wag_taxis. A Nothing argument becomes
             ' an empty string.
             com.Parameters.AddWithValue("@taxiswagen", If(TaxisWagen, ""))
@@ -267,10 +267,10 @@ Partial Public Class Garvolio
             Dim reader As SqlDataReader
             ' Reads the setting of company 1 only. No row or a NULL column gives 0. Without TOP,
             ' several rows would leave the last one read.
-            Dim sSondQry As String = "select isnull(con_iphone_zone,0) " & _
+            Dim sQuery As String = "select isnull(con_iphone_zone,0) " & _
                                      "From Constanten where con_bdr_id=1"
             appcon.Open()
-            reader = New SqlCommand(sSondQry, appcon).ExecuteReader
+            reader = New SqlCommand(sQuery, appcon).ExecuteReader
             While reader.Read
                 result = reader.Item(0)
             End While
@@ -303,11 +303,11 @@ Partial Public Class Garvolio
             ' Get Database Connection
             appcon.ConnectionString = BuildServiceConnectionString()
             ' SOAPactiviteit Ophalen
-            Dim sSondQry As String = "select count(*) as Aantal " & _
+            Dim sQuery As String = "select count(*) as Aantal " & _
                                      "From SoapActiviteit where soa_installatiecode=@installatiecode" & _
                                      " AND soa_module = " & PakketCode
             appcon.Open()
-            com = New SqlCommand(sSondQry, appcon)
+            com = New SqlCommand(sQuery, appcon)
             com.Parameters.AddWithValue("@installatiecode", If(InstallatieCode, ""))
             ' Any matching SoapActiviteit row for this installation and module makes the station
             ' known. A count of 0 returns False.
@@ -341,12 +341,12 @@ Partial Public Class Garvolio
             ' Get Database Connection
             appcon.ConnectionString = BuildServiceConnectionString()
             ' SOAPactiviteit Ophalen
-            Dim sSondQry As String = "select count(*) as Aantal " & _
+            Dim sQuery As String = "select count(*) as Aantal " & _
                                      "From SoapActiviteit where soa_installatiecode=@installatiecode" & _
                                      " AND soa_module = " & PakketCode & _
                                      " AND soa_blokkeren=1"
             appcon.Open()
-            com = New SqlCommand(sSondQry, appcon)
+            com = New SqlCommand(sQuery, appcon)
             com.Parameters.AddWithValue("@installatiecode", If(InstallatieCode, ""))
             ' True means at least one row for this installation and module has soa_blokkeren=1. An
             ' unblocked or unknown installation both return False, so pair this with CheckStation
@@ -374,9 +374,9 @@ Partial Public Class Garvolio
             Dim reader As SqlDataReader
             ' COUNT(*) always yields exactly one row, so result is set even when the zone has no
             ' trips. Zone 5 gives "lsn_taxizone =5".
-            Dim sSondQry As String = "SELECT COUNT(*) as Aantal FROM Ritstaten WHERE lsn_status = 0 AND lsn_taxizone =" & Zone
+            Dim sQuery As String = "SELECT COUNT(*) as Aantal FROM Ritstaten WHERE lsn_status = 0 AND lsn_taxizone =" & Zone
             appcon.Open()
-            reader = New SqlCommand(sSondQry, appcon).ExecuteReader
+            reader = New SqlCommand(sQuery, appcon).ExecuteReader
             While reader.Read
                 result = reader.Item(0)
             End While

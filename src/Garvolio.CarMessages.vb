@@ -20,40 +20,40 @@ Partial Public Class Garvolio
         ' Status 0 carries the phone number itself. Statuses 3 and 4 replace it with a fixed Dutch
         ' status text, and 999 takes the remark. Any other status keeps the phone number. This
         ' text becomes the transaction remark.
-        Dim pnum As String = PhoneNumber
+        Dim TransactionRemark As String = PhoneNumber
 
         If Status = 0 Then
-            pnum = PhoneNumber
+            TransactionRemark = PhoneNumber
         End If
 
         If Status = 3 Then
-            pnum = "Oproep werd geplaatst"
+            TransactionRemark = "Oproep werd geplaatst"
         End If
 
         If Status = 4 Then
-            pnum = "Telefoon werd niet opgenomen"
+            TransactionRemark = "Telefoon werd niet opgenomen"
         End If
 
         If Status = 999 Then
-            pnum = Remark
+            TransactionRemark = Remark
         End If
 
         'check login
         If CheckUser(Terminal, Logincode, Password) = False Then
-            Dim pbc As New GarvolioConfirmation
-            With pbc
+            Dim Confirmation As New GarvolioConfirmation
+            With Confirmation
                 .ResultCode = -1
                 .ResultMessage = "USER NOT FOUND"
             End With
-            Return pbc
+            Return Confirmation
             Exit Function
         End If
 
         Dim source As String
-        Dim infoline As String
+        Dim logName As String
         Dim outputlog As String
         source = "Taxis Garvolio Soap Server"
-        infoline = "Taxis Garvolio Soap Server"
+        logName = "Taxis Garvolio Soap Server"
         outputlog = "SendGarvolioSkypeStatus " & vbCrLf & _
         "Terminal: " & Terminal & vbCrLf & _
         "Logincode: " & Logincode & vbCrLf & _
@@ -70,7 +70,7 @@ Partial Public Class Garvolio
         ' same string, so entries go to a log of that name under event ID 234, as in every method
         ' here.
         If Not EventLog.SourceExists(source) Then
-            EventLog.CreateEventSource(source, infoline)
+            EventLog.CreateEventSource(source, logName)
         End If
         EventLog.WriteEntry(source, outputlog, EventLogEntryType.Information, 234)
 
@@ -79,16 +79,16 @@ Partial Public Class Garvolio
         UpdateSoapUser(Terminal, Logincode, CarIMEI, 104, SoapServerVersion, 0)
 
         Try
-            Dim sthewagen As New GarvolioWagen
+            Dim Wagen As New GarvolioWagen
             Dim ritconfirmation As New GarvolioConfirmation
-            sthewagen = CheckImei(CarIMEI)
-            If sthewagen.ID > 0 Then
+            Wagen = CheckImei(CarIMEI)
+            If Wagen.ID > 0 Then
                 ' Status 0 is registered as transaction 100 and every other status as 101, both
-                ' with pnum as the remark.
+                ' with TransactionRemark as the remark.
                 If Status = 0 Then
-                    RegisterTransaction(999, 100, pnum, sthewagen.ID, 0, TripID, 0)
+                    RegisterTransaction(999, 100, TransactionRemark, Wagen.ID, 0, TripID, 0)
                 Else
-                    RegisterTransaction(999, 101, pnum, sthewagen.ID, 0, TripID, 0)
+                    RegisterTransaction(999, 101, TransactionRemark, Wagen.ID, 0, TripID, 0)
                 End If
 
                 ' Status 0 inserts a Skype row with SkypeResultByte 0. ResultCode is the number of
@@ -157,13 +157,13 @@ Partial Public Class Garvolio
 
         'check login
         If CheckUser(Terminal, Logincode, Password) = False Then
-            Dim pbc As New GarvolioConfirmation
-            With pbc
+            Dim Confirmation As New GarvolioConfirmation
+            With Confirmation
                 .ResultCode = -1
                 .ResultMessage = "USER NOT FOUND"
             End With
 
-            Return pbc
+            Return Confirmation
             Exit Function
         End If
 
@@ -196,20 +196,20 @@ Partial Public Class Garvolio
 
         'check login
         If CheckUser(Terminal, Logincode, Password) = False Then
-            Dim pbc As New GarvolioConfirmation
-            With pbc
+            Dim Confirmation As New GarvolioConfirmation
+            With Confirmation
                 .ResultCode = -1
                 .ResultMessage = "USER NOT FOUND"
             End With
-            Return pbc
+            Return Confirmation
             Exit Function
         End If
 
         Dim source As String
-        Dim infoline As String
+        Dim logName As String
         Dim outputlog As String
         source = "Taxis Garvolio Soap Server"
-        infoline = "Taxis Garvolio Soap Server"
+        logName = "Taxis Garvolio Soap Server"
         outputlog = "SendGarvolioTransactionStatus " & vbCrLf & _
         "Terminal: " & Terminal & vbCrLf & _
         "Logincode: " & Logincode & vbCrLf & _
@@ -222,20 +222,20 @@ Partial Public Class Garvolio
         "Status: " & Status & vbCrLf
 
         If Not EventLog.SourceExists(source) Then
-            EventLog.CreateEventSource(source, infoline)
+            EventLog.CreateEventSource(source, logName)
         End If
         EventLog.WriteEntry(source, outputlog, EventLogEntryType.Information, 234)
 
         UpdateSoapUser(Terminal, Logincode, CarIMEI, 104, SoapServerVersion, 0)
 
         Try
-            Dim sthewagen As New GarvolioWagen
+            Dim Wagen As New GarvolioWagen
             Dim ritconfirmation As New GarvolioConfirmation
-            sthewagen = CheckImei(CarIMEI)
-            If sthewagen.ID > 0 Then
+            Wagen = CheckImei(CarIMEI)
+            If Wagen.ID > 0 Then
                 ' Status is passed straight through as the transaction code, unlike the Skype
                 ' call, which maps status to 100 or 101.
-                RegisterTransaction(999, Status, Remark, sthewagen.ID, 0, TripID, 0)
+                RegisterTransaction(999, Status, Remark, Wagen.ID, 0, TripID, 0)
                 ritconfirmation.ResultMessage = "SUCCESS"
                 Return ritconfirmation
             Else
@@ -262,21 +262,21 @@ Partial Public Class Garvolio
     Public Function UndockGarvolioMobileTrip(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal TripID As Integer, ByVal CarGPS As GarvolioGPS, ByVal CarIMEI As String) As GarvolioConfirmation
 
 
-        Dim pbc As New GarvolioConfirmation
+        Dim Confirmation As New GarvolioConfirmation
 
         'check login
         If CheckUser(Terminal, Logincode, Password) = False Then
-            pbc.ResultCode = -1
-            pbc.ResultMessage = "USER NOT FOUND"
-            Return pbc
+            Confirmation.ResultCode = -1
+            Confirmation.ResultMessage = "USER NOT FOUND"
+            Return Confirmation
             Exit Function
         End If
 
         Dim source As String
-        Dim infoline As String
+        Dim logName As String
         Dim outputlog As String
         source = "Taxis Garvolio Soap Server"
-        infoline = "Taxis Garvolio Soap Server"
+        logName = "Taxis Garvolio Soap Server"
         outputlog = "UndockGarvolioMobileTrip " & vbCrLf & _
         "Terminal: " & Terminal & vbCrLf & _
         "Logincode: " & Logincode & vbCrLf & _
@@ -288,7 +288,7 @@ Partial Public Class Garvolio
         "Trip ID: " & TripID & vbCrLf
 
         If Not EventLog.SourceExists(source) Then
-            EventLog.CreateEventSource(source, infoline)
+            EventLog.CreateEventSource(source, logName)
         End If
         EventLog.WriteEntry(source, outputlog, EventLogEntryType.Information, 234)
 
@@ -308,13 +308,13 @@ Partial Public Class Garvolio
             vLocatie = GPSAdres.LocalityName
         End If
 
-        Dim sthewagen As New GarvolioWagen
+        Dim Wagen As New GarvolioWagen
 
-        sthewagen = CheckImei(CarIMEI)
-        If sthewagen.ID = 0 Then
-            pbc.ResultCode = -1
-            pbc.ResultMessage = "NO AUTORISATION"
-            Return pbc
+        Wagen = CheckImei(CarIMEI)
+        If Wagen.ID = 0 Then
+            Confirmation.ResultCode = -1
+            Confirmation.ResultMessage = "NO AUTORISATION"
+            Return Confirmation
         End If
 
         Dim sconnect As New SqlConnection
@@ -329,7 +329,7 @@ Partial Public Class Garvolio
 
         ' Transaction 113 is registered before the update runs, so it is recorded even when the
         ' update fails.
-        RegisterTransaction(999, 113, "SOAP SERVER", sthewagen.ID, 0, TripID, 0)
+        RegisterTransaction(999, 113, "SOAP SERVER", Wagen.ID, 0, TripID, 0)
 
         If Len(sQuery) > 0 Then
             Dim cmd As SqlCommand
@@ -337,22 +337,22 @@ Partial Public Class Garvolio
                 sconnect.Open()
                 cmd = New SqlCommand(sQuery, sconnect)
                 cmd.Parameters.AddWithValue("@TripID", TripID)
-                cmd.Parameters.AddWithValue("@WagenID", sthewagen.ID)
+                cmd.Parameters.AddWithValue("@WagenID", Wagen.ID)
                 cmd.ExecuteNonQuery()
                 ' This answers 1 even when no planning row matched the trip and car.
-                pbc.ResultCode = 1
-                pbc.ResultMessage = "SUCCESS"
+                Confirmation.ResultCode = 1
+                Confirmation.ResultMessage = "SUCCESS"
             Catch ex As Exception
-                pbc.ResultCode = -1
-                pbc.ResultMessage = ex.Message
-                Return pbc
+                Confirmation.ResultCode = -1
+                Confirmation.ResultMessage = ex.Message
+                Return Confirmation
                 Exit Function
             Finally
                 sconnect.Close()
             End Try
         End If
 
-        Return pbc
+        Return Confirmation
 
     End Function
 
@@ -364,10 +364,10 @@ Partial Public Class Garvolio
     Public Function UpdateGarvolioCarGPS(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal CarIMEI As String, ByVal CarGPS As GarvolioGPS, ByVal CarStatus As String, ByVal TripID As Integer) As GarvolioConfirmation
 
         Dim source As String
-        Dim infoline As String
+        Dim logName As String
         Dim outputlog As String
         source = "Taxis Garvolio Soap Server"
-        infoline = "Taxis Garvolio Soap Server"
+        logName = "Taxis Garvolio Soap Server"
         ' This first entry is written before the login check, under the heading CheckUser, so
         ' rejected calls are logged as well. A second entry follows once the login passes.
         outputlog = "CheckUser " & vbCrLf & _
@@ -382,24 +382,24 @@ Partial Public Class Garvolio
         "Trip ID: " & TripID
 
         If Not EventLog.SourceExists(source) Then
-            EventLog.CreateEventSource(source, infoline)
+            EventLog.CreateEventSource(source, logName)
         End If
         EventLog.WriteEntry(source, outputlog, EventLogEntryType.Information, 234)
 
         'check login
         If CheckUser(Terminal, Logincode, Password) = False Then
-            Dim pbc As New GarvolioConfirmation
-            With pbc
+            Dim Confirmation As New GarvolioConfirmation
+            With Confirmation
                 .ResultCode = -1
                 .ResultMessage = "USER NOT FOUND"
             End With
 
-            Return pbc
+            Return Confirmation
             Exit Function
         End If
 
         source = "Taxis Garvolio Soap Server"
-        infoline = "Taxis Garvolio Soap Server"
+        logName = "Taxis Garvolio Soap Server"
         outputlog = "UpdateGarvolioCarGPS " & vbCrLf & _
         "Terminal: " & Terminal & vbCrLf & _
         "Logincode: " & Logincode & vbCrLf & _
@@ -412,7 +412,7 @@ Partial Public Class Garvolio
         "Trip ID: " & TripID
 
         If Not EventLog.SourceExists(source) Then
-            EventLog.CreateEventSource(source, infoline)
+            EventLog.CreateEventSource(source, logName)
         End If
         EventLog.WriteEntry(source, outputlog, EventLogEntryType.Information, 234)
 
@@ -444,21 +444,21 @@ Partial Public Class Garvolio
             cmd.Parameters.Add("@Longitude", SqlDbType.Decimal).Value = CarGPS.Longitude
             cmd.Parameters.Add("@Speed", SqlDbType.Int).Value = CarGPS.Speed
             cmd.ExecuteNonQuery()
-            Dim pbc As New GarvolioConfirmation
-            With pbc
+            Dim Confirmation As New GarvolioConfirmation
+            With Confirmation
                 ' A successful insert answers 0, not the row count.
                 .ResultCode = 0
                 .ResultMessage = "SUCCESS"
             End With
-            Return pbc
+            Return Confirmation
             Exit Function
         Catch ex As Exception
-            Dim pbc As New GarvolioConfirmation
-            With pbc
+            Dim Confirmation As New GarvolioConfirmation
+            With Confirmation
                 .ResultCode = -1
                 .ResultMessage = ex.Message
             End With
-            Return pbc
+            Return Confirmation
             Exit Function
         Finally
             sconnect.Close()
@@ -475,20 +475,20 @@ Partial Public Class Garvolio
 
         'check login
         If CheckUser(Terminal, Logincode, Password) = False Then
-            Dim pbc As New GarvolioConfirmation
-            With pbc
+            Dim Confirmation As New GarvolioConfirmation
+            With Confirmation
                 .ResultCode = -1
                 .ResultMessage = "USER NOT FOUND"
             End With
-            Return pbc
+            Return Confirmation
             Exit Function
         End If
 
         Dim source As String
-        Dim infoline As String
+        Dim logName As String
         Dim outputlog As String
         source = "Taxis Garvolio Soap Server"
-        infoline = "Taxis Garvolio Soap Server"
+        logName = "Taxis Garvolio Soap Server"
         outputlog = "UpdateGarvolioCarZone " & vbCrLf & _
         "Terminal: " & Terminal & vbCrLf & _
         "Logincode: " & Logincode & vbCrLf & _
@@ -500,7 +500,7 @@ Partial Public Class Garvolio
         "Zone: " & Zone
 
         If Not EventLog.SourceExists(source) Then
-            EventLog.CreateEventSource(source, infoline)
+            EventLog.CreateEventSource(source, logName)
         End If
         EventLog.WriteEntry(source, outputlog, EventLogEntryType.Information, 234)
 
@@ -508,10 +508,10 @@ Partial Public Class Garvolio
 
 
         Try
-            Dim sthewagen As New GarvolioWagen
+            Dim Wagen As New GarvolioWagen
             Dim ritconfirmation As New GarvolioConfirmation
-            sthewagen = CheckImei(CarIMEI)
-            If sthewagen.ID > 0 Then
+            Wagen = CheckImei(CarIMEI)
+            If Wagen.ID > 0 Then
 
                 Dim sconnect As New SqlConnection
                 With sconnect
@@ -528,7 +528,7 @@ Partial Public Class Garvolio
                     sconnect.Open()
                     cmd = New SqlCommand(sQuery, sconnect)
                     cmd.Parameters.AddWithValue("@Zone", Zone)
-                    cmd.Parameters.AddWithValue("@WagenID", sthewagen.ID)
+                    cmd.Parameters.AddWithValue("@WagenID", Wagen.ID)
                     ritconfirmation.ResultCode = cmd.ExecuteNonQuery()
                     ritconfirmation.ResultMessage = "SUCCESS"
                     Return ritconfirmation
@@ -564,24 +564,23 @@ Partial Public Class Garvolio
     <WebMethod(Description:="Close dossier on Taxis Garvolio network")> _
     Public Function CloseGarvolioDossier(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal Dossier As Integer) As GarvolioConfirmation
 
-        Dim pbc As New GarvolioConfirmation
+        Dim Confirmation As New GarvolioConfirmation
 
         'check login
         If CheckUser(Terminal, Logincode, Password) = False Then
-            Dim pbc_ As New GarvolioConfirmation
-            With pbc_
+            With Confirmation
                 .ResultCode = -1
                 .ResultMessage = "USER NOT FOUND"
             End With
-            Return pbc_
+            Return Confirmation
             Exit Function
         End If
 
         Dim source As String
-        Dim infoline As String
+        Dim logName As String
         Dim outputlog As String
         source = "Taxis Garvolio Soap Server"
-        infoline = "Taxis Garvolio Soap Server"
+        logName = "Taxis Garvolio Soap Server"
         outputlog = "CloseGarvolioDossier " & vbCrLf & _
         "Terminal: " & Terminal & vbCrLf & _
         "Logincode: " & Logincode & vbCrLf & _
@@ -589,7 +588,7 @@ Partial Public Class Garvolio
         "Dossier: " & Dossier
 
         If Not EventLog.SourceExists(source) Then
-            EventLog.CreateEventSource(source, infoline)
+            EventLog.CreateEventSource(source, logName)
         End If
         EventLog.WriteEntry(source, outputlog, EventLogEntryType.Information, 234)
 
@@ -605,9 +604,9 @@ Partial Public Class Garvolio
             ' CheckDossier runs before the Dossier > 0 test, so the dossier must belong to the
             ' debiteur of this portal login before anything is changed.
             If CheckDossier(Dossier, portaaluser.Debiteur) = False Then
-                pbc.ResultCode = -1
-                pbc.ResultMessage = "NO AUTORISATION"
-                Return pbc
+                Confirmation.ResultCode = -1
+                Confirmation.ResultMessage = "NO AUTORISATION"
+                Return Confirmation
                 Exit Function
             End If
 
@@ -627,30 +626,30 @@ Partial Public Class Garvolio
                     cmd = New SqlCommand(sQuery, sconnect)
                     cmd.Parameters.AddWithValue("@Dossier", Dossier)
                     ' ResultCode is the number of dossier rows updated.
-                    pbc.ResultCode = cmd.ExecuteNonQuery()
-                    pbc.ResultMessage = "SUCCESS"
-                    Return pbc
+                    Confirmation.ResultCode = cmd.ExecuteNonQuery()
+                    Confirmation.ResultMessage = "SUCCESS"
+                    Return Confirmation
                     Exit Function
                 Catch ex As Exception
-                    pbc.ResultCode = -1
-                    pbc.ResultMessage = ex.Message
-                    Return pbc
+                    Confirmation.ResultCode = -1
+                    Confirmation.ResultMessage = ex.Message
+                    Return Confirmation
                     Exit Function
                 Finally
                     sconnect.Close()
                 End Try
             End If
         Catch ex As Exception
-            pbc.ResultCode = -1
-            pbc.ResultMessage = ex.Message
-            Return pbc
+            Confirmation.ResultCode = -1
+            Confirmation.ResultMessage = ex.Message
+            Return Confirmation
             Exit Function
         End Try
 
         ' This is reached only when Dossier is 0 or negative.
-        pbc.ResultCode = -1
-        pbc.ResultMessage = "FAILED"
-        Return pbc
+        Confirmation.ResultCode = -1
+        Confirmation.ResultMessage = "FAILED"
+        Return Confirmation
 
     End Function
 

@@ -298,8 +298,8 @@ Partial Public Class Garvolio
             If Wagen.ID > 0 Then
                 Try
 
-                    Dim StaffDriver As New GarvolioDriverSheetInfo
-                    StaffDriver = CheckDriverSheetInfoByCarNumber(Wagen.ID)
+                    Dim DriverSheet As New GarvolioDriverSheetInfo
+                    DriverSheet = CheckDriverSheetInfoByCarNumber(Wagen.ID)
 
                     Dim GarvolioGeoCoded As New GarvolioGPSLocation
                     ' The geocoder gets the same credentials as the caller. A -1 result stops the
@@ -358,7 +358,7 @@ Partial Public Class Garvolio
                     GarvolioPlanning.pla_taxis = 0
                     ' The driver comes from the sheet found for this car's ID. The same sheet's
                     ' lsn_id is linked to the trip below.
-                    GarvolioPlanning.pla_chauffeur = StaffDriver.lsn_chf_id
+                    GarvolioPlanning.pla_chauffeur = DriverSheet.lsn_chf_id
                     GarvolioPlanning.pla_soap_status = 0
 
                     Confirmation = InsertGarvolioTrip(Terminal, Logincode, Password, GarvolioPlanning)
@@ -386,7 +386,7 @@ Partial Public Class Garvolio
                     ' The latest pla_id for this car is taken to be the trip InsertGarvolioTrip
                     ' just created. Another trip inserted for the same car in between would be
                     ' updated instead.
-                    SqlStr = "update planning set pla_lsn = " & StaffDriver.lsn_id & " where pla_id = (select max(pla_id) As waarde from planning where pla_wagen=" & Wagen.ID & ")"
+                    SqlStr = "update planning set pla_lsn = " & DriverSheet.lsn_id & " where pla_id = (select max(pla_id) As waarde from planning where pla_wagen=" & Wagen.ID & ")"
                     Try
                         sConn.Open()
                         Confirmation.ResultCode = New SqlCommand(SqlStr, sConn).ExecuteNonQuery
@@ -402,7 +402,7 @@ Partial Public Class Garvolio
                     ' Sets the driver sheet to the same 'K' code as pla_status and points it at
                     ' that same latest trip. The Finally still closes the connection after the
                     ' Return.
-                    SqlStr = "update ritstaten set lsn_actie = 'K', lsn_rit = (select max(pla_id) As waarde from planning where pla_wagen=" & Wagen.ID & ") where lsn_id = " & StaffDriver.lsn_id
+                    SqlStr = "update ritstaten set lsn_actie = 'K', lsn_rit = (select max(pla_id) As waarde from planning where pla_wagen=" & Wagen.ID & ") where lsn_id = " & DriverSheet.lsn_id
                     Try
                         sConn.Open()
                         Confirmation.ResultCode = New SqlCommand(SqlStr, sConn).ExecuteNonQuery

@@ -14,16 +14,16 @@ Partial Public Class Garvolio
         ' CHECK PERMISSIONS
 
 
-        Dim barSource As String = "Taxis Garvolio Soap Server"
-        Dim barLogName As String = "Taxis Garvolio Soap Server"
+        Dim LogSource As String = "Taxis Garvolio Soap Server"
+        Dim LogName As String = "Taxis Garvolio Soap Server"
         ' Trip is read here, before the Try block. A Nothing trip raises an exception that reaches
         ' the caller as a SOAP fault rather than as a confirmation.
-        Dim barMessage As String = "InsertGarvolioTripToCentrale " & vbCrLf & "GarvolioOwner: " & GarvolioOwner & vbCrLf & "CarIMEI: " & CarIMEI & vbCrLf & "Trip ID: " & Trip.pla_id
+        Dim LogMessage As String = "InsertGarvolioTripToCentrale " & vbCrLf & "GarvolioOwner: " & GarvolioOwner & vbCrLf & "CarIMEI: " & CarIMEI & vbCrLf & "Trip ID: " & Trip.pla_id
 
         ' Creating an event source needs administrative rights. Any error here is also outside the
         ' Try block. Logging runs before the key check, so rejected calls are logged too.
-        If Not EventLog.SourceExists(barSource) Then EventLog.CreateEventSource(barSource, barLogName)
-        EventLog.WriteEntry(barSource, barMessage, EventLogEntryType.Information, 234)
+        If Not EventLog.SourceExists(LogSource) Then EventLog.CreateEventSource(LogSource, LogName)
+        EventLog.WriteEntry(LogSource, LogMessage, EventLogEntryType.Information, 234)
 
         ' The key check runs before the block list. An unknown partner gets "USER NOT FOUND" even
         ' when its device is also listed.
@@ -51,7 +51,7 @@ Partial Public Class Garvolio
             myDBConnection.ConnectionString = BuildServiceConnectionString()
             myDBConnection.Open()
 
-            Dim pitConfirmation As New GarvolioConfirmation With {.ResultCode = -1, .ResultMessage = "NO TRANSACTION"}
+            Dim Confirmation As New GarvolioConfirmation With {.ResultCode = -1, .ResultMessage = "NO TRANSACTION"}
 
             ' The column list and the VALUES list pair up by position. A new column needs an entry
             ' in both lists plus a matching parameter below.
@@ -157,20 +157,20 @@ Partial Public Class Garvolio
 
             ' A single-row insert normally returns 1. This replaces the -1 set when the
             ' confirmation was created.
-            pitConfirmation.ResultCode = myCmd.ExecuteNonQuery  'min Inserted records equals 1
-            pitConfirmation.ResultMessage = "INSERTED"
+            Confirmation.ResultCode = myCmd.ExecuteNonQuery  'min Inserted records equals 1
+            Confirmation.ResultMessage = "INSERTED"
 
             ' Text type 0 replaces "INSERTED" with the partner's own text. Type 1 appends the
             ' result of CheckTaxisnetTrip for this device. Any other value keeps "INSERTED".
             If GarvolioClient.tcl_tekst_type = 0 Then
-                pitConfirmation.ResultMessage = GarvolioClient.tcl_tekst
+                Confirmation.ResultMessage = GarvolioClient.tcl_tekst
             End If
 
             If GarvolioClient.tcl_tekst_type = 1 Then
-                pitConfirmation.ResultMessage = GarvolioClient.tcl_tekst & " " & CheckTaxisnetTrip(CarIMEI)
+                Confirmation.ResultMessage = GarvolioClient.tcl_tekst & " " & CheckTaxisnetTrip(CarIMEI)
             End If
 
-            Return pitConfirmation
+            Return Confirmation
 
 
         Catch ex As Exception

@@ -67,30 +67,30 @@ Partial Public Class Garvolio
 				sqlcmd.Parameters.AddWithValue("@postcode", If(Zip, ""))
 				Dim dbReader As SqlClient.SqlDataReader
 				dbReader = sqlcmd.ExecuteReader
-				Dim llBoo As Integer = 0
+				Dim Row As Integer = 0
 				While dbReader.Read()
-					If llBoo > UBound(xArray) Then ReDim Preserve xArray(llBoo)
-					xArray(llBoo).Sleutel = dbReader.Item(0)
-					xArray(llBoo).Nummer = dbReader.Item(1)
-					xArray(llBoo).Voornaam = dbReader.Item(2)
-					xArray(llBoo).Tussenvoegsel = dbReader.Item(3)
-					xArray(llBoo).Naam = dbReader.Item(4)
-					xArray(llBoo).Aanhefnaam = dbReader.Item(5)
-					xArray(llBoo).BSN = dbReader.Item(6)
-					xArray(llBoo).Geboortedatum = dbReader.Item(7)
-					xArray(llBoo).Straat = dbReader.Item(8)
-					xArray(llBoo).Huisnummer = dbReader.Item(9)
-					xArray(llBoo).Toevoeging = dbReader.Item(10)
-					xArray(llBoo).Postcode = dbReader.Item(11)
-					xArray(llBoo).Stad = dbReader.Item(12)
-					xArray(llBoo).Land = dbReader.Item(13)
-					xArray(llBoo).Telefoon = dbReader.Item(14)
-					xArray(llBoo).Mobiel = dbReader.Item(15)
-					xArray(llBoo).Rolstoel = dbReader.Item(16)
-					xArray(llBoo).Combineren = dbReader.Item(17)
-					xArray(llBoo).Resultcode = 0
-					xArray(llBoo).ResultMessage = "SUCCESS"
-					llBoo = llBoo + 1
+					If Row > UBound(xArray) Then ReDim Preserve xArray(Row)
+					xArray(Row).Sleutel = dbReader.Item(0)
+					xArray(Row).Nummer = dbReader.Item(1)
+					xArray(Row).Voornaam = dbReader.Item(2)
+					xArray(Row).Tussenvoegsel = dbReader.Item(3)
+					xArray(Row).Naam = dbReader.Item(4)
+					xArray(Row).Aanhefnaam = dbReader.Item(5)
+					xArray(Row).BSN = dbReader.Item(6)
+					xArray(Row).Geboortedatum = dbReader.Item(7)
+					xArray(Row).Straat = dbReader.Item(8)
+					xArray(Row).Huisnummer = dbReader.Item(9)
+					xArray(Row).Toevoeging = dbReader.Item(10)
+					xArray(Row).Postcode = dbReader.Item(11)
+					xArray(Row).Stad = dbReader.Item(12)
+					xArray(Row).Land = dbReader.Item(13)
+					xArray(Row).Telefoon = dbReader.Item(14)
+					xArray(Row).Mobiel = dbReader.Item(15)
+					xArray(Row).Rolstoel = dbReader.Item(16)
+					xArray(Row).Combineren = dbReader.Item(17)
+					xArray(Row).Resultcode = 0
+					xArray(Row).ResultMessage = "SUCCESS"
+					Row = Row + 1
 				End While
 				dbReader.Close()
 				Return xArray
@@ -133,16 +133,16 @@ Partial Public Class Garvolio
 				Dim dbReader As SqlClient.SqlDataReader
 				dbReader = sqlcmd. _
 				   ExecuteReader
-				Dim llBoo As Integer = 0
+				Dim Row As Integer = 0
 				While dbReader.Read()
-					If llBoo > UBound(xArray) Then ReDim Preserve xArray(llBoo)
-					xArray(llBoo).Air_iata = dbReader.Item(0)
-					xArray(llBoo).Air_icao = dbReader.Item(1)
-					xArray(llBoo).Air_omschrijving = dbReader.Item(2)
-					xArray(llBoo).Air_lan_alpha2 = dbReader.Item(3)
-					xArray(llBoo).resultcode = 0
-					xArray(llBoo).resultmessage = "SUCCESS"
-					llBoo = llBoo + 1
+					If Row > UBound(xArray) Then ReDim Preserve xArray(Row)
+					xArray(Row).Air_iata = dbReader.Item(0)
+					xArray(Row).Air_icao = dbReader.Item(1)
+					xArray(Row).Air_omschrijving = dbReader.Item(2)
+					xArray(Row).Air_lan_alpha2 = dbReader.Item(3)
+					xArray(Row).resultcode = 0
+					xArray(Row).resultmessage = "SUCCESS"
+					Row = Row + 1
 				End While
 				dbReader.Close()
 				Return xArray

@@ -131,7 +131,7 @@ Partial Public Class Garvolio
                 xcom.Parameters.AddWithValue("@tra_opmerking", If(Reg_tra_opmerking, String.Empty))
                 xcom.ExecuteNonQuery()
                 RegisterTransaction = True
-            Catch sex As Exception
+            Catch ex As Exception
                 RegisterTransaction = False
             Finally
                 xconn.Close()
@@ -164,7 +164,7 @@ Partial Public Class Garvolio
                 xcom.Parameters.AddWithValue("@tra_opmerking", If(Reg_tra_opmerking, String.Empty))
                 xcom.ExecuteNonQuery()
                 RegisterMaxTripTransaction = True
-            Catch sex As Exception
+            Catch ex As Exception
                 RegisterMaxTripTransaction = False
             Finally
                 xconn.Close()

@@ -9,7 +9,7 @@ Partial Public Class Garvolio
     Private Function CheckCarTypesInfo(ByVal isok As Boolean) As GarvolioCarTypesInfo()
         Dim con As New SqlConnection
         Dim cmd As New SqlCommand
-        Dim strAantal As Integer
+        Dim Aantal As Integer
         Dim query As String
         Dim strWsoId As String
         Dim strWsoOms As String
@@ -20,7 +20,7 @@ Partial Public Class Garvolio
             query = "select count(*) as Aantal From Wagensoorten"
             con.Open()
             cmd = New SqlCommand(query, con)
-            strAantal = cmd.ExecuteScalar()
+            Aantal = cmd.ExecuteScalar()
         Finally
             con.Close()
         End Try
@@ -32,7 +32,7 @@ Partial Public Class Garvolio
             Return objGarvolioInfo
         End If
 
-        ReDim Preserve objGarvolioInfo(strAantal - 1)
+        ReDim Preserve objGarvolioInfo(Aantal - 1)
 
         Try
             Dim iCount As Integer
@@ -69,7 +69,7 @@ Partial Public Class Garvolio
     Private Function CheckCarGPSInformations(ByVal isok As Boolean, ByVal Totalrecords As Integer) As GarvolioCarLocations()
         Dim con As New SqlConnection
         Dim cmd As New SqlCommand
-        Dim strAantal As Integer
+        Dim Aantal As Integer
         Dim query As String
         Dim strWagen As String
         Dim strChauffeur As String
@@ -83,7 +83,7 @@ Partial Public Class Garvolio
             query = "select count(*) as Aantal from Wagens inner join Ritstaten on lsn_wag_id=wag_id and lsn_status=0 inner join Chauffeurs on chf_id=lsn_chf_id inner join GPS on GPS_id= (select max(GPS_id) from GPS where GPS_Imei=wag_imei) where wag_bdr_id=1"
             con.Open()
             cmd = New SqlCommand(query, con)
-            strAantal = cmd.ExecuteScalar()
+            Aantal = cmd.ExecuteScalar()
         Finally
             con.Close()
         End Try
@@ -95,7 +95,7 @@ Partial Public Class Garvolio
             Return objGarvolioInfo
         End If
 
-        ReDim Preserve objGarvolioInfo(strAantal - 1)
+        ReDim Preserve objGarvolioInfo(Aantal - 1)
 
         Try
             Dim iCount As Integer
@@ -139,7 +139,7 @@ Partial Public Class Garvolio
 
         Dim con As New SqlConnection
         Dim cmd As New SqlCommand
-        Dim strAantal As Integer
+        Dim Aantal As Integer
 
 
         Try
@@ -153,9 +153,9 @@ Partial Public Class Garvolio
             con.Open()
             cmd = New SqlCommand(select_cmd, con)
             cmd.Parameters.AddWithValue("@Taxis", Taxis)
-            strAantal = cmd.ExecuteScalar()
+            Aantal = cmd.ExecuteScalar()
 
-            If strAantal > 0 Then
+            If Aantal > 0 Then
                 Return True
             End If
         Finally

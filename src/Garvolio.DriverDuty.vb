@@ -513,10 +513,10 @@ Partial Public Class Garvolio
 
             eventLogMessage = "PST update  " & vbCrLf & "Ritstaat: " & pauzeInfo.lsn_id
 
-            If Not EventLog.SourceExists(eventLogName) Then
-                EventLog.CreateEventSource(eventLogName, eventLogSource)
+            If Not EventLog.SourceExists(eventLogSource) Then
+                EventLog.CreateEventSource(eventLogSource, eventLogName)
             End If
-            EventLog.WriteEntry(eventLogName, eventLogMessage, EventLogEntryType.Information, 234)
+            EventLog.WriteEntry(eventLogSource, eventLogMessage, EventLogEntryType.Information, 234)
 
             ' stap 0; zet actie in Ritstaat van pauze op.
             SQL = ""
@@ -536,10 +536,10 @@ Partial Public Class Garvolio
                 result.ResultMessage = ex.Message
 
                 eventLogMessage = "PST update fout: " & vbCrLf & ex.Message
-                If Not EventLog.SourceExists(eventLogName) Then
-                    EventLog.CreateEventSource(eventLogName, eventLogSource)
+                If Not EventLog.SourceExists(eventLogSource) Then
+                    EventLog.CreateEventSource(eventLogSource, eventLogName)
                 End If
-                EventLog.WriteEntry(eventLogName, eventLogMessage, EventLogEntryType.Warning, 234)
+                EventLog.WriteEntry(eventLogSource, eventLogMessage, EventLogEntryType.Warning, 234)
 
                 Return result
             Finally
@@ -550,10 +550,10 @@ Partial Public Class Garvolio
             SQL = "select top 1 lsn_pau_id as Aantal From Ritstaten where lsn_id =" & pauzeInfo.lsn_id
 
             eventLogMessage = "PST update fout: " & vbCrLf & SQL
-            If Not EventLog.SourceExists(eventLogName) Then
-                EventLog.CreateEventSource(eventLogName, eventLogSource)
+            If Not EventLog.SourceExists(eventLogSource) Then
+                EventLog.CreateEventSource(eventLogSource, eventLogName)
             End If
-            EventLog.WriteEntry(eventLogName, eventLogMessage, EventLogEntryType.Warning, 234)
+            EventLog.WriteEntry(eventLogSource, eventLogMessage, EventLogEntryType.Warning, 234)
 
 
             ' Stays 0 when no sheet row is found. A NULL lsn_pau_id cannot convert to Integer, so
@@ -574,10 +574,10 @@ Partial Public Class Garvolio
                 result.ResultMessage = ex.Message
 
                 eventLogMessage = "PST update fout: " & vbCrLf & ex.Message
-                If Not EventLog.SourceExists(eventLogName) Then
-                    EventLog.CreateEventSource(eventLogName, eventLogSource)
+                If Not EventLog.SourceExists(eventLogSource) Then
+                    EventLog.CreateEventSource(eventLogSource, eventLogName)
                 End If
-                EventLog.WriteEntry(eventLogName, eventLogMessage, EventLogEntryType.Warning, 234)
+                EventLog.WriteEntry(eventLogSource, eventLogMessage, EventLogEntryType.Warning, 234)
 
                 Return result
             Finally
@@ -587,10 +587,10 @@ Partial Public Class Garvolio
             ' stap 2; Registreer eindtijd in Pauzes.
 
             eventLogMessage = "PST update " & vbCrLf & "Pauzerecord: " & Pauzenummer & vbCrLf & "Ritstaat: " & pauzeInfo.lsn_id
-            If Not EventLog.SourceExists(eventLogName) Then
-                EventLog.CreateEventSource(eventLogName, eventLogSource)
+            If Not EventLog.SourceExists(eventLogSource) Then
+                EventLog.CreateEventSource(eventLogSource, eventLogName)
             End If
-            EventLog.WriteEntry(eventLogName, eventLogMessage, EventLogEntryType.Information, 234)
+            EventLog.WriteEntry(eventLogSource, eventLogMessage, EventLogEntryType.Information, 234)
 
             ' Closes the pause whose id PAU step 2 stored on the sheet.
             SQL = "UPDATE PAUZES SET pau_einde=getdate() where pau_id=" & Pauzenummer
@@ -611,10 +611,10 @@ Partial Public Class Garvolio
                 result.ResultMessage = ex.Message
 
                 eventLogMessage = "PST update fout: " & vbCrLf & ex.Message
-                If Not EventLog.SourceExists(eventLogName) Then
-                    EventLog.CreateEventSource(eventLogName, eventLogSource)
+                If Not EventLog.SourceExists(eventLogSource) Then
+                    EventLog.CreateEventSource(eventLogSource, eventLogName)
                 End If
-                EventLog.WriteEntry(eventLogName, eventLogMessage, EventLogEntryType.Warning, 234)
+                EventLog.WriteEntry(eventLogSource, eventLogMessage, EventLogEntryType.Warning, 234)
 
                 Return result
             Finally
@@ -639,10 +639,10 @@ Partial Public Class Garvolio
                 result.ResultMessage = ex.Message
 
                 eventLogMessage = "PST update fout: " & vbCrLf & ex.Message
-                If Not EventLog.SourceExists(eventLogName) Then
-                    EventLog.CreateEventSource(eventLogName, eventLogSource)
+                If Not EventLog.SourceExists(eventLogSource) Then
+                    EventLog.CreateEventSource(eventLogSource, eventLogName)
                 End If
-                EventLog.WriteEntry(eventLogName, eventLogMessage, EventLogEntryType.Warning, 234)
+                EventLog.WriteEntry(eventLogSource, eventLogMessage, EventLogEntryType.Warning, 234)
 
                 Return result
             Finally

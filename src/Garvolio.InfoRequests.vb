@@ -86,31 +86,31 @@ Partial Public Class Garvolio
 
     <WebMethod(Description:="Request dossier information by dossier number")> _
     Public Function RequestGarvolioDossierByID(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal Dossier As Integer) As GarvolioDossier
-        Dim _cai As New GarvolioDossier
-        Dim _ptn As New GarvolioPortaal
-        _cai = New GarvolioDossier
-        _cai = InitDossier(_cai)
+        Dim DossierInfo As New GarvolioDossier
+        Dim Portaal As New GarvolioPortaal
+        DossierInfo = New GarvolioDossier
+        DossierInfo = InitDossier(DossierInfo)
         If Not CheckUser(Terminal, Logincode, Password) Then
-            _cai.Resultcode = -1
-            _cai.ResultMessage = "USER NOT FOUND"
-            Return _cai
+            DossierInfo.Resultcode = -1
+            DossierInfo.ResultMessage = "USER NOT FOUND"
+            Return DossierInfo
         End If
-        _ptn = CheckDebiteurFromPortaal(Logincode, Password)
-        If (_ptn.Debiteur = 0) Then
-            _cai.Resultcode = -1
-            _cai.ResultMessage = "CUSTOMER NOT FOUND"
-            Return _cai
+        Portaal = CheckDebiteurFromPortaal(Logincode, Password)
+        If (Portaal.Debiteur = 0) Then
+            DossierInfo.Resultcode = -1
+            DossierInfo.ResultMessage = "CUSTOMER NOT FOUND"
+            Return DossierInfo
         End If
-        _cai = CheckDossierByID(Dossier)
-        If _cai.dos_id > 0 And _cai.dos_debiteur = _ptn.Debiteur Then
-            _cai.Resultcode = 0
-            _cai.ResultMessage = "SUCCESS"
+        DossierInfo = CheckDossierByID(Dossier)
+        If DossierInfo.dos_id > 0 And DossierInfo.dos_debiteur = Portaal.Debiteur Then
+            DossierInfo.Resultcode = 0
+            DossierInfo.ResultMessage = "SUCCESS"
         Else
-            _cai = InitDossier(_cai)
-            _cai.Resultcode = -1
-            _cai.ResultMessage = "FAILED"
+            DossierInfo = InitDossier(DossierInfo)
+            DossierInfo.Resultcode = -1
+            DossierInfo.ResultMessage = "FAILED"
         End If
-        Return _cai
+        Return DossierInfo
     End Function
 
     <WebMethod(Description:="Request customer information by ID code")> _
@@ -216,10 +216,10 @@ Partial Public Class Garvolio
         Finally
             cn.Close()
         End Try
-        Dim _ds As GarvolioDriverInfo
-        _ds = New GarvolioDriverInfo
-        _ds = CheckDriverInfo(DriverID)
-        Return CheckDriverSheetInfo(_cf.wag_id, _ds.chf_id)
+        Dim DriverInfo As GarvolioDriverInfo
+        DriverInfo = New GarvolioDriverInfo
+        DriverInfo = CheckDriverInfo(DriverID)
+        Return CheckDriverSheetInfo(_cf.wag_id, DriverInfo.chf_id)
     End Function
     <WebMethod(Description:="Request active driversheets information")> _
     Public Function RequestGarvolioDriverSheetsInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal IMEI As String, ByVal DriverID As Integer) As GarvolioDriverSheetInfo()
@@ -266,10 +266,10 @@ Partial Public Class Garvolio
         Finally
             cn.Close()
         End Try
-        Dim _ds As GarvolioDriverInfo
-        _ds = New GarvolioDriverInfo
-        _ds = CheckDriverInfo(DriverID)
-        Return CheckDriverSheetsInfo(_cf.wag_id, _ds.chf_id)
+        Dim DriverInfo As GarvolioDriverInfo
+        DriverInfo = New GarvolioDriverInfo
+        DriverInfo = CheckDriverInfo(DriverID)
+        Return CheckDriverSheetsInfo(_cf.wag_id, DriverInfo.chf_id)
     End Function
     <WebMethod(Description:="Request zip information for a Dutch zipcode")> _
     Public Function RequestGarvolioDutchZipInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal ZipCode As Integer, ByVal ZipLetters As String) As GarvolioZIP

@@ -210,7 +210,7 @@ Partial Public Class Garvolio
 
         ' Log every request
         Dim pLogSource As String = "Taxis Garvolio Soap Server"
-        Dim pLogMessage As String = "Taxis Garvolio Soap Server"
+        Dim pLogName As String = "Taxis Garvolio Soap Server"
         ' The password is written only as asterisks, so the event log never holds it.
         Dim pLogDescription As String = "RequestGarvolioCentrales " +
              vbCrLf + "Terminal: " + Terminal + vbCrLf +
@@ -221,7 +221,7 @@ Partial Public Class Garvolio
         ' The source is registered on first use. All entries here share source name and event ID
         ' 234.
         If EventLog.SourceExists(pLogSource) = False Then
-            EventLog.CreateEventSource(pLogSource, pLogMessage)
+            EventLog.CreateEventSource(pLogSource, pLogName)
         End If
         EventLog.WriteEntry(pLogSource, pLogDescription, EventLogEntryType.Information, 234)
         '\/\/\/\/\/\/\/\
@@ -251,10 +251,10 @@ Partial Public Class Garvolio
                 'Here you put the fields, filters to the select statement
                 SqlSelect = "select " + SqlFields + " from taxisnet where " + SqlFilter + " order by tax_bedrijfsnaam"
                 pLogSource = "Taxis Garvolio Soap Server"
-                pLogMessage = "Taxis Garvolio Soap Server"
+                pLogName = "Taxis Garvolio Soap Server"
                 pLogDescription = "SQL selector " + vbCrLf + SqlSelect
                 If EventLog.SourceExists(pLogSource) = False Then
-                    EventLog.CreateEventSource(pLogSource, pLogMessage)
+                    EventLog.CreateEventSource(pLogSource, pLogName)
                 End If
                 EventLog.WriteEntry(pLogSource, pLogDescription, EventLogEntryType.Information, 234)
                 '\/\/\/\/\/\/\/\
@@ -292,13 +292,13 @@ Partial Public Class Garvolio
 
         ' Log every request
         Dim pLogSource As String = "Taxis Garvolio Soap Server"
-        Dim pLogMessage As String = "Taxis Garvolio Soap Server"
+        Dim pLogName As String = "Taxis Garvolio Soap Server"
         Dim pLogDescription As String = "RequestGarvolioSoapLinkCentrales " +
              vbCrLf + "Terminal: " + Terminal + vbCrLf +
            "Logincode: " + Logincode + vbCrLf +
            "Password: ********" + vbCrLf
         If EventLog.SourceExists(pLogSource) = False Then
-            EventLog.CreateEventSource(pLogSource, pLogMessage)
+            EventLog.CreateEventSource(pLogSource, pLogName)
         End If
         EventLog.WriteEntry(pLogSource, pLogDescription, EventLogEntryType.Information, 234)
         '\/\/\/\/\/\/\/\
@@ -326,10 +326,10 @@ Partial Public Class Garvolio
                 'Here you put the fields, filters to the select statement
                 SqlSelect = "select " + SqlFields + " from taxisnet where " + SqlFilter + " order by tax_bedrijfsnaam"
                 pLogSource = "Taxis Garvolio Soap Server"
-                pLogMessage = "Taxis Garvolio Soap Server"
+                pLogName = "Taxis Garvolio Soap Server"
                 pLogDescription = "SQL selector " + vbCrLf + SqlSelect
                 If EventLog.SourceExists(pLogSource) = False Then
-                    EventLog.CreateEventSource(pLogSource, pLogMessage)
+                    EventLog.CreateEventSource(pLogSource, pLogName)
                 End If
                 EventLog.WriteEntry(pLogSource, pLogDescription, EventLogEntryType.Information, 234)
                 '\/\/\/\/\/\/\/\

@@ -41,13 +41,13 @@ Partial Public Class Garvolio
         Dim myDBConnection As New SqlClient.SqlConnection
         myDBConnection.ConnectionString = BuildServiceConnectionString()
         Dim cnGarvolioDB As SqlClient.SqlConnection = myDBConnection
-        Dim strDBTemp As String = ""
-        strDBTemp = "insert into gps (gps_imei, gps_latitude, gps_longitude, gps_snelheid, gps_datum_utc, gps_statuscode, gos_bdr_id, gps_versie) VALUES (@IMEI, @Latitude , @Longitude , @Speed , getutcdate(), @Status, (select top 1 wag_bdr_id from wagens where wag_imei=@IMEI),'PI-01')"
+        Dim strSQL As String = ""
+        strSQL = "insert into gps (gps_imei, gps_latitude, gps_longitude, gps_snelheid, gps_datum_utc, gps_statuscode, gos_bdr_id, gps_versie) VALUES (@IMEI, @Latitude , @Longitude , @Speed , getutcdate(), @Status, (select top 1 wag_bdr_id from wagens where wag_imei=@IMEI),'PI-01')"
         
         Try
             cnGarvolioDB.Open()
             
-            Dim cmdDBWork As New SqlClient.SqlCommand(strDBTemp, cnGarvolioDB)
+            Dim cmdDBWork As New SqlClient.SqlCommand(strSQL, cnGarvolioDB)
             cmdDBWork.Parameters.Add("@Latitude", SqlDbType.Decimal).Value = CarGPS.Latitude
             cmdDBWork.Parameters.Add("@Longitude", SqlDbType.Decimal).Value = CarGPS.Longitude
             cmdDBWork.Parameters.Add("@Speed", SqlDbType.Int).Value = CarGPS.Speed
@@ -123,18 +123,18 @@ Partial Public Class Garvolio
         EventLog.WriteEntry(sSource, EventMessage, EventLogEntryType.Information, 234)
 
         Dim myDBConnection As New SqlClient.SqlConnection
-        Dim strDBTemp As String = ""
+        Dim strSQL As String = ""
 
         'Check for existing users
         If Not CheckStation(Installatiecode, Pakketcode) Then
             'This is a new workstation
             myDBConnection.ConnectionString = BuildServiceConnectionString()
-            strDBTemp = "insert into SoapActiviteit (soa_installatiecode, soa_module, soa_datum, soa_actie, soa_computer, soa_gebruiker, soa_versie, soa_licentie) values (@installatiecode," & Pakketcode & ", getdate()," & Actie & ",@computer,@gebruiker,@versie, @datum )"
+            strSQL = "insert into SoapActiviteit (soa_installatiecode, soa_module, soa_datum, soa_actie, soa_computer, soa_gebruiker, soa_versie, soa_licentie) values (@installatiecode," & Pakketcode & ", getdate()," & Actie & ",@computer,@gebruiker,@versie, @datum )"
             
             Try
                 myDBConnection.Open()
                 
-                Dim cmdDBWork As New SqlClient.SqlCommand(strDBTemp, myDBConnection)
+                Dim cmdDBWork As New SqlClient.SqlCommand(strSQL, myDBConnection)
                 cmdDBWork.Parameters.Add("@datum", SqlDbType.DateTime).Value = Licentie
                 cmdDBWork.Parameters.Add("@installatiecode", SqlDbType.NVarChar).Value = If(Installatiecode, "")
                 cmdDBWork.Parameters.Add("@computer", SqlDbType.NVarChar).Value = If(Computer, "")
@@ -153,11 +153,11 @@ Partial Public Class Garvolio
         Else
             'This is an old workstation
             myDBConnection.ConnectionString = BuildServiceConnectionString()
-            strDBTemp = "update SoapActiviteit set soa_datum=getdate(), soa_actie=" & Actie & ",soa_computer=@computer,soa_gebruiker=@gebruiker, soa_versie=@versie, soa_licentie=@datum where soa_installatiecode=@installatiecode and soa_module=" & Pakketcode
+            strSQL = "update SoapActiviteit set soa_datum=getdate(), soa_actie=" & Actie & ",soa_computer=@computer,soa_gebruiker=@gebruiker, soa_versie=@versie, soa_licentie=@datum where soa_installatiecode=@installatiecode and soa_module=" & Pakketcode
             
             Try
                 myDBConnection.Open()
-                Dim cmdDBWork As New SqlClient.SqlCommand(strDBTemp, myDBConnection)
+                Dim cmdDBWork As New SqlClient.SqlCommand(strSQL, myDBConnection)
                 cmdDBWork.Parameters.Add("@datum", SqlDbType.DateTime).Value = Licentie
                 cmdDBWork.Parameters.Add("@installatiecode", SqlDbType.NVarChar).Value = If(Installatiecode, "")
                 cmdDBWork.Parameters.Add("@computer", SqlDbType.NVarChar).Value = If(Computer, "")
@@ -206,12 +206,12 @@ Partial Public Class Garvolio
                 myDBConnection.ConnectionString = BuildServiceConnectionString()
                 Dim cnGarvolioDB As SqlClient.SqlConnection = myDBConnection
 
-                Dim strDBTemp As String = ""
-                strDBTemp = "Update coupons set cou_gebruik=getdate(), cou_actief=" & Status & ", cou_rit= " & Trip & " where cou_referentie=@referentie"
+                Dim strSQL As String = ""
+                strSQL = "Update coupons set cou_gebruik=getdate(), cou_actief=" & Status & ", cou_rit= " & Trip & " where cou_referentie=@referentie"
                 
                 Try
                     cnGarvolioDB.Open()
-                    Dim cmdDBWork As New SqlClient.SqlCommand(strDBTemp, cnGarvolioDB)
+                    Dim cmdDBWork As New SqlClient.SqlCommand(strSQL, cnGarvolioDB)
                     cmdDBWork.Parameters.Add("@referentie", SqlDbType.NVarChar).Value = If(Taxibon, "")
                     result.ResultCode = cmdDBWork.ExecuteNonQuery()
                     result.ResultMessage = "SUCCESS"
@@ -257,12 +257,12 @@ Partial Public Class Garvolio
         myDBConnection.ConnectionString = BuildServiceConnectionString()
         Dim cnGarvolioDB As SqlClient.SqlConnection = myDBConnection
 
-        Dim strDBTemp As String = ""
-        strDBTemp = "Update terminals set ter_token=@token, ter_apparaatcode= @apparaatcode where ter_code=@code AND ter_inlognaam=@inlognaam and ter_paswoord=@paswoord"
+        Dim strSQL As String = ""
+        strSQL = "Update terminals set ter_token=@token, ter_apparaatcode= @apparaatcode where ter_code=@code AND ter_inlognaam=@inlognaam and ter_paswoord=@paswoord"
 
         Try
             cnGarvolioDB.Open()
-            Dim cmdDBWork As New SqlClient.SqlCommand(strDBTemp, cnGarvolioDB)
+            Dim cmdDBWork As New SqlClient.SqlCommand(strSQL, cnGarvolioDB)
             cmdDBWork.Parameters.Add("@token", SqlDbType.NVarChar).Value = If(DeviceToken, "")
             cmdDBWork.Parameters.Add("@apparaatcode", SqlDbType.NVarChar).Value = If(DeviceID, "")
             cmdDBWork.Parameters.Add("@code", SqlDbType.NVarChar).Value = If(Terminal, "")

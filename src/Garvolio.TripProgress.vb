@@ -18,11 +18,11 @@ Partial Public Class Garvolio
         End If
         Dim tLog As String = "Taxis Garvolio Soap Server"
         Dim tSource As String = "Taxis Garvolio Soap Server"
-        Dim ErrorMessage As String = "UpdateGarvolioTrip " & vbCrLf & "Terminal: " & Terminal & vbCrLf & "Logincode: " & Logincode & vbCrLf & "Password: ********" & vbCrLf & "CarIMEI: " & CarIMEI & vbCrLf & "GPS Latitude: " & CarGPS.Latitude & vbCrLf & "GPS Longitude: " & CarGPS.Longitude & vbCrLf & "GPS Speed: " & CarGPS.Speed & vbCrLf & "Trip ID: " & TripID & vbCrLf & "Status: " & Status
-        If Not System.Diagnostics.EventLog.SourceExists(tLog) Then
-            System.Diagnostics.EventLog.CreateEventSource(tLog, tSource)
+        Dim EventMessage As String = "UpdateGarvolioTrip " & vbCrLf & "Terminal: " & Terminal & vbCrLf & "Logincode: " & Logincode & vbCrLf & "Password: ********" & vbCrLf & "CarIMEI: " & CarIMEI & vbCrLf & "GPS Latitude: " & CarGPS.Latitude & vbCrLf & "GPS Longitude: " & CarGPS.Longitude & vbCrLf & "GPS Speed: " & CarGPS.Speed & vbCrLf & "Trip ID: " & TripID & vbCrLf & "Status: " & Status
+        If Not System.Diagnostics.EventLog.SourceExists(tSource) Then
+            System.Diagnostics.EventLog.CreateEventSource(tSource, tLog)
         End If
-        System.Diagnostics.EventLog.WriteEntry(tLog, ErrorMessage, System.Diagnostics.EventLogEntryType.Information, 234)
+        System.Diagnostics.EventLog.WriteEntry(tSource, EventMessage, System.Diagnostics.EventLogEntryType.Information, 234)
         UpdateSoapUser(Terminal, Logincode, CarIMEI, 104, SoapServerVersion, 0)
         Dim Location As New GarvolioGPSLocation
         Location = RequestGarvolioAddressFromGPS(Terminal, Logincode, Password, CarGPS.Latitude, CarGPS.Longitude)
@@ -114,11 +114,11 @@ Partial Public Class Garvolio
         End If
         Dim tLog As String = "Taxis Garvolio Soap Server"
         Dim tSource As String = "Taxis Garvolio Soap Server"
-        Dim ErrorMessage As String = "UpdateGarvolioTripTimeStatus " & vbCrLf & "Terminal: " & Terminal & vbCrLf & "Logincode: " & Logincode & vbCrLf & "Password: ********" & vbCrLf & "CarIMEI: " & CarIMEI & vbCrLf & "GPS Latitude: " & CarGPS.Latitude & vbCrLf & "GPS Longitude: " & CarGPS.Longitude & vbCrLf & "GPS Speed: " & CarGPS.Speed & vbCrLf & "Trip ID: " & Trip.pla_id & vbCrLf & "Carnumber: " & Trip.pla_cardnumber & vbCrLf & "Trip status: " & Trip.pla_status & vbCrLf & "Trip timestamp: " & Trip.pla_tijdstip_actie & vbCrLf & "Latitude pickup: " & Trip.pla_oph_latitude & vbCrLf & "Longitude pickup: " & Trip.pla_oph_longitude & vbCrLf & "Latitude destination: " & Trip.pla_best_latitude & vbCrLf & "Longitude destination: " & Trip.pla_best_longitude
-        If Not System.Diagnostics.EventLog.SourceExists(tLog) Then
-            System.Diagnostics.EventLog.CreateEventSource(tLog, tSource)
+        Dim EventMessage As String = "UpdateGarvolioTripTimeStatus " & vbCrLf & "Terminal: " & Terminal & vbCrLf & "Logincode: " & Logincode & vbCrLf & "Password: ********" & vbCrLf & "CarIMEI: " & CarIMEI & vbCrLf & "GPS Latitude: " & CarGPS.Latitude & vbCrLf & "GPS Longitude: " & CarGPS.Longitude & vbCrLf & "GPS Speed: " & CarGPS.Speed & vbCrLf & "Trip ID: " & Trip.pla_id & vbCrLf & "Carnumber: " & Trip.pla_cardnumber & vbCrLf & "Trip status: " & Trip.pla_status & vbCrLf & "Trip timestamp: " & Trip.pla_tijdstip_actie & vbCrLf & "Latitude pickup: " & Trip.pla_oph_latitude & vbCrLf & "Longitude pickup: " & Trip.pla_oph_longitude & vbCrLf & "Latitude destination: " & Trip.pla_best_latitude & vbCrLf & "Longitude destination: " & Trip.pla_best_longitude
+        If Not System.Diagnostics.EventLog.SourceExists(tSource) Then
+            System.Diagnostics.EventLog.CreateEventSource(tSource, tLog)
         End If
-        System.Diagnostics.EventLog.WriteEntry(tLog, ErrorMessage, System.Diagnostics.EventLogEntryType.Information, 234)
+        System.Diagnostics.EventLog.WriteEntry(tSource, EventMessage, System.Diagnostics.EventLogEntryType.Information, 234)
         UpdateSoapUser(Terminal, Logincode, CarIMEI, 104, SoapServerVersion, 0)
         Dim Location As New GarvolioGPSLocation
         Location = RequestGarvolioAddressFromGPS(Terminal, Logincode, Password, CarGPS.Latitude, CarGPS.Longitude)

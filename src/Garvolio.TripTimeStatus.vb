@@ -15,7 +15,7 @@ Partial Public Class Garvolio
 #Region "Meter trips"
     <WebMethod(Description:="Update triptime, amount, odometer and status in Taxis Garvolio database")> _
     Public Function UpdateGarvolioTripTimeStatusV2(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal CarIMEI As String, ByVal CarGPS As GarvolioGPS, ByVal Trip As PTripAmounts) As GarvolioConfirmation
-        Dim MetersNormal As Integer
+        Dim NightStatus As Integer
         Dim result As New GarvolioConfirmation
         If Not CheckUser(Terminal, Logincode, Password) Then
             result.ResultCode = "-1"
@@ -109,10 +109,10 @@ Partial Public Class Garvolio
             SqlCmd1.Parameters.Add("@pla_bedrag_extra", SqlDbType.Decimal).Value = Trip.pla_amount_extra
             SqlCmd1.Parameters.Add("@pla_odometer", SqlDbType.Decimal).Value = Trip.pla_odometer
             SqlCmd1.ExecuteNonQuery()
-            MetersNormal = CheckNightStatus(1)
+            NightStatus = CheckNightStatus(1)
 
-            If Trip.pla_status = "W" And MetersNormal > 0 Then
-                sql = "insert into InterneActies (iac_rit, iac_code) values (" & Trip.pla_id & "," & MetersNormal & ")"
+            If Trip.pla_status = "W" And NightStatus > 0 Then
+                sql = "insert into InterneActies (iac_rit, iac_code) values (" & Trip.pla_id & "," & NightStatus & ")"
                 Dim SqlCmd1a As New SqlCommand(sql, SqlConn)
 
                 SqlCmd1a.ExecuteNonQuery()
@@ -142,22 +142,22 @@ Partial Public Class Garvolio
             SqlConn.Close()
         End Try
 
-        Dim TaxiInTaxiTab As New GarvolioWagen
-        TaxiInTaxiTab = CheckImei(CarIMEI)
+        Dim Wagen As New GarvolioWagen
+        Wagen = CheckImei(CarIMEI)
         Dim SqlOL As SqlConnection = New SqlConnection
         SqlOL.ConnectionString = BuildServiceConnectionString()
         Dim SqlConn2 As SqlConnection = SqlOL
         sql = ""
         If Trip.pla_status = "K" Then
-            sql = "update ritstaten set lsn_actie = 'K' where lsn_status=0 and lsn_wag_id=" & TaxiInTaxiTab.ID
+            sql = "update ritstaten set lsn_actie = 'K' where lsn_status=0 and lsn_wag_id=" & Wagen.ID
         End If
 
         If Trip.pla_status = "V" Then
-            sql = "update ritstaten set lsn_actie = 'B' where lsn_status=0 and lsn_route=0 and lsn_wag_id=" & TaxiInTaxiTab.ID
+            sql = "update ritstaten set lsn_actie = 'B' where lsn_status=0 and lsn_route=0 and lsn_wag_id=" & Wagen.ID
         End If
 
         If Trip.pla_status = "L" Then
-            sql = "update ritstaten set lsn_actie = 'L' where lsn_status=0 and lsn_wag_id=" & TaxiInTaxiTab.ID
+            sql = "update ritstaten set lsn_actie = 'L' where lsn_status=0 and lsn_wag_id=" & Wagen.ID
         End If
 
         If Len(sql) > 0 Then
@@ -314,22 +314,22 @@ Partial Public Class Garvolio
             SqlConn.Close()
         End Try
 
-        Dim TaxiInTaxiTab As New GarvolioWagen
-        TaxiInTaxiTab = CheckImei(CarIMEI)
+        Dim Wagen As New GarvolioWagen
+        Wagen = CheckImei(CarIMEI)
         Dim SqlOL As SqlConnection = New SqlConnection
         SqlOL.ConnectionString = BuildServiceConnectionString()
         Dim SqlConn2 As SqlConnection = SqlOL
         sql = ""
         If Trip.pla_status = "K" Then
-            sql = "update ritstaten set lsn_actie = 'K' where lsn_status=0 and lsn_wag_id=" & TaxiInTaxiTab.ID
+            sql = "update ritstaten set lsn_actie = 'K' where lsn_status=0 and lsn_wag_id=" & Wagen.ID
         End If
 
         If Trip.pla_status = "V" Then
-            sql = "update ritstaten set lsn_actie = 'B' where lsn_status=0 and lsn_route=0 and lsn_wag_id=" & TaxiInTaxiTab.ID
+            sql = "update ritstaten set lsn_actie = 'B' where lsn_status=0 and lsn_route=0 and lsn_wag_id=" & Wagen.ID
         End If
 
         If Trip.pla_status = "L" Then
-            sql = "update ritstaten set lsn_actie = 'L' where lsn_status=0 and lsn_wag_id=" & TaxiInTaxiTab.ID
+            sql = "update ritstaten set lsn_actie = 'L' where lsn_status=0 and lsn_wag_id=" & Wagen.ID
         End If
 
         If Len(sql) > 0 Then

@@ -64,11 +64,11 @@ Partial Public Class Garvolio
             "Latitude destination: " & Trip.pla_best_latitude & vbCrLf & _
             "Longitude destination: " & Trip.pla_best_longitude & vbCrLf & _
             "Taxibon: " & Trip.pla_taxibon
-        If (System.Diagnostics.EventLog.SourceExists(eventlog) = False) Then
-            System.Diagnostics.EventLog.CreateEventSource(eventlog, eventsource)
+        If (System.Diagnostics.EventLog.SourceExists(eventsource) = False) Then
+            System.Diagnostics.EventLog.CreateEventSource(eventsource, eventlog)
             'registers the source Taxis Garvolio Soap Server within the event log of the same name
         End If
-        System.Diagnostics.EventLog.WriteEntry(eventlog, logline, EventLogEntryType.Information, 234)
+        System.Diagnostics.EventLog.WriteEntry(eventsource, logline, EventLogEntryType.Information, 234)
 
         'Registre the soapversion
         UpdateSoapUser(Terminal, Logincode, CarIMEI, 104, SoapServerVersion, 0)
@@ -139,9 +139,9 @@ Partial Public Class Garvolio
 
             Try
                 tsql = "Update planning set pla_retour_rbs=1 where (pla_id = @pla_id)"
-                Dim XMLRetouracknowledgecmd As New SqlClient.SqlCommand(tsql, conn)
-                XMLRetouracknowledgecmd.Parameters.Add("@pla_id", System.Data.SqlDbType.Int).Value = Trip.pla_id
-                XMLRetouracknowledgecmd.ExecuteNonQuery()
+                Dim retourRbsCmd As New SqlClient.SqlCommand(tsql, conn)
+                retourRbsCmd.Parameters.Add("@pla_id", System.Data.SqlDbType.Int).Value = Trip.pla_id
+                retourRbsCmd.ExecuteNonQuery()
                 Confirmation.ResultCode = 1
                 Confirmation.ResultMessage = "UPDATED"
             Catch ex As Exception
@@ -259,11 +259,11 @@ Partial Public Class Garvolio
         eventsource = "Taxis Garvolio Soap Server"
         logline = "DeleteGarvolioTripByInternalID " + vbNewLine + _
             "Ritnummer: " & TripID & vbNewLine
-        If (System.Diagnostics.EventLog.SourceExists(eventlog) = False) Then
-            System.Diagnostics.EventLog.CreateEventSource(eventlog, eventsource)
+        If (System.Diagnostics.EventLog.SourceExists(eventsource) = False) Then
+            System.Diagnostics.EventLog.CreateEventSource(eventsource, eventlog)
             'registers the source Taxis Garvolio Soap Server within the event log of the same name
         End If
-        System.Diagnostics.EventLog.WriteEntry(eventlog, logline, EventLogEntryType.Information, 234)
+        System.Diagnostics.EventLog.WriteEntry(eventsource, logline, EventLogEntryType.Information, 234)
 
         Dim conn As New SqlClient.SqlConnection
         Dim tsql As String
@@ -315,11 +315,11 @@ Partial Public Class Garvolio
         eventsource = "Taxis Garvolio Soap Server"
         logline = "DeleteGarvolioTripByExternalID " + vbNewLine + _
             "Ritnummer: " & TripID & vbNewLine
-        If (System.Diagnostics.EventLog.SourceExists(eventlog) = False) Then
-            System.Diagnostics.EventLog.CreateEventSource(eventlog, eventsource)
+        If (System.Diagnostics.EventLog.SourceExists(eventsource) = False) Then
+            System.Diagnostics.EventLog.CreateEventSource(eventsource, eventlog)
             'registers the source Taxis Garvolio Soap Server within the event log of the same name
         End If
-        System.Diagnostics.EventLog.WriteEntry(eventlog, logline, EventLogEntryType.Information, 234)
+        System.Diagnostics.EventLog.WriteEntry(eventsource, logline, EventLogEntryType.Information, 234)
 
 
         Dim conn As New SqlClient.SqlConnection

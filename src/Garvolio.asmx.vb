@@ -27,22 +27,22 @@ Partial Public Class Garvolio
         ' path or a key.
         Dim strServiceConfigFileName As String = System.AppDomain.CurrentDomain.BaseDirectory & "TaxisGarvolioSoap.dat"
         Dim objReader As StreamReader
-        Dim bCrLf As String = ""
+        Dim line As String = ""
         Try
             If File.Exists(strServiceConfigFileName) Then
                 objReader = File.OpenText(strServiceConfigFileName)
-                ' Each ReadLine overwrites bCrLf, so only the last line of the file is returned.
+                ' Each ReadLine overwrites line, so only the last line of the file is returned.
                 ' An empty file yields "".
                 Do While objReader.Peek <> -1
-                    bCrLf = objReader.ReadLine()
+                    line = objReader.ReadLine()
                 Loop
                 objReader.Close()
             Else
                 ' Callers assign this text directly to SqlConnection.ConnectionString. A missing
                 ' file therefore surfaces there as an exception, not as a connection.
-                bCrLf = "NOT FOUND"
+                line = "NOT FOUND"
             End If
-            BuildServiceConnectionString = bCrLf
+            BuildServiceConnectionString = line
         Catch ex As ArgumentNullException
             BuildServiceConnectionString = ""
         End Try
@@ -54,18 +54,18 @@ Partial Public Class Garvolio
         ' Unlike the function above, the caught case returns "ERROR" rather than "".
         Dim strServiceConfigFileName As String = System.AppDomain.CurrentDomain.BaseDirectory & GarvolioCloudKey & ".dat"
         Dim objReader As StreamReader
-        Dim bCrLf As String = ""
+        Dim line As String = ""
         Try
             If File.Exists(strServiceConfigFileName) Then
                 objReader = File.OpenText(strServiceConfigFileName)
                 Do While objReader.Peek <> -1
-                    bCrLf = objReader.ReadLine()
+                    line = objReader.ReadLine()
                 Loop
                 objReader.Close()
             Else
-                bCrLf = "NOT FOUND"
+                line = "NOT FOUND"
             End If
-            BuildServiceConnectionStringCloud = bCrLf
+            BuildServiceConnectionStringCloud = line
         Catch ex As ArgumentNullException
             BuildServiceConnectionStringCloud = "ERROR"
         End Try
@@ -97,7 +97,7 @@ Partial Public Class Garvolio
     Private Function UpdateSoapUser(ByVal Terminal As String, ByVal Logincode As String, ByVal IMEI As String, ByVal ActieCode As Integer, ByVal Versie As String, ByVal Odometer As Double) As Boolean
         Dim QLocCon As New SqlConnection
         Dim QLocCom As New SqlCommand
-        Dim TrxId As Boolean
+        Dim Success As Boolean
         Dim bUpdate As Boolean
         Try
             QLocCon.ConnectionString = BuildServiceConnectionString()
@@ -155,13 +155,13 @@ Partial Public Class Garvolio
             RWCom.Parameters.AddWithValue("@imei", If(IMEI, ""))
             RWCom.Parameters.AddWithValue("@gebruiker", If(Logincode, ""))
             RWCom.ExecuteNonQuery()
-            TrxId = True
+            Success = True
         Catch ex As Exception
-            TrxId = False
+            Success = False
         Finally
             RWTrx.Close()
         End Try
-        Return TrxId
+        Return Success
     End Function
     '
     Private Function CheckAirportsInfo(ByVal IATACode As String) As BrimeVan.Garvolio.GarvolioAirport
