@@ -92,10 +92,7 @@ Partial Public Class Garvolio
     ''' </summary>
     <WebMethod(Description:="Request active car types information")> _
    Public Function RequestGarvolioCarTypesInfo(Terminal As String, Logincode As String, Password As String) As GarvolioCarTypesInfo()
-        Dim result As New GarvolioCarTypesInfo
         If CheckUser(Terminal, Logincode, Password) = False Then
-            result.Resultcode = -1
-            result.ResultMessage = "USER NOT FOUND"
             ' The array comes from the helper. The flag passes on whether the login succeeded.
             Return CheckCarTypesInfo(False)
         End If
@@ -108,10 +105,7 @@ Partial Public Class Garvolio
     ''' </summary>
     <WebMethod(Description:="Request realtime GPS locations from cars in service")> _
     Public Function RequestGarvolioCarLocations(Terminal As String, Logincode As String, Password As String, TotalRecords As Integer) As GarvolioCarLocations()
-        Dim result As New GarvolioCarLocations
         If CheckUser(Terminal, Logincode, Password) = False Then
-            result.Resultcode = -1
-            result.ResultMessage = "USER NOT FOUND"
             ' The helper receives the login outcome and the requested record count.
             Return CheckCarGPSInformations(False, TotalRecords)
         End If
@@ -218,7 +212,6 @@ Partial Public Class Garvolio
         Try
             Dim cnDatabase As New SqlConnection
             cnDatabase.ConnectionString = BuildServiceConnectionString()
-            Dim conAdminDB = cnDatabase
             Dim sqlSelect As String
             Dim daAdminAdapter As SqlDataAdapter
             Dim dsAdminData As DataSet
@@ -262,7 +255,7 @@ Partial Public Class Garvolio
 
             EventLog.WriteEntry(strSource, strMessage, EventLogEntryType.Information, 234)
 
-            daAdminAdapter = New SqlDataAdapter(sqlSelect, conAdminDB)
+            daAdminAdapter = New SqlDataAdapter(sqlSelect, cnDatabase)
             ' @LocalityName only appears in the locality branch of the WHERE clause.
             If locationPostalCode <= 0 Then
                 daAdminAdapter.SelectCommand.Parameters.AddWithValue("@LocalityName", If(CentralesLocation.LocalityName, ""))

@@ -10,7 +10,6 @@ Partial Public Class Garvolio
 #Region "Car, terminal, zip and station lookups"
 
     Private Function CheckCarImei(ByVal Imei As String) As GarvolioWagen
-        CheckCarImei = Nothing
         Dim appcon As New SqlConnection
         Dim com As New SqlCommand
         Dim result As New GarvolioWagen
@@ -46,9 +45,7 @@ Partial Public Class Garvolio
         End Try
     End Function
     Private Function CheckTerminalInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String) As GarvolioTerminal
-        CheckTerminalInfo = Nothing
         Dim appcon As New SqlConnection
-        Dim com As New SqlCommand
         Dim result As New GarvolioTerminal
         Try
             ' Get Database Connection
@@ -84,10 +81,8 @@ Partial Public Class Garvolio
         Finally
             appcon.Close()
         End Try
-        CheckTerminalInfo = CheckTerminalInfo
     End Function
     Private Function CheckCarInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String) As GarvolioCarInfo
-        CheckCarInfo = Nothing
         Dim appcon As New SqlConnection
         Dim com As New SqlCommand
         Dim tinfo As New GarvolioTerminal
@@ -158,7 +153,6 @@ Partial Public Class Garvolio
         End Try
     End Function
     Private Function CheckZipInfo(ByVal ZipCode As Integer, ByVal ZipLetters As String) As GarvolioZIP
-        CheckZipInfo = Nothing
         Dim appcon As New SqlConnection
         Dim com As New SqlCommand
         Dim result As New GarvolioZIP
@@ -219,10 +213,8 @@ Partial Public Class Garvolio
         Finally
             appcon.Close()
         End Try
-        CheckZipInfo = CheckZipInfo
     End Function
     Private Function CheckCarTaxis(ByVal TaxisWagen As String) As GarvolioWagen
-        CheckCarTaxis = Nothing
         Dim appcon As New SqlConnection
         Dim com As New SqlCommand
         Dim result As New GarvolioWagen
@@ -253,10 +245,8 @@ Partial Public Class Garvolio
         Finally
             appcon.Close()
         End Try
-        CheckCarTaxis = CheckCarTaxis
     End Function
     Private Function CheckShowZone() As Integer
-        CheckShowZone = Nothing
         Dim appcon As New SqlConnection
         Dim com As New SqlCommand
         Dim result As Integer
@@ -280,10 +270,8 @@ Partial Public Class Garvolio
         Finally
             appcon.Close()
         End Try
-        CheckShowZone = CheckShowZone
     End Function
     Private Function CheckStation(ByVal InstallatieCode As String, ByVal PakketCode As Integer) As Boolean
-        CheckStation = Nothing
         Dim appcon As New SqlConnection
         Dim com As New SqlCommand
         Try
@@ -320,10 +308,8 @@ Partial Public Class Garvolio
         Finally
             appcon.Close()
         End Try
-        CheckStation = CheckStation
     End Function
     Private Function CheckStationBlocking(ByVal InstallatieCode As String, ByVal PakketCode As Integer) As Boolean
-        CheckStationBlocking = Nothing
         Dim appcon As New SqlConnection
         Dim com As New SqlCommand
         Try
@@ -360,10 +346,8 @@ Partial Public Class Garvolio
         Finally
             appcon.Close()
         End Try
-        CheckStationBlocking = CheckStationBlocking
     End Function
     Private Function CheckZoneCounter(ByVal Zone As Integer) As Integer
-        CheckZoneCounter = Nothing
         Dim appcon As New SqlConnection
         Dim com As New SqlCommand
         Dim result As Integer
@@ -386,7 +370,6 @@ Partial Public Class Garvolio
         Finally
             appcon.Close()
         End Try
-        CheckZoneCounter = CheckZoneCounter
     End Function
 
 #End Region

@@ -46,7 +46,6 @@ Partial Public Class Garvolio
                 .ResultMessage = "USER NOT FOUND"
             End With
             Return Confirmation
-            Exit Function
         End If
 
         Dim source As String
@@ -111,12 +110,10 @@ Partial Public Class Garvolio
                         ritconfirmation.ResultCode = cmd.ExecuteNonQuery()
                         ritconfirmation.ResultMessage = "SUCCESS"
                         Return ritconfirmation
-                        Exit Function
                     Catch ex As Exception
                         ritconfirmation.ResultCode = -1
                         ritconfirmation.ResultMessage = ex.Message
                         Return ritconfirmation
-                        Exit Function
                     Finally
                         ' Finally runs after the Return inside Try or Catch, so the connection is
                         ' closed on both paths.
@@ -127,7 +124,6 @@ Partial Public Class Garvolio
                     ritconfirmation.ResultCode = 1
                     ritconfirmation.ResultMessage = "SUCCESS"
                     Return ritconfirmation
-                    Exit Function
                 End If
             Else
                 ' An IMEI that gives no car ID above 0 gets NO AUTORISATION. By this point the
@@ -141,7 +137,6 @@ Partial Public Class Garvolio
             ritconfirmation.ResultCode = -1
             ritconfirmation.ResultMessage = ex.Message
             Return ritconfirmation
-            Exit Function
         End Try
 
 
@@ -164,7 +159,6 @@ Partial Public Class Garvolio
             End With
 
             Return Confirmation
-            Exit Function
         End If
 
         UpdateSoapUser(Terminal, Logincode, CarIMEI, 104, SoapServerVersion, 0)
@@ -175,13 +169,11 @@ Partial Public Class Garvolio
             ritconfirmation.ResultMessage = "SUCCESS"
 
             Return ritconfirmation
-            Exit Function
         Catch ex As Exception
             Dim ritconfirmation As New GarvolioConfirmation
             ritconfirmation.ResultCode = -1
             ritconfirmation.ResultMessage = ex.Message
             Return ritconfirmation
-            Exit Function
         End Try
 
 
@@ -202,7 +194,6 @@ Partial Public Class Garvolio
                 .ResultMessage = "USER NOT FOUND"
             End With
             Return Confirmation
-            Exit Function
         End If
 
         Dim source As String
@@ -248,7 +239,6 @@ Partial Public Class Garvolio
             ritconfirmation.ResultCode = -1
             ritconfirmation.ResultMessage = ex.Message
             Return ritconfirmation
-            Exit Function
         End Try
 
 
@@ -269,7 +259,6 @@ Partial Public Class Garvolio
             Confirmation.ResultCode = -1
             Confirmation.ResultMessage = "USER NOT FOUND"
             Return Confirmation
-            Exit Function
         End If
 
         Dim source As String
@@ -346,7 +335,6 @@ Partial Public Class Garvolio
                 Confirmation.ResultCode = -1
                 Confirmation.ResultMessage = ex.Message
                 Return Confirmation
-                Exit Function
             Finally
                 sconnect.Close()
             End Try
@@ -395,7 +383,6 @@ Partial Public Class Garvolio
             End With
 
             Return Confirmation
-            Exit Function
         End If
 
         source = "Taxis Garvolio Soap Server"
@@ -451,7 +438,6 @@ Partial Public Class Garvolio
                 .ResultMessage = "SUCCESS"
             End With
             Return Confirmation
-            Exit Function
         Catch ex As Exception
             Dim Confirmation As New GarvolioConfirmation
             With Confirmation
@@ -459,7 +445,6 @@ Partial Public Class Garvolio
                 .ResultMessage = ex.Message
             End With
             Return Confirmation
-            Exit Function
         Finally
             sconnect.Close()
         End Try
@@ -481,7 +466,6 @@ Partial Public Class Garvolio
                 .ResultMessage = "USER NOT FOUND"
             End With
             Return Confirmation
-            Exit Function
         End If
 
         Dim source As String
@@ -532,12 +516,10 @@ Partial Public Class Garvolio
                     ritconfirmation.ResultCode = cmd.ExecuteNonQuery()
                     ritconfirmation.ResultMessage = "SUCCESS"
                     Return ritconfirmation
-                    Exit Function
                 Catch ex As Exception
                     ritconfirmation.ResultCode = -1
                     ritconfirmation.ResultMessage = ex.Message
                     Return ritconfirmation
-                    Exit Function
                 Finally
                     sconnect.Close()
                 End Try
@@ -551,7 +533,6 @@ Partial Public Class Garvolio
             ritconfirmation.ResultCode = -1
             ritconfirmation.ResultMessage = ex.Message
             Return ritconfirmation
-            Exit Function
         End Try
 
 
@@ -573,7 +554,6 @@ Partial Public Class Garvolio
                 .ResultMessage = "USER NOT FOUND"
             End With
             Return Confirmation
-            Exit Function
         End If
 
         Dim source As String
@@ -607,7 +587,6 @@ Partial Public Class Garvolio
                 Confirmation.ResultCode = -1
                 Confirmation.ResultMessage = "NO AUTORISATION"
                 Return Confirmation
-                Exit Function
             End If
 
             ' A Dossier of 0 or below skips the update and falls through to the FAILED answer at
@@ -629,12 +608,10 @@ Partial Public Class Garvolio
                     Confirmation.ResultCode = cmd.ExecuteNonQuery()
                     Confirmation.ResultMessage = "SUCCESS"
                     Return Confirmation
-                    Exit Function
                 Catch ex As Exception
                     Confirmation.ResultCode = -1
                     Confirmation.ResultMessage = ex.Message
                     Return Confirmation
-                    Exit Function
                 Finally
                     sconnect.Close()
                 End Try
@@ -643,7 +620,6 @@ Partial Public Class Garvolio
             Confirmation.ResultCode = -1
             Confirmation.ResultMessage = ex.Message
             Return Confirmation
-            Exit Function
         End Try
 
         ' This is reached only when Dossier is 0 or negative.

@@ -63,11 +63,10 @@ Partial Public Class Garvolio
             ' Only a car with an ID above zero gets status or GPS rows. Anything else is answered
             ' with NO AUTORISATION.
             If Wagen.ID > 0 Then
-                Dim garvolioConn As New SqlConnection()
-                garvolioConn.ConnectionString = BuildServiceConnectionString()
-                ' sConn and garvolioConn are the same object, so each statement below reopens one
-                ' connection; the Close in every Finally is what lets the next Open succeed.
-                Dim sConn As SqlConnection = garvolioConn
+                Dim sConn As New SqlConnection()
+                sConn.ConnectionString = BuildServiceConnectionString()
+                ' Each statement below reopens this one connection; the Close in every Finally is
+                ' what lets the next Open succeed.
                 Dim SqlStr As String = ""
 
                 ' No transaction spans these statements, and each Catch returns at once, so rows
@@ -304,16 +303,15 @@ Partial Public Class Garvolio
                     Dim GarvolioGeoCoded As New GarvolioGPSLocation
                     ' The geocoder gets the same credentials as the caller. A -1 result stops the
                     ' pickup before any trip is written.
-                    GarvolioGeoCoded = RequestGarvolioAddressFromGPS(Terminal, Logincode, Password, CStr(CarGPS.Latitude), CStr(CarGPS.Longitude))
+                    GarvolioGeoCoded = RequestGarvolioAddressFromGPS(Terminal, Logincode, Password, CarGPS.Latitude, CarGPS.Longitude)
                     If GarvolioGeoCoded.ResultCode = -1 Then
                         Confirmation.ResultCode = GarvolioGeoCoded.ResultCode
                         Confirmation.ResultMessage = GarvolioGeoCoded.ResultMessage
                         Return Confirmation
                     End If
 
-                    Dim garvolioConn As New SqlConnection()
-                    garvolioConn.ConnectionString = BuildServiceConnectionString()
-                    Dim sConn As SqlConnection = garvolioConn
+                    Dim sConn As New SqlConnection()
+                    sConn.ConnectionString = BuildServiceConnectionString()
 
                     Dim GarvolioPlanning As New GarvolioPlanning
                     ' Fields assigned after InitGarvolioPlanning override whatever it set.

@@ -34,10 +34,9 @@ Partial Public Class Garvolio
 			sqlcmd.Parameters.AddWithValue("@postcode", If(Zip, ""))
 			Aantal = sqlcmd.ExecuteScalar
 		Catch ex As Exception
-			Dim xEx As Exception = ex
 			ReDim Preserve xArray(0)
 			xArray(0).Resultcode = -1
-			xArray(0).ResultMessage = xEx.Message
+			xArray(0).ResultMessage = ex.Message
 			Return xArray
 		Finally
 			dbConnection.Close()
@@ -454,9 +453,8 @@ Partial Public Class Garvolio
 		Dim dbReader As SqlClient.SqlDataReader
 		Dim sqlcmd As New SqlClient.SqlCommand
 		Dim SQLString As String
-		Dim Aantal As Integer = New Integer
+		Dim Aantal As Integer = 0
 
-		Aantal = 0
 		Try
 			dbConnection.ConnectionString = BuildServiceConnectionString()
 			SQLString = "SELECT COUNT(*) as Aantal FROM zwartelijst WHERE zwa_sleutel = @sleutel AND (zwa_datum < getdate())"
@@ -484,7 +482,6 @@ Partial Public Class Garvolio
 			EndIndex = InStr(1, XML, EindTAG, CompareMethod.Text)
 			Result = XML.Substring(StartIndex + Len(StartTAG) - 1, (EndIndex - StartIndex - Len(EindTAG) + 1))
 		Catch ex As Exception
-			Dim xEx As Exception = ex
 			Return ""
 		End Try
 		Return Result

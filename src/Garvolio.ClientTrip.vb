@@ -25,7 +25,7 @@ Partial Public Class Garvolio
         ' The key is written as *** so it never reaches the event log. This block runs before the
         ' Try. An exception here, for example when Trip is Nothing, reaches the client as a SOAP
         ' fault, not as a GarvolioConfirmation.
-        Dim LogMessage As String = "InsertUpdateGarvolioTripFromClient " + vbCrLf + vbLf + "GarvolioTaxisnetKey: " + "***" + vbCrLf + "Trip ID: " + CStr(Trip.pla_id)
+        Dim LogMessage As String = "InsertUpdateGarvolioTripFromClient " + vbCrLf + vbLf + "GarvolioTaxisnetKey: " + "***" + vbCrLf + "Trip ID: " + Trip.pla_id
         ' Creating an event source needs administrative rights on the server. SourceExists can
         ' throw a SecurityException when it has to search logs the account cannot read. Both calls
         ' sit outside the Try.

@@ -56,47 +56,47 @@ Partial Public Class Garvolio
                    "from planning " & _
                    "where pla_extern_ritnummer = " & TripID
             xconn.Open()
-            xdatareader = CType(New SqlCommand(sSQL, xconn).ExecuteReader, SqlDataReader)
+            xdatareader = New SqlCommand(sSQL, xconn).ExecuteReader
             While xdatareader.Read()
-                GarvolioTripStatusInfoResponse.pla_id = CType(xdatareader.Item(0), String)
-                GarvolioTripStatusInfoResponse.pla_extern = CType(xdatareader.Item(1), String)
-                GarvolioTripStatusInfoResponse.pla_datum = CType(xdatareader.Item(2), String)
-                GarvolioTripStatusInfoResponse.pla_tijdstip = CType(xdatareader.Item(3), String)
-                GarvolioTripStatusInfoResponse.pla_tijdstip_bestemmen = CType(xdatareader.Item(4), String)
-                GarvolioTripStatusInfoResponse.pla_tijdstip_vrijmelden = CType(xdatareader.Item(5), String)
-                GarvolioTripStatusInfoResponse.pla_ophstraat = CType(xdatareader.Item(6), String)
-                GarvolioTripStatusInfoResponse.pla_ophnummer = CType(xdatareader.Item(7), String)
-                GarvolioTripStatusInfoResponse.pla_ophnummertoe = CType(xdatareader.Item(8), String)
-                GarvolioTripStatusInfoResponse.pla_ophpostcode = CType(xdatareader.Item(9), String)
-                GarvolioTripStatusInfoResponse.pla_ophstad = CType(xdatareader.Item(10), String)
-                GarvolioTripStatusInfoResponse.pla_besstraat = CType(xdatareader.Item(11), String)
-                GarvolioTripStatusInfoResponse.pla_bestnummer = CType(xdatareader.Item(12), String)
-                GarvolioTripStatusInfoResponse.pla_bestnummertoe = CType(xdatareader.Item(13), String)
-                GarvolioTripStatusInfoResponse.pla_bestpostcode = CType(xdatareader.Item(14), String)
-                GarvolioTripStatusInfoResponse.pla_beststad = CType(xdatareader.Item(15), String)
-                GarvolioTripStatusInfoResponse.pla_opmerking = CType(xdatareader.Item(16), String)
-                GarvolioTripStatusInfoResponse.pla_lopers = CType(xdatareader.Item(17), String)
-                GarvolioTripStatusInfoResponse.pla_rollers = CType(xdatareader.Item(18), String)
-                GarvolioTripStatusInfoResponse.pla_rolstoel = CType(xdatareader.Item(19), String)
-                GarvolioTripStatusInfoResponse.pla_soortvervoer = CType(xdatareader.Item(20), String)
-                GarvolioTripStatusInfoResponse.pla_soortwagen = CType(xdatareader.Item(21), String)
-                GarvolioTripStatusInfoResponse.pla_naam_reiziger = CType(xdatareader.Item(22), String)
-                GarvolioTripStatusInfoResponse.pla_totaal = CType(xdatareader.Item(23), String)
-                GarvolioTripStatusInfoResponse.pla_btw = CType(xdatareader.Item(24), String)
-                GarvolioTripStatusInfoResponse.pla_btw_perc = CType(xdatareader.Item(25), String)
-                GarvolioTripStatusInfoResponse.pla_netto = CType(xdatareader.Item(26), String)
-                GarvolioTripStatusInfoResponse.pla_pasnummer = CType(xdatareader.Item(27), String)
-                GarvolioTripStatusInfoResponse.pla_odo_start = CType(xdatareader.Item(28), String)
-                GarvolioTripStatusInfoResponse.pla_odo_stop = CType(xdatareader.Item(29), String)
-                GarvolioTripStatusInfoResponse.pla_zone_aantal = CType(xdatareader.Item(30), String)
-                GarvolioTripStatusInfoResponse.pla_status = CType(xdatareader.Item(31), String)
-                GarvolioTripStatusInfoResponse.pla_planning = CType(xdatareader.Item(32), String)
-                GarvolioTripStatusInfoResponse.pla_planning_taxis = CType(xdatareader.Item(33), String)
-                GarvolioTripStatusInfoResponse.pla_planning_chauffeur = CType(xdatareader.Item(34), String)
-                GarvolioTripStatusInfoResponse.pla_route = CType(xdatareader.Item(35), String)
-                GarvolioTripStatusInfoResponse.pla_van = CType(xdatareader.Item(36), String)
-                GarvolioTripStatusInfoResponse.pla_naar = CType(xdatareader.Item(37), String)
-                GarvolioTripStatusInfoResponse.pla_eigenaar = CType(xdatareader.Item(38), String)
+                GarvolioTripStatusInfoResponse.pla_id = xdatareader.Item(0)
+                GarvolioTripStatusInfoResponse.pla_extern = xdatareader.Item(1)
+                GarvolioTripStatusInfoResponse.pla_datum = xdatareader.Item(2)
+                GarvolioTripStatusInfoResponse.pla_tijdstip = xdatareader.Item(3)
+                GarvolioTripStatusInfoResponse.pla_tijdstip_bestemmen = xdatareader.Item(4)
+                GarvolioTripStatusInfoResponse.pla_tijdstip_vrijmelden = xdatareader.Item(5)
+                GarvolioTripStatusInfoResponse.pla_ophstraat = xdatareader.Item(6)
+                GarvolioTripStatusInfoResponse.pla_ophnummer = xdatareader.Item(7)
+                GarvolioTripStatusInfoResponse.pla_ophnummertoe = xdatareader.Item(8)
+                GarvolioTripStatusInfoResponse.pla_ophpostcode = xdatareader.Item(9)
+                GarvolioTripStatusInfoResponse.pla_ophstad = xdatareader.Item(10)
+                GarvolioTripStatusInfoResponse.pla_besstraat = xdatareader.Item(11)
+                GarvolioTripStatusInfoResponse.pla_bestnummer = xdatareader.Item(12)
+                GarvolioTripStatusInfoResponse.pla_bestnummertoe = xdatareader.Item(13)
+                GarvolioTripStatusInfoResponse.pla_bestpostcode = xdatareader.Item(14)
+                GarvolioTripStatusInfoResponse.pla_beststad = xdatareader.Item(15)
+                GarvolioTripStatusInfoResponse.pla_opmerking = xdatareader.Item(16)
+                GarvolioTripStatusInfoResponse.pla_lopers = xdatareader.Item(17)
+                GarvolioTripStatusInfoResponse.pla_rollers = xdatareader.Item(18)
+                GarvolioTripStatusInfoResponse.pla_rolstoel = xdatareader.Item(19)
+                GarvolioTripStatusInfoResponse.pla_soortvervoer = xdatareader.Item(20)
+                GarvolioTripStatusInfoResponse.pla_soortwagen = xdatareader.Item(21)
+                GarvolioTripStatusInfoResponse.pla_naam_reiziger = xdatareader.Item(22)
+                GarvolioTripStatusInfoResponse.pla_totaal = xdatareader.Item(23)
+                GarvolioTripStatusInfoResponse.pla_btw = xdatareader.Item(24)
+                GarvolioTripStatusInfoResponse.pla_btw_perc = xdatareader.Item(25)
+                GarvolioTripStatusInfoResponse.pla_netto = xdatareader.Item(26)
+                GarvolioTripStatusInfoResponse.pla_pasnummer = xdatareader.Item(27)
+                GarvolioTripStatusInfoResponse.pla_odo_start = xdatareader.Item(28)
+                GarvolioTripStatusInfoResponse.pla_odo_stop = xdatareader.Item(29)
+                GarvolioTripStatusInfoResponse.pla_zone_aantal = xdatareader.Item(30)
+                GarvolioTripStatusInfoResponse.pla_status = xdatareader.Item(31)
+                GarvolioTripStatusInfoResponse.pla_planning = xdatareader.Item(32)
+                GarvolioTripStatusInfoResponse.pla_planning_taxis = xdatareader.Item(33)
+                GarvolioTripStatusInfoResponse.pla_planning_chauffeur = xdatareader.Item(34)
+                GarvolioTripStatusInfoResponse.pla_route = xdatareader.Item(35)
+                GarvolioTripStatusInfoResponse.pla_van = xdatareader.Item(36)
+                GarvolioTripStatusInfoResponse.pla_naar = xdatareader.Item(37)
+                GarvolioTripStatusInfoResponse.pla_eigenaar = xdatareader.Item(38)
                 GarvolioTripStatusInfoResponse.Resultcode = 0
                 GarvolioTripStatusInfoResponse.ResultMessage = "SUCCESS"
             End While
@@ -182,9 +182,9 @@ Partial Public Class Garvolio
             xconn.ConnectionString = BuildServiceConnectionString()
             sSQL = "select isnull(max(dos_id),0) as waarde from dossiers where dos_debiteur=" & Debiteur
             xconn.Open()
-            xdatareader = CType(New SqlCommand(sSQL, xconn).ExecuteReader, SqlDataReader)
+            xdatareader = New SqlCommand(sSQL, xconn).ExecuteReader
             While xdatareader.Read()
-                GetMaxDossierByID = CType(xdatareader.Item(0), String)
+                GetMaxDossierByID = xdatareader.Item(0)
             End While
             xdatareader.Close()
         Finally
@@ -224,9 +224,9 @@ Partial Public Class Garvolio
             xconn.Open()
             xcomm = New SqlCommand(sSQL, xconn)
             xcomm.Parameters.AddWithValue("@pla_temp", If(GarvolioKey, String.Empty))
-            xdatareader = CType(xcomm.ExecuteReader, SqlDataReader)
+            xdatareader = xcomm.ExecuteReader
             While xdatareader.Read()
-                Result = CType(xdatareader.Item(0), Integer)
+                Result = xdatareader.Item(0)
             End While
             xdatareader.Close()
             CheckTaxisnetTrip = Result
@@ -251,12 +251,12 @@ Partial Public Class Garvolio
                    "where nie_actief=1 and nie_tos = 'FFFFFFFFFF' " & _
                    "order by nie_datum desc"
             xconn.Open()
-            xdatareader = CType(New SqlCommand(sSQL, xconn).ExecuteReader, SqlDataReader)
+            xdatareader = New SqlCommand(sSQL, xconn).ExecuteReader
             While xdatareader.Read()
-                GarvolioNewsInfoResponse.nie_id = CType(xdatareader.Item(0), Integer)
-                GarvolioNewsInfoResponse.nie_bericht = CType(xdatareader.Item(1), String)
-                GarvolioNewsInfoResponse.nie_code = CType(xdatareader.Item(2), Integer)
-                GarvolioNewsInfoResponse.nie_datum = CType(xdatareader.Item(3), Date)
+                GarvolioNewsInfoResponse.nie_id = xdatareader.Item(0)
+                GarvolioNewsInfoResponse.nie_bericht = xdatareader.Item(1)
+                GarvolioNewsInfoResponse.nie_code = xdatareader.Item(2)
+                GarvolioNewsInfoResponse.nie_datum = xdatareader.Item(3)
                 GarvolioNewsInfoResponse.Resultcode = 0
                 GarvolioNewsInfoResponse.ResultMessage = "SUCCESS"
             End While
@@ -285,12 +285,12 @@ Partial Public Class Garvolio
             xconn.Open()
             xcomm = New SqlCommand(sSQL, xconn)
             xcomm.Parameters.AddWithValue("@nie_tos", If(TOS, String.Empty))
-            xdatareader = CType(xcomm.ExecuteReader, SqlDataReader)
+            xdatareader = xcomm.ExecuteReader
             While xdatareader.Read()
-                GarvolioNewsInfoResponse.nie_id = CType(xdatareader.Item(0), Integer)
-                GarvolioNewsInfoResponse.nie_bericht = CType(xdatareader.Item(1), String)
-                GarvolioNewsInfoResponse.nie_code = CType(xdatareader.Item(2), Integer)
-                GarvolioNewsInfoResponse.nie_datum = CType(xdatareader.Item(3), Date)
+                GarvolioNewsInfoResponse.nie_id = xdatareader.Item(0)
+                GarvolioNewsInfoResponse.nie_bericht = xdatareader.Item(1)
+                GarvolioNewsInfoResponse.nie_code = xdatareader.Item(2)
+                GarvolioNewsInfoResponse.nie_datum = xdatareader.Item(3)
                 GarvolioNewsInfoResponse.Resultcode = 0
                 GarvolioNewsInfoResponse.ResultMessage = "SUCCESS"
             End While
@@ -478,7 +478,6 @@ Partial Public Class Garvolio
             End If
             EventLog.WriteEntry(sSource, sMessage, EventLogEntryType.Information, 234)
 
-            Dim GarvolioLicenseResponse As New Garvolio.GarvolioLicenseResponse
             Return CheckLicense(License)
         Catch sx As Exception
             Return New Garvolio.GarvolioLicenseResponse With {.Resultcode = -1, .ResultMessage = sx.Message}

@@ -240,9 +240,9 @@ Partial Public Class Garvolio
             While rdr.Read()
 
                 GarvolioDos.dos_id = rdr(0)
-                GarvolioDos.dos_bdr_id = CStr(rdr(1))
+                GarvolioDos.dos_bdr_id = rdr(1)
                 GarvolioDos.dos_aanmaakdatum = CStr(rdr(2))
-                GarvolioDos.dos_betalende = CStr(rdr(3))
+                GarvolioDos.dos_betalende = rdr(3)
                 GarvolioDos.dos_betalende_aanhefnaam = rdr(4)
 
                 GarvolioDos.dos_betalende_adres = rdr(5)
@@ -258,8 +258,8 @@ Partial Public Class Garvolio
                 GarvolioDos.dos_betalende_toevoeging = rdr(15)
                 GarvolioDos.dos_betalende_tussen = rdr(16)
                 GarvolioDos.dos_betalende_voornaam = rdr(17)
-                GarvolioDos.dos_budget = Convert.ToDouble(CDec(rdr(18)))
-                GarvolioDos.dos_realisatie = Convert.ToDouble(CDec(rdr(19)))
+                GarvolioDos.dos_budget = rdr(18)
+                GarvolioDos.dos_realisatie = rdr(19)
                 GarvolioDos.dos_vaste_adressen = rdr(20)
                 GarvolioDos.dos_sub_omschrijving = rdr(21)
                 GarvolioDos.dos_omschrijving = rdr(22)
@@ -353,7 +353,6 @@ Partial Public Class Garvolio
                     con.Close()
                 End Try
 
-                cmd = New SqlCommand(insert_cmd, con)
             Finally
                 con.Close()
             End Try
@@ -412,7 +411,6 @@ Partial Public Class Garvolio
         Dim ICount As Integer = 0
         Dim con As New SqlConnection
         Dim cmd As New SqlCommand
-        Dim GarvolioSub As New GarvolioSubAccount
         ' check if token exists
         Try
             con.ConnectionString = Me.BuildServiceConnectionString

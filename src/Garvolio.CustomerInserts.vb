@@ -292,9 +292,6 @@ Partial Public Class Garvolio
             End With
             Return newReturn
         End If
-        Dim GarvolioFuelStop As New GarvolioFuel
-        GarvolioFuelStop = Fuel
-
         Dim LogboekTekst As String
         Dim SourceName As String
         Dim LogName As String
@@ -302,7 +299,7 @@ Partial Public Class Garvolio
         LogName = "Taxis Garvolio Soap Server"
         ' Fuel and CarGPS are read here, before any Try. If either is Nothing, the exception
         ' reaches the client as a SOAP fault instead of a -1 result.
-        LogboekTekst = "InsertGarvolioFuelStop " & vbNewLine & "Terminal: " & Terminal & vbNewLine & "Logincode: " & Logincode & vbNewLine & "CarIMEI: " & CarIMEI & vbNewLine & "GPS Latitude: " & CarGPS.Latitude & vbNewLine & "GPS Longitude: " & CarGPS.Longitude & vbNewLine & "GPS Speed: " & CarGPS.Speed & vbNewLine & "Fuel amount: " & GarvolioFuelStop.Amount & vbNewLine & "Fuel odometer: " & GarvolioFuelStop.Odometer & vbNewLine & "Fuel quantity: " & GarvolioFuelStop.Quantity
+        LogboekTekst = "InsertGarvolioFuelStop " & vbNewLine & "Terminal: " & Terminal & vbNewLine & "Logincode: " & Logincode & vbNewLine & "CarIMEI: " & CarIMEI & vbNewLine & "GPS Latitude: " & CarGPS.Latitude & vbNewLine & "GPS Longitude: " & CarGPS.Longitude & vbNewLine & "GPS Speed: " & CarGPS.Speed & vbNewLine & "Fuel amount: " & Fuel.Amount & vbNewLine & "Fuel odometer: " & Fuel.Odometer & vbNewLine & "Fuel quantity: " & Fuel.Quantity
 
         If Not System.Diagnostics.EventLog.SourceExists(SourceName) Then
             System.Diagnostics.EventLog.CreateEventSource(SourceName, LogName)
@@ -336,9 +333,9 @@ Partial Public Class Garvolio
                     command.Parameters.AddWithValue("@bra_wag_id", GarvolioWagen.ID)
                     command.Parameters.AddWithValue("@bra_bdr_id", GarvolioWagen.Bedrijf)
                     ' bra_liters is sent as Int, so Quantity must fit a whole number.
-                    command.Parameters.Add("@bra_liters", SqlDbType.Int).Value = GarvolioFuelStop.Quantity
-                    command.Parameters.Add("@bra_odometer_huidig", SqlDbType.Decimal).Value = GarvolioFuelStop.Odometer
-                    command.Parameters.Add("@bra_bedrag", SqlDbType.Decimal).Value = GarvolioFuelStop.Amount
+                    command.Parameters.Add("@bra_liters", SqlDbType.Int).Value = Fuel.Quantity
+                    command.Parameters.Add("@bra_odometer_huidig", SqlDbType.Decimal).Value = Fuel.Odometer
+                    command.Parameters.Add("@bra_bedrag", SqlDbType.Decimal).Value = Fuel.Amount
                     okay.ResultCode = command.ExecuteNonQuery()
                     okay.ResultMessage = "SUCCESS"
                     Return okay

@@ -152,7 +152,7 @@ Partial Public Class Garvolio
 
                 oRecord.ResultCode = cms.ExecuteNonQuery()
                 oRecord.ResultMessage = "INSERTED"
-                RegisterMaxTripTransaction(999, 91, CStr(Trip.pla_extern), 0, 0, 0)
+                RegisterMaxTripTransaction(999, 91, Trip.pla_extern, 0, 0, 0)
             End If
 
             If update Then
@@ -233,7 +233,7 @@ Partial Public Class Garvolio
                 cmu.Parameters.Add("@pla_extern_projectnummer", SqlDbType.VarChar).Value = Trip.pla_extern_projectnummer
                 oRecord.ResultCode = cmu.ExecuteNonQuery()
                 oRecord.ResultMessage = "UPDATED"
-                RegisterMaxTripTransaction(999, 92, CStr(Trip.pla_extern), 0, 0, 0)
+                RegisterMaxTripTransaction(999, 92, Trip.pla_extern, 0, 0, 0)
             End If
 
             Return oRecord

@@ -332,9 +332,8 @@ Partial Public Class Garvolio
         If DriverStatus = "OD1" Then
             ' start nieuwe Ritstaat.
 
-            Dim SqlConnection As New SqlConnection
-            SqlConnection.ConnectionString = BuildServiceConnectionString()
-            Dim myConnection As SqlConnection = SqlConnection
+            Dim myConnection As New SqlConnection
+            myConnection.ConnectionString = BuildServiceConnectionString()
             Dim SQL As String = ""
 
             ' lsn_einde is set provisionally to 9 hours after the start. ltrim strips the leading
@@ -379,9 +378,8 @@ Partial Public Class Garvolio
 
         If DriverStatus = "SD1" Then
 
-            Dim SqlConnection As New SqlConnection
-            SqlConnection.ConnectionString = BuildServiceConnectionString()
-            Dim myConnection As SqlConnection = SqlConnection
+            Dim myConnection As New SqlConnection
+            myConnection.ConnectionString = BuildServiceConnectionString()
             Dim SQL As String = ""
 
             ' Closes every open sheet for the pair, not just one. Validation guaranteed at least
@@ -421,9 +419,8 @@ Partial Public Class Garvolio
             ' vind laatste Ritstaat voor huidige wagen.
             pauzeInfo = CheckDriverSheetInfo(wagenInfo.wag_id, chauf.chf_id)
 
-            Dim SqlConnection As New SqlConnection
-            SqlConnection.ConnectionString = BuildServiceConnectionString()
-            Dim myConnection As SqlConnection = SqlConnection
+            Dim myConnection As New SqlConnection
+            myConnection.ConnectionString = BuildServiceConnectionString()
             Dim SQL As String
 
             ' stap 0; zet actie in Ritstaat van pauze op.
@@ -502,9 +499,8 @@ Partial Public Class Garvolio
             ' vind laatste Ritstaat voor huidige wagen.
             pauzeInfo = CheckDriverSheetInfo(wagenInfo.wag_id, chauf.chf_id)
 
-            Dim SqlConnection As New SqlConnection
-            SqlConnection.ConnectionString = BuildServiceConnectionString()
-            Dim myConnection As SqlConnection = SqlConnection
+            Dim myConnection As New SqlConnection
+            myConnection.ConnectionString = BuildServiceConnectionString()
             Dim SQL As String
 
             Dim eventLogName As String = "Taxis Garvolio Soap Server"

@@ -20,7 +20,6 @@ Partial Public Class Garvolio
         Else
             _result = New GarvolioCompanyInfo
             cn = New SqlConnection
-            Dim cm As New SqlCommand
             Try
                 Dim _fields As String
                 Dim _sql As String
@@ -71,7 +70,6 @@ Partial Public Class Garvolio
     <WebMethod(Description:="Request customer address information by Customer ID")> _
     Public Function RequestGarvolioCustomerAddressInfoByCustomerID(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal ID As Integer) As GarvolioCustomerAddressInfo
         Dim _cai As New GarvolioCustomerAddressInfo
-        _cai = New GarvolioCustomerAddressInfo
         If Not CheckUser(Terminal, Logincode, Password) Then
             _cai.Resultcode = -1
             _cai.ResultMessage = "USER NOT FOUND"
@@ -88,7 +86,6 @@ Partial Public Class Garvolio
     Public Function RequestGarvolioDossierByID(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal Dossier As Integer) As GarvolioDossier
         Dim DossierInfo As New GarvolioDossier
         Dim Portaal As New GarvolioPortaal
-        DossierInfo = New GarvolioDossier
         DossierInfo = InitDossier(DossierInfo)
         If Not CheckUser(Terminal, Logincode, Password) Then
             DossierInfo.Resultcode = -1
@@ -116,7 +113,6 @@ Partial Public Class Garvolio
     <WebMethod(Description:="Request customer information by ID code")> _
     Public Function RequestGarvolioCustomerByID(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal ID As Integer) As GarvolioCustomerInfo
         Dim _ci As New GarvolioCustomerInfo
-        _ci = New GarvolioCustomerInfo
         If Not CheckUser(Terminal, Logincode, Password) Then
             _ci.Resultcode = -1
             _ci.ResultMessage = "USER NOT FOUND"
@@ -131,7 +127,6 @@ Partial Public Class Garvolio
     <WebMethod(Description:="Request customer information by Taxis code")> _
     Public Function RequestGarvolioCustomerByTaxis(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal Taxis As Integer) As GarvolioCustomerInfo
         Dim _ci As New GarvolioCustomerInfo
-        _ci = New GarvolioCustomerInfo
         If Not CheckUser(Terminal, Logincode, Password) Then
             _ci.Resultcode = -1
             _ci.ResultMessage = "USER NOT FOUND"
@@ -146,7 +141,6 @@ Partial Public Class Garvolio
     <WebMethod(Description:="Request driver information")> _
     Public Function RequestGarvolioDriverInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal DriverID As Integer) As GarvolioDriverInfo
         Dim _pds As New GarvolioDriverInfo
-        _pds = New GarvolioDriverInfo
         If Not CheckUser(Terminal, Logincode, Password) Then
             _pds.Resultcode = -1
             _pds.ResultMessage = "USER NOT FOUND"
@@ -170,7 +164,6 @@ Partial Public Class Garvolio
     <WebMethod(Description:="Request active driversheet information")> _
     Public Function RequestGarvolioDriverSheetInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal IMEI As String, ByVal DriverID As Integer) As GarvolioDriverSheetInfo
         Dim _pds As New GarvolioDriverSheetInfo
-        _pds = New GarvolioDriverSheetInfo
         If Not CheckUser(Terminal, Logincode, Password) Then
             _pds.Resultcode = -1
             _pds.ResultMessage = "USER NOT FOUND"
@@ -180,7 +173,6 @@ Partial Public Class Garvolio
         _cf = New GarvolioCarInfo
         Dim cn As SqlConnection
         cn = New SqlConnection
-        Dim cm As New SqlCommand
         Try
             Dim _sql As String
             Dim dr As SqlDataReader
@@ -230,7 +222,6 @@ Partial Public Class Garvolio
         _cf = New GarvolioCarInfo
         Dim cn As SqlConnection
         cn = New SqlConnection
-        Dim cm As New SqlCommand
         Try
             Dim _sql As String
             Dim dr As SqlDataReader
@@ -274,7 +265,6 @@ Partial Public Class Garvolio
     <WebMethod(Description:="Request zip information for a Dutch zipcode")> _
     Public Function RequestGarvolioDutchZipInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal ZipCode As Integer, ByVal ZipLetters As String) As GarvolioZIP
         Dim _zip As New GarvolioZIP
-        _zip = New GarvolioZIP
         If Not CheckUser(Terminal, Logincode, Password) Then
             _zip.resultcode = -1
             _zip.resultmessage = "USER NOT FOUND"
@@ -286,7 +276,6 @@ Partial Public Class Garvolio
     <WebMethod(Description:="Request zip information for a Dutch zipcode")> _
     Public Function RequestGarvolioESVDutchZipInfo(ByVal Logincode As String, ByVal Password As String, ByVal ZipCode As Integer, ByVal ZipLetters As String) As GarvolioZIP
         Dim _zip As New GarvolioZIP
-        _zip = New GarvolioZIP
         If Not CheckESV(Logincode, Password) Then
             _zip.resultcode = -1
             _zip.resultmessage = "USER NOT FOUND"
@@ -298,11 +287,7 @@ Partial Public Class Garvolio
 
     <WebMethod(Description:="Request active ledger information")> _
     Public Function RequestGarvolioLedgerInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String) As GarvolioLedgerInfo()
-        Dim _pli As New GarvolioLedgerInfo
-        _pli = New GarvolioLedgerInfo
         If Not CheckUser(Terminal, Logincode, Password) Then
-            _pli.Resultcode = -1
-            _pli.ResultMessage = "USER NOT FOUND"
             Return CheckLedgerInfo(False)
         Else
             Return CheckLedgerInfo(True)
@@ -340,8 +325,6 @@ Partial Public Class Garvolio
                 'Declare command spec
                 Dim cn As New SqlConnection
                 cn.ConnectionString = BuildServiceConnectionString()
-                Dim readCmd As SqlConnection
-                readCmd = cn
                 Dim _sqlselect As String
                 Dim _fields As String
                 _sqlselect = ""
@@ -382,7 +365,7 @@ Partial Public Class Garvolio
                         _sqlselect = "select top " & TotalRecords & " " & _fields & " from planning left join reizigers on rei_id=pla_reiziger where (pla_mut=1) and pla_wagen =  " & _pt.Wagen & " AND (pla_status=@status) order by pla_route, pla_van, pla_naar, pla_datum desc"
                     End If
                 End If
-                Dim adapter As New SqlDataAdapter(_sqlselect, readCmd)
+                Dim adapter As New SqlDataAdapter(_sqlselect, cn)
                 adapter.SelectCommand.Parameters.AddWithValue("@status", TripStatus)
                 Dim _ms As DataSet = New DataSet
                 adapter.Fill(_ms, "Planning")

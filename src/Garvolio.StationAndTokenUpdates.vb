@@ -40,14 +40,13 @@ Partial Public Class Garvolio
 
         Dim myDBConnection As New SqlClient.SqlConnection
         myDBConnection.ConnectionString = BuildServiceConnectionString()
-        Dim cnGarvolioDB As SqlClient.SqlConnection = myDBConnection
         Dim strSQL As String = ""
         strSQL = "insert into gps (gps_imei, gps_latitude, gps_longitude, gps_snelheid, gps_datum_utc, gps_statuscode, gos_bdr_id, gps_versie) VALUES (@IMEI, @Latitude , @Longitude , @Speed , getutcdate(), @Status, (select top 1 wag_bdr_id from wagens where wag_imei=@IMEI),'PI-01')"
         
         Try
-            cnGarvolioDB.Open()
+            myDBConnection.Open()
             
-            Dim cmdDBWork As New SqlClient.SqlCommand(strSQL, cnGarvolioDB)
+            Dim cmdDBWork As New SqlClient.SqlCommand(strSQL, myDBConnection)
             cmdDBWork.Parameters.Add("@Latitude", SqlDbType.Decimal).Value = CarGPS.Latitude
             cmdDBWork.Parameters.Add("@Longitude", SqlDbType.Decimal).Value = CarGPS.Longitude
             cmdDBWork.Parameters.Add("@Speed", SqlDbType.Int).Value = CarGPS.Speed
@@ -64,7 +63,7 @@ Partial Public Class Garvolio
             EventLog.WriteEntry(sSource, EventMessage, EventLogEntryType.Warning, 234)
             Return result
         Finally
-            cnGarvolioDB.Close()
+            myDBConnection.Close()
         End Try
 
         If DriverStatus = "SPR" Then UpdateSoapUser(Terminal, Logincode, CarIMEI, 108, SoapServerVersion, Odometer) : result = SendGarvolioCarStatus(Terminal, Logincode, Password, 1, CarIMEI, CarGPS, 0)
@@ -204,14 +203,13 @@ Partial Public Class Garvolio
             If CheckTaxibon(Taxibon) Then
                 Dim myDBConnection As New SqlClient.SqlConnection
                 myDBConnection.ConnectionString = BuildServiceConnectionString()
-                Dim cnGarvolioDB As SqlClient.SqlConnection = myDBConnection
 
                 Dim strSQL As String = ""
                 strSQL = "Update coupons set cou_gebruik=getdate(), cou_actief=" & Status & ", cou_rit= " & Trip & " where cou_referentie=@referentie"
                 
                 Try
-                    cnGarvolioDB.Open()
-                    Dim cmdDBWork As New SqlClient.SqlCommand(strSQL, cnGarvolioDB)
+                    myDBConnection.Open()
+                    Dim cmdDBWork As New SqlClient.SqlCommand(strSQL, myDBConnection)
                     cmdDBWork.Parameters.Add("@referentie", SqlDbType.NVarChar).Value = If(Taxibon, "")
                     result.ResultCode = cmdDBWork.ExecuteNonQuery()
                     result.ResultMessage = "SUCCESS"
@@ -221,7 +219,7 @@ Partial Public Class Garvolio
                     result.ResultMessage = ex.Message
                     Return result
                 Finally
-                    cnGarvolioDB.Close()
+                    myDBConnection.Close()
                 End Try
 
             Else
@@ -255,14 +253,13 @@ Partial Public Class Garvolio
         Dim result As New GarvolioConfirmation
         Dim myDBConnection As New SqlClient.SqlConnection
         myDBConnection.ConnectionString = BuildServiceConnectionString()
-        Dim cnGarvolioDB As SqlClient.SqlConnection = myDBConnection
 
         Dim strSQL As String = ""
         strSQL = "Update terminals set ter_token=@token, ter_apparaatcode= @apparaatcode where ter_code=@code AND ter_inlognaam=@inlognaam and ter_paswoord=@paswoord"
 
         Try
-            cnGarvolioDB.Open()
-            Dim cmdDBWork As New SqlClient.SqlCommand(strSQL, cnGarvolioDB)
+            myDBConnection.Open()
+            Dim cmdDBWork As New SqlClient.SqlCommand(strSQL, myDBConnection)
             cmdDBWork.Parameters.Add("@token", SqlDbType.NVarChar).Value = If(DeviceToken, "")
             cmdDBWork.Parameters.Add("@apparaatcode", SqlDbType.NVarChar).Value = If(DeviceID, "")
             cmdDBWork.Parameters.Add("@code", SqlDbType.NVarChar).Value = If(Terminal, "")
@@ -276,7 +273,7 @@ Partial Public Class Garvolio
             result.ResultMessage = ex.Message
             Return result
         Finally
-            cnGarvolioDB.Close()
+            myDBConnection.Close()
         End Try
     End Function
     

@@ -20,9 +20,8 @@ Partial Public Class Garvolio
         Dim ThisTerminal As New GarvolioTerminal
         ThisTerminal = CheckTerminalInfo(Terminal, Logincode, Password)
         Try
-            Dim sCN As New SqlConnection()
-            sCN.ConnectionString = BuildServiceConnectionString()
-            Dim cn As SqlConnection = sCN
+            Dim cn As New SqlConnection()
+            cn.ConnectionString = BuildServiceConnectionString()
             If Len(TotalRecords.ToString) = 0 Then TotalRecords = 0
             If TotalRecords = 0 Then TotalRecords = 50
             Dim FieldSelect As String
@@ -71,17 +70,13 @@ Partial Public Class Garvolio
     End Function
 
     <WebMethod(Description:="Request active tariff information")> Public Function RequestGarvolioTariffInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String) As GarvolioTariffInfo()
-        Dim ThisInfo As New GarvolioTariffInfo
         If Not CheckUser(Terminal, Logincode, Password) Then
-            ThisInfo.Resultcode = -1
-            ThisInfo.ResultMessage = "USER NOT FOUND"
             Return CheckTariffInfo(False)
         End If
         Return CheckTariffInfo(True)
     End Function
 
     <WebMethod(Description:="Request terminal information")> Public Function RequestGarvolioTerminalInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String) As GarvolioTerminal
-        Dim ThisTerminal As New GarvolioTerminal
         Return CheckTerminalInfo(Terminal, Logincode, Password)
     End Function
 
@@ -110,9 +105,8 @@ Partial Public Class Garvolio
         Dim ThisTerminal As New GarvolioTerminal
         ThisTerminal = CheckTerminalInfo(Terminal, Logincode, Password)
         Try
-            Dim sCN As New SqlConnection()
-            sCN.ConnectionString = BuildServiceConnectionString()
-            Dim cn As SqlConnection = sCN
+            Dim cn As New SqlConnection()
+            cn.ConnectionString = BuildServiceConnectionString()
             Dim sQuery As String
             Dim FieldSelect As String
             sQuery = ""
@@ -154,9 +148,8 @@ Partial Public Class Garvolio
         Dim FieldSelect As String = "*" 'hart geblokkeerd
         ThisTerminal = CheckTerminalInfo(Terminal, Logincode, Password)
         Try
-            Dim sCN As New SqlConnection()
-            sCN.ConnectionString = BuildServiceConnectionString()
-            Dim cn As SqlConnection = sCN
+            Dim cn As New SqlConnection()
+            cn.ConnectionString = BuildServiceConnectionString()
             Dim sQuery As String
             sQuery = ""
             If Len(TotalRecords.ToString) = 0 Then TotalRecords = 0
@@ -178,9 +171,8 @@ Partial Public Class Garvolio
         Dim ThisTerminal As New GarvolioTerminal
         ThisTerminal = CheckTerminalInfo(Terminal, Logincode, Password)
         Try
-            Dim sCN As New SqlConnection()
-            sCN.ConnectionString = BuildServiceConnectionString()
-            Dim cn As SqlConnection = sCN
+            Dim cn As New SqlConnection()
+            cn.ConnectionString = BuildServiceConnectionString()
             If Len(TotalRecords.ToString) = 0 Then TotalRecords = 0
             If TotalRecords = 0 Then TotalRecords = 50
             Dim FieldSelect As String
@@ -205,7 +197,6 @@ Partial Public Class Garvolio
             Return ThisGarvolioZoneMsgResult
         End If
         Dim sCn As New SqlConnection()
-        Dim sCmd As New SqlCommand()
         Try
             ThisGarvolioZoneMsgResult.GarvolioZoneMessages = CheckZoneInfo(True)
             ThisGarvolioZoneMsgResult.Resultcode = 0

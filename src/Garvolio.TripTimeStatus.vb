@@ -18,7 +18,7 @@ Partial Public Class Garvolio
         Dim NightStatus As Integer
         Dim result As New GarvolioConfirmation
         If Not CheckUser(Terminal, Logincode, Password) Then
-            result.ResultCode = "-1"
+            result.ResultCode = -1
             result.ResultMessage = "USER NOT FOUND"
             Return result
         End If
@@ -56,7 +56,7 @@ Partial Public Class Garvolio
         'Terminal | Logincode | CarIMEI | commandID | commandVersion 
 
         Dim CarGPSPlace As New GarvolioGPSLocation
-        CarGPSPlace = RequestGarvolioAddressFromGPS(Terminal, Logincode, Password, CStr(CarGPS.Latitude), CStr(CarGPS.Longitude))
+        CarGPSPlace = RequestGarvolioAddressFromGPS(Terminal, Logincode, Password, CarGPS.Latitude, CarGPS.Longitude)
         Dim CarGPSStreet As String = ""
         Dim CarGPSPlaats As String = ""
 
@@ -144,9 +144,8 @@ Partial Public Class Garvolio
 
         Dim Wagen As New GarvolioWagen
         Wagen = CheckImei(CarIMEI)
-        Dim SqlOL As SqlConnection = New SqlConnection
-        SqlOL.ConnectionString = BuildServiceConnectionString()
-        Dim SqlConn2 As SqlConnection = SqlOL
+        Dim SqlConn2 As SqlConnection = New SqlConnection
+        SqlConn2.ConnectionString = BuildServiceConnectionString()
         sql = ""
         If Trip.pla_status = "K" Then
             sql = "update ritstaten set lsn_actie = 'K' where lsn_status=0 and lsn_wag_id=" & Wagen.ID
@@ -187,14 +186,14 @@ Partial Public Class Garvolio
 
         Dim result As New GarvolioConfirmation
         If Not CheckUser(Terminal, Logincode, Password) Then
-            result.ResultCode = "-1"
+            result.ResultCode = -1
             result.ResultMessage = "USER NOT FOUND"
             Return result
         End If
 
         If Len(Trip.pla_taxibon) > 0 Then
             If Not CheckTaxibon(Trip.pla_taxibon) Then
-                result.ResultCode = "-1"
+                result.ResultCode = -1
                 result.ResultMessage = "TAXIBON INVALID"
                 Return result
             Else
@@ -237,7 +236,7 @@ Partial Public Class Garvolio
         'Terminal | Logincode | CarIMEI | commandID | commandVersion 
 
         Dim CarGPSPlace As New GarvolioGPSLocation
-        CarGPSPlace = RequestGarvolioAddressFromGPS(Terminal, Logincode, Password, CStr(CarGPS.Latitude), CStr(CarGPS.Longitude))
+        CarGPSPlace = RequestGarvolioAddressFromGPS(Terminal, Logincode, Password, CarGPS.Latitude, CarGPS.Longitude)
         Dim CarGPSStreet As String = ""
         Dim CarGPSPlaats As String = ""
 
@@ -316,9 +315,8 @@ Partial Public Class Garvolio
 
         Dim Wagen As New GarvolioWagen
         Wagen = CheckImei(CarIMEI)
-        Dim SqlOL As SqlConnection = New SqlConnection
-        SqlOL.ConnectionString = BuildServiceConnectionString()
-        Dim SqlConn2 As SqlConnection = SqlOL
+        Dim SqlConn2 As SqlConnection = New SqlConnection
+        SqlConn2.ConnectionString = BuildServiceConnectionString()
         sql = ""
         If Trip.pla_status = "K" Then
             sql = "update ritstaten set lsn_actie = 'K' where lsn_status=0 and lsn_wag_id=" & Wagen.ID

@@ -164,10 +164,9 @@ Partial Public Class Garvolio
         'update rstate
         Dim currentcar As New GarvolioWagen
         currentcar = CheckImei(CarIMEI)
-        Dim carstateconnection As New SqlClient.SqlConnection
+        Dim conn2 As New SqlClient.SqlConnection
         ' connect to the database
-        carstateconnection.ConnectionString = BuildServiceConnectionString()
-        Dim conn2 As SqlClient.SqlConnection = carstateconnection
+        conn2.ConnectionString = BuildServiceConnectionString()
         tsql = ""
         If Trip.pla_status = "K" Then
             tsql = "update ritstaten set lsn_actie = 'K' where lsn_status=0 and lsn_wag_id=" & currentcar.ID

@@ -133,7 +133,6 @@ Partial Public Class Garvolio
         Dim RWCon As New SqlConnection
         RWCon.ConnectionString = BuildServiceConnectionString()
         Dim RWCom As SqlCommand
-        Dim RWTrx As SqlConnection = RWCon
         Dim Statement As String = ""
         ' bUpdate comes from the lookup on the earlier connection, and no transaction links the
         ' two steps.
@@ -148,8 +147,8 @@ Partial Public Class Garvolio
         End If
         '
         Try
-            RWTrx.Open()
-            RWCom = New SqlCommand(Statement, RWTrx)
+            RWCon.Open()
+            RWCom = New SqlCommand(Statement, RWCon)
             RWCom.Parameters.AddWithValue("@versie", If(Versie, ""))
             RWCom.Parameters.AddWithValue("@terminal", If(Terminal, ""))
             RWCom.Parameters.AddWithValue("@imei", If(IMEI, ""))
@@ -159,7 +158,7 @@ Partial Public Class Garvolio
         Catch ex As Exception
             Success = False
         Finally
-            RWTrx.Close()
+            RWCon.Close()
         End Try
         Return Success
     End Function
@@ -256,7 +255,6 @@ Partial Public Class Garvolio
                 QLocCon.Close()
             End Try
         End If
-        Exit Function
     End Function
     '
     Private Function CheckESVInfo(ByVal isok As Boolean, ByVal Loginname As String, ByVal PassWord As String) As Garvolio.GarvolioESVMessage()
@@ -322,7 +320,6 @@ Partial Public Class Garvolio
                 QLocCon.Close()
             End Try
         End If
-        Exit Function
     End Function
     '
     Private Function CheckESVTripInfo(ByVal isok As Boolean, ByVal Loginname As String, ByVal PassWord As String, ByVal StartDate As Date, ByVal EndDate As Date) As Garvolio.GarvolioESVTrip()
