@@ -52,7 +52,7 @@ Partial Public Class Garvolio
         System.Diagnostics.EventLog.WriteEntry(ThisSource, ThisInfo, EventLogEntryType.Information, 234)
 
 
-        UpdateSoapUser(Terminal, Logincode, CarIMEI, 104, Me.SoapServerVersion, 0)
+        UpdateSoapUser(Terminal, Logincode, CarIMEI, 104, SoapServerVersion, 0)
         'Terminal | Logincode | CarIMEI | commandID | commandVersion 
 
         Dim CarGPSPlace As New GarvolioGPSLocation
@@ -232,7 +232,7 @@ Partial Public Class Garvolio
         System.Diagnostics.EventLog.WriteEntry(ThisSource, ThisInfo, EventLogEntryType.Information, 234)
 
 
-        UpdateSoapUser(Terminal, Logincode, CarIMEI, 104, Me.SoapServerVersion, 0)
+        UpdateSoapUser(Terminal, Logincode, CarIMEI, 104, SoapServerVersion, 0)
         'Terminal | Logincode | CarIMEI | commandID | commandVersion 
 
         Dim CarGPSPlace As New GarvolioGPSLocation

@@ -3,7 +3,7 @@ Imports System.Web.Services
 Imports System.Data.SqlClient
 
 <System.ComponentModel.ToolboxItem(False)> _
-<System.Web.Services.WebService(Namespace:="http://td.dispatchsoap.example/", Description:="Taxis Garvolio Business Suite soap interface v2.1.106 - copyright WELRILIO Network Services")> _
+<System.Web.Services.WebService(Namespace:="http://td.dispatchsoap.example/", Description:="Taxis Garvolio Business Suite soap interface v" & Garvolio.SoapServerVersion & " - copyright WELRILIO Network Services")> _
 <System.Web.Services.WebServiceBinding(ConformsTo:=WsiProfiles.BasicProfile1_1)> _
 Partial Public Class Garvolio
     Inherits System.Web.Services.WebService
@@ -18,7 +18,7 @@ Partial Public Class Garvolio
     Dim licSQLInlognaam As String = "<sql-user>"
     Dim licSQLPaswoord As String = "<sql-password>"
     '
-    Dim SoapServerVersion As String = "2.1.106"
+    Friend Const SoapServerVersion As String = "2.1.106"
     'versie is nu met ESV uitgebreid
     '
     Private Function BuildServiceConnectionString() As String
