@@ -9,14 +9,14 @@ Partial Public Class Garvolio
 
     <WebMethod(Description:="Request company info from Taxis Garvolio server")> _
     Public Function RequestGarvolioCompanyInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal Language As String) As GarvolioCompanyInfo
-        Dim _pci As New GarvolioCompanyInfo
+        Dim CompanyInfo As New GarvolioCompanyInfo
         Dim cn As SqlConnection
         Dim _result As GarvolioCompanyInfo
 
         If Not CheckUser(Terminal, Logincode, Password) Then
-            _pci.Resultcode = -1
-            _pci.ResultMessage = "USER NOT FOUND"
-            Return _pci
+            CompanyInfo.Resultcode = -1
+            CompanyInfo.ResultMessage = "USER NOT FOUND"
+            Return CompanyInfo
         Else
             _result = New GarvolioCompanyInfo
             cn = New SqlConnection
@@ -58,10 +58,10 @@ Partial Public Class Garvolio
                 dr2.Close()
                 Return _result
             Catch ex As Exception
-                Dim _pcif As New GarvolioCompanyInfo
-                _pcif.Resultcode = -1
-                _pcif.ResultMessage = "MESSAGE REQUEST FAILED"
-                Return _pcif
+                Dim FailedInfo As New GarvolioCompanyInfo
+                FailedInfo.Resultcode = -1
+                FailedInfo.ResultMessage = "MESSAGE REQUEST FAILED"
+                Return FailedInfo
             Finally
                 cn.Close()
             End Try
@@ -69,16 +69,16 @@ Partial Public Class Garvolio
     End Function
     <WebMethod(Description:="Request customer address information by Customer ID")> _
     Public Function RequestGarvolioCustomerAddressInfoByCustomerID(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal ID As Integer) As GarvolioCustomerAddressInfo
-        Dim _cai As New GarvolioCustomerAddressInfo
+        Dim AddressInfo As New GarvolioCustomerAddressInfo
         If Not CheckUser(Terminal, Logincode, Password) Then
-            _cai.Resultcode = -1
-            _cai.ResultMessage = "USER NOT FOUND"
-            Return _cai
+            AddressInfo.Resultcode = -1
+            AddressInfo.ResultMessage = "USER NOT FOUND"
+            Return AddressInfo
         Else
-            _cai.Address = CheckCustomerAddressByCustomerID(ID)
-            _cai.Resultcode = 0
-            _cai.ResultMessage = "SUCCESS"
-            Return _cai
+            AddressInfo.Address = CheckCustomerAddressByCustomerID(ID)
+            AddressInfo.Resultcode = 0
+            AddressInfo.ResultMessage = "SUCCESS"
+            Return AddressInfo
         End If
     End Function
 
@@ -112,39 +112,39 @@ Partial Public Class Garvolio
 
     <WebMethod(Description:="Request customer information by ID code")> _
     Public Function RequestGarvolioCustomerByID(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal ID As Integer) As GarvolioCustomerInfo
-        Dim _ci As New GarvolioCustomerInfo
+        Dim CustomerInfo As New GarvolioCustomerInfo
         If Not CheckUser(Terminal, Logincode, Password) Then
-            _ci.Resultcode = -1
-            _ci.ResultMessage = "USER NOT FOUND"
-            Return _ci
+            CustomerInfo.Resultcode = -1
+            CustomerInfo.ResultMessage = "USER NOT FOUND"
+            Return CustomerInfo
         Else
-            _ci.Customer = CheckCustomerByID(ID)
-            _ci.Resultcode = 0
-            _ci.ResultMessage = "SUCCESS"
-            Return _ci
+            CustomerInfo.Customer = CheckCustomerByID(ID)
+            CustomerInfo.Resultcode = 0
+            CustomerInfo.ResultMessage = "SUCCESS"
+            Return CustomerInfo
         End If
     End Function
     <WebMethod(Description:="Request customer information by Taxis code")> _
     Public Function RequestGarvolioCustomerByTaxis(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal Taxis As Integer) As GarvolioCustomerInfo
-        Dim _ci As New GarvolioCustomerInfo
+        Dim CustomerInfo As New GarvolioCustomerInfo
         If Not CheckUser(Terminal, Logincode, Password) Then
-            _ci.Resultcode = -1
-            _ci.ResultMessage = "USER NOT FOUND"
-            Return _ci
+            CustomerInfo.Resultcode = -1
+            CustomerInfo.ResultMessage = "USER NOT FOUND"
+            Return CustomerInfo
         Else
-            _ci.Customer = CheckCustomerByTaxis(Taxis)
-            _ci.Resultcode = 0
-            _ci.ResultMessage = "SUCCESS"
-            Return _ci
+            CustomerInfo.Customer = CheckCustomerByTaxis(Taxis)
+            CustomerInfo.Resultcode = 0
+            CustomerInfo.ResultMessage = "SUCCESS"
+            Return CustomerInfo
         End If
     End Function
     <WebMethod(Description:="Request driver information")> _
     Public Function RequestGarvolioDriverInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal DriverID As Integer) As GarvolioDriverInfo
-        Dim _pds As New GarvolioDriverInfo
+        Dim DriverInfo As New GarvolioDriverInfo
         If Not CheckUser(Terminal, Logincode, Password) Then
-            _pds.Resultcode = -1
-            _pds.ResultMessage = "USER NOT FOUND"
-            Return _pds
+            DriverInfo.Resultcode = -1
+            DriverInfo.ResultMessage = "USER NOT FOUND"
+            Return DriverInfo
         End If
         Dim _str As String
         Dim source As String = "Taxis Garvolio Soap Server"
@@ -163,11 +163,11 @@ Partial Public Class Garvolio
 
     <WebMethod(Description:="Request active driversheet information")> _
     Public Function RequestGarvolioDriverSheetInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal IMEI As String, ByVal DriverID As Integer) As GarvolioDriverSheetInfo
-        Dim _pds As New GarvolioDriverSheetInfo
+        Dim SheetInfo As New GarvolioDriverSheetInfo
         If Not CheckUser(Terminal, Logincode, Password) Then
-            _pds.Resultcode = -1
-            _pds.ResultMessage = "USER NOT FOUND"
-            Return _pds
+            SheetInfo.Resultcode = -1
+            SheetInfo.ResultMessage = "USER NOT FOUND"
+            Return SheetInfo
         End If
         Dim _cf As GarvolioCarInfo
         _cf = New GarvolioCarInfo
@@ -264,22 +264,22 @@ Partial Public Class Garvolio
     End Function
     <WebMethod(Description:="Request zip information for a Dutch zipcode")> _
     Public Function RequestGarvolioDutchZipInfo(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal ZipCode As Integer, ByVal ZipLetters As String) As GarvolioZIP
-        Dim _zip As New GarvolioZIP
+        Dim ZipInfo As New GarvolioZIP
         If Not CheckUser(Terminal, Logincode, Password) Then
-            _zip.resultcode = -1
-            _zip.resultmessage = "USER NOT FOUND"
-            Return _zip
+            ZipInfo.resultcode = -1
+            ZipInfo.resultmessage = "USER NOT FOUND"
+            Return ZipInfo
         Else
             Return CheckZipInfo(ZipCode, ZipLetters)
         End If
     End Function
     <WebMethod(Description:="Request zip information for a Dutch zipcode")> _
     Public Function RequestGarvolioESVDutchZipInfo(ByVal Logincode As String, ByVal Password As String, ByVal ZipCode As Integer, ByVal ZipLetters As String) As GarvolioZIP
-        Dim _zip As New GarvolioZIP
+        Dim ZipInfo As New GarvolioZIP
         If Not CheckESV(Logincode, Password) Then
-            _zip.resultcode = -1
-            _zip.resultmessage = "USER NOT FOUND"
-            Return _zip
+            ZipInfo.resultcode = -1
+            ZipInfo.resultmessage = "USER NOT FOUND"
+            Return ZipInfo
         Else
             Return CheckZipInfo(ZipCode, ZipLetters)
         End If
@@ -297,8 +297,8 @@ Partial Public Class Garvolio
     Public Function RequestGarvolioMobileTrips(ByVal Terminal As String, ByVal Logincode As String, ByVal Password As String, ByVal TotalRecords As Integer, ByVal PassengerID As Integer, ByVal ConfirmationStatus As Integer, ByVal TripStatus As String) As DataSet
 
         If Not CheckUser(Terminal, Logincode, Password) Then
-            Dim _ms2 As New DataSet
-            Return _ms2
+            Dim MobileTrips As New DataSet
+            Return MobileTrips
         Else
             Dim _str As String
             Dim source As String = "Taxis Garvolio Soap Server"
@@ -317,8 +317,8 @@ Partial Public Class Garvolio
             End If
             EventLog.WriteEntry(source, _str, EventLogEntryType.Information, 234)
 
-            Dim _pt As New GarvolioTerminal
-            _pt = CheckTerminalInfo(Terminal, Logincode, Password)
+            Dim ThisTerminal As New GarvolioTerminal
+            ThisTerminal = CheckTerminalInfo(Terminal, Logincode, Password)
 
             Try
 
@@ -352,28 +352,28 @@ Partial Public Class Garvolio
                 If TripStatus = "A" Then
                     If PassengerID > 0 Then
                         'toon alleen actieve terug en heenritten
-                        _sqlselect = "select top " & TotalRecords & " " & _fields & " from planning left join reizigers on rei_id=pla_reiziger where (pla_mut=1) and pla_wagen =  " & _pt.Wagen & " AND ((pla_status='T') OR (pla_status='K') OR (pla_status='R')) AND pla_reiziger= " & PassengerID & " order by pla_route, pla_van, pla_naar, pla_datum desc"
+                        _sqlselect = "select top " & TotalRecords & " " & _fields & " from planning left join reizigers on rei_id=pla_reiziger where (pla_mut=1) and pla_wagen =  " & ThisTerminal.Wagen & " AND ((pla_status='T') OR (pla_status='K') OR (pla_status='R')) AND pla_reiziger= " & PassengerID & " order by pla_route, pla_van, pla_naar, pla_datum desc"
                     Else
                         'actieve heen en terug ritten
-                        _sqlselect = "select top " & TotalRecords & " " & _fields & " from planning left join reizigers on rei_id=pla_reiziger where (pla_mut=1) and pla_wagen =  " & _pt.Wagen & " AND ((pla_status='T') OR (pla_status='K') OR (pla_status='R')) order by pla_route, pla_van, pla_naar, pla_datum desc"
+                        _sqlselect = "select top " & TotalRecords & " " & _fields & " from planning left join reizigers on rei_id=pla_reiziger where (pla_mut=1) and pla_wagen =  " & ThisTerminal.Wagen & " AND ((pla_status='T') OR (pla_status='K') OR (pla_status='R')) order by pla_route, pla_van, pla_naar, pla_datum desc"
                     End If
                 Else
                     If PassengerID > 0 Then
-                        _sqlselect = "select top " & TotalRecords & " " & _fields & " from planning left join reizigers on rei_id=pla_reiziger where (pla_mut=1) and pla_wagen =  " & _pt.Wagen & " AND (pla_status=@status) AND pla_reiziger= " & PassengerID & " order by pla_route, pla_van, pla_naar, pla_datum desc"
+                        _sqlselect = "select top " & TotalRecords & " " & _fields & " from planning left join reizigers on rei_id=pla_reiziger where (pla_mut=1) and pla_wagen =  " & ThisTerminal.Wagen & " AND (pla_status=@status) AND pla_reiziger= " & PassengerID & " order by pla_route, pla_van, pla_naar, pla_datum desc"
                     Else
                         'standaard selecteer wachtrit
-                        _sqlselect = "select top " & TotalRecords & " " & _fields & " from planning left join reizigers on rei_id=pla_reiziger where (pla_mut=1) and pla_wagen =  " & _pt.Wagen & " AND (pla_status=@status) order by pla_route, pla_van, pla_naar, pla_datum desc"
+                        _sqlselect = "select top " & TotalRecords & " " & _fields & " from planning left join reizigers on rei_id=pla_reiziger where (pla_mut=1) and pla_wagen =  " & ThisTerminal.Wagen & " AND (pla_status=@status) order by pla_route, pla_van, pla_naar, pla_datum desc"
                     End If
                 End If
                 Dim adapter As New SqlDataAdapter(_sqlselect, cn)
                 adapter.SelectCommand.Parameters.AddWithValue("@status", TripStatus)
-                Dim _ms As DataSet = New DataSet
-                adapter.Fill(_ms, "Planning")
-                Return _ms
+                Dim MobileTrips As DataSet = New DataSet
+                adapter.Fill(MobileTrips, "Planning")
+                Return MobileTrips
             Catch ex As Exception
-                Dim _ms As DataSet
-                _ms = New DataSet
-                Return _ms
+                Dim MobileTrips As DataSet
+                MobileTrips = New DataSet
+                Return MobileTrips
             End Try
         End If
     End Function
