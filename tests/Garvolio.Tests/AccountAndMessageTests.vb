@@ -1,4 +1,4 @@
-' Jobs 3, 4 and 29-38: licence answer, accounts, ESV, chat, vouchers, payments, devices and messages.
+' Licence answer, accounts, ESV, chat, vouchers, payments, devices and messages.
 Public Class AccountAndMessageTests
     Private Const Imei As String = "356938035643809"
 

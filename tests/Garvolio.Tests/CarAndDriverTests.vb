@@ -1,4 +1,4 @@
-' Jobs 17-22 and 25: car status, driver status, GPS and zones, car information, centrales, drivers.
+' Car status, driver status, GPS and zones, car information, centrales, drivers.
 Public Class CarAndDriverTests
 
     Private Shared Function DriverStatus(status As String) As String

@@ -1,4 +1,4 @@
-' Jobs 23, 24 and 26-28: customers and addresses, dossiers, company information and look-ups.
+' Customers and addresses, dossiers, company information and look-ups.
 Public Class CustomerAndLookupTests
 
     <Fact>

@@ -1,4 +1,4 @@
-' Jobs 5-11: booking, updating and deleting trips.
+' Booking, updating and deleting trips.
 Public Class TripBookingTests
 
     <Fact>

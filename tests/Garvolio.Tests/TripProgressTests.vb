@@ -1,4 +1,4 @@
-' Jobs 12-16: trip status, tickets, trip lists, trip progress from the car and pickup.
+' Trip status, tickets, trip lists, trip progress from the car and pickup.
 Public Class TripProgressTests
     Private Const Imei As String = "356938035643810"
 
